@@ -228,7 +228,7 @@ ErrorHandler:
 			schPath = New String(Chr(0), 260)
 			SHGetPathFromIDList(ID, schPath)
 			' The path is cut at the first null of the 260-character buffer.
-			API_SelectFolder = Left$(schPath, InStr(schPath, Chr$(0)) - 1)
+			API_SelectFolder = Left$(schPath, InStr(schPath, Chr(0)) - 1)
 		Else
 			' Cancel gives an empty string, while an error gives "false".
 			API_SelectFolder = ""

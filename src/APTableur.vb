@@ -41,7 +41,7 @@ Dim WW_Excel As Microsoft.Office.Interop.Excel.Application
 
     Private Sub Class_Initialize_Renamed()
         G_TempDirectory = Environ("TEMP")
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         ' The name is a random number from 1 to 1000001. The file is deleted in
         ' Class_Terminate_Renamed.
         G_TempFile = CInt(1000000 * Rnd() + 1) & ".txt"
@@ -224,7 +224,7 @@ Erreur:
         Dim iFreeFile As Integer
         Dim sFileName As String, sLine As String
 
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         If csvExt Then
             ' The file name is a random number from 1 to 1000001, written directly in TEMP.
             sFileName = Environ("TEMP") & "\" & CInt(1000000 * Rnd() + 1) & ".csv"
@@ -343,13 +343,13 @@ Erreur:
                     ' delimiter and the last one sets TrailingMinusNumbers. A DBNull format means
                     ' no per-column FieldInfo is passed.
                     WW_Excel.Workbooks.OpenText(sFile, 2, 1, 1, _
-                    Excel.XlTextQualifier.xlTextQualifierDoubleQuote, , _
+                    Microsoft.Office.Interop.Excel.XlTextQualifier.xlTextQualifierDoubleQuote, , _
                     , True, , , , , , , , , True)
                 Else
                     ' oFormat goes in as FieldInfo. It must be an array of column and type pairs,
                     ' the shape WW_FormatExportedFile returns.
                     WW_Excel.Workbooks.OpenText(sFile, 2, 1, 1, _
-                    Excel.XlTextQualifier.xlTextQualifierDoubleQuote, , _
+                    Microsoft.Office.Interop.Excel.XlTextQualifier.xlTextQualifierDoubleQuote, , _
                     , True, , , , , oFormat, , , , True)
                 End If
             ElseIf UCase(sExt) = "CSV" Then
@@ -374,8 +374,8 @@ Erreur:
                 WW_defautTypeFichierVellerio.Columns("A:A").Select()
                 ' Column A is split again on semicolons only, with the double quote as text
                 ' qualifier, so commas inside values stay in their cell.
-                WW_Excel.Selection.TextToColumns(Destination:=WW_defautTypeFichierVellerio.Range("A1"), DataType:=Excel.XlTextParsingType.xlDelimited, _
-                                                 TextQualifier:=Excel.XlTextQualifier.xlTextQualifierDoubleQuote, ConsecutiveDelimiter:=False, Tab:=False, _
+                WW_Excel.Selection.TextToColumns(Destination:=WW_defautTypeFichierVellerio.Range("A1"), DataType:=Microsoft.Office.Interop.Excel.XlTextParsingType.xlDelimited, _
+                                                 TextQualifier:=Microsoft.Office.Interop.Excel.XlTextQualifier.xlTextQualifierDoubleQuote, ConsecutiveDelimiter:=False, Tab:=False, _
                                                  Semicolon:=True, Comma:=False, Space:=False, Other:=False, FieldInfo:=oFormat)
                 ' This marks the workbook as unmodified, so the re-split alone does not leave it
                 ' dirty.
@@ -478,7 +478,7 @@ Erreur:
         Select Case pTypeCalc
             Case AP_TypeCalc.AP_Excel97, AP_TypeCalc.AP_Excel2000
                 WW_Excel.Visible = True
-                WW_Excel.WindowState = Excel.XlWindowState.xlMaximized
+                WW_Excel.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMaximized
 
             Case AP_TypeCalc.AP_Calc
                 OO_DocFrame.ContainerWindow.Visible = True
@@ -495,7 +495,7 @@ Erreur:
         Select Case pTypeCalc
             Case AP_TypeCalc.AP_Excel97, AP_TypeCalc.AP_Excel2000
                 WW_Excel.Visible = True
-                WW_Excel.WindowState = Excel.XlWindowState.xlMinimized
+                WW_Excel.WindowState = Microsoft.Office.Interop.Excel.XlWindowState.xlMinimized
 
             Case AP_TypeCalc.AP_Calc
                 OO_DocFrame.ContainerWindow.Visible = False
@@ -1098,7 +1098,7 @@ Erreur:
         On Error GoTo Erreur
 
         Dim sFileName As String = ""
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
 
         Select Case pTypeCalc
 

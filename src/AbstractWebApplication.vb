@@ -282,7 +282,7 @@ Namespace torriria.navigateur
             RaiseEvent NavigateError(Me, e)
         End Sub
 
-        <Security.Permissions.PermissionSet(Security.Permissions.SecurityAction.LinkDemand, Name:="FullTrust")> _
+        <System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.LinkDemand, Name:="FullTrust")> _
         Protected Overrides Sub CreateSink()
             MyBase.CreateSink()
             ' Sinks the NewWindow2 event.
@@ -292,7 +292,7 @@ Namespace torriria.navigateur
             cookie = New AxHost.ConnectionPointCookie(Me.ActiveXInstance, helper, GetType(DWebBrowserEvents2))
         End Sub
 
-        <Security.Permissions.PermissionSet(Security.Permissions.SecurityAction.LinkDemand, Name:="FullTrust")> _
+        <System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.LinkDemand, Name:="FullTrust")> _
         Protected Overrides Sub DetachSink()
             ' Disconnects before the base detaches. Setting the cookie to Nothing keeps a later
             ' Dispose from disconnecting it a second time.

@@ -66,7 +66,7 @@ Partial Friend Class ApCourrier
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 Call OO_SubstituteMergeFieldsDocument(codemodele, cat_v3, equ_v3, clserr)
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordX
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Call WW_SubstituteMergeFieldsDocument(codemodele, cat_v3, equ_v3, clserr)
         End Select
         
@@ -126,7 +126,7 @@ errfunction:
             Select Case pTypeEditor
                 Case AP_TypeEditor.AP_Writer
                     Call OO_SubstituteBookMarks(equ_v3, clserr)
-                Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordX
+                Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                     Call WW_SubstituteBookMarks(equ_v3, clserr)
             End Select
             
@@ -153,7 +153,7 @@ errgrave:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 Call OO_SendMail(mailRecipient, mailObject)
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordX
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Call WW_SendMail(mailRecipient, mailObject)
         End Select
         
@@ -222,7 +222,7 @@ errSendMail:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 Saved = OO_Saved
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordX
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Saved = WW_Saved
         End Select
         

@@ -9,9 +9,9 @@ Partial Friend Class ApCourrier
     Public Function MaximizeEditor() As Object
         On Error GoTo Erreur
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_Word.Visible = True
-                WW_Word.WindowState = Word.WdWindowState.wdWindowStateMaximize
+                WW_Word.WindowState = Microsoft.Office.Interop.Word.WdWindowState.wdWindowStateMaximize
             Case AP_TypeEditor.AP_Writer
                 Dim oWin As Object
                 Dim hWnd As Object
@@ -44,7 +44,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 ' Or evaluates both sides, so getVersion runs even when WW_Word is Nothing; any
                 ' error it raises still ends in False through the handler.
                 If WW_Word Is Nothing Or getVersion() = "" Then
@@ -85,7 +85,7 @@ Erreur:
         End If
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordMail
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_OpenDocument(sFile)
                 ' Under Word a file ending in Extension is named .doc and one ending in Extension
                 ' plus "x" is named .docx; under Writer only the first case applies, giving .odt.
@@ -124,7 +124,7 @@ Err_OpenDocument:
     Public Function FindBookMarks()
         On Error GoTo Erreur
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 ' If reading the bookmarks fails, G_tBookMarks keeps its previous contents.
                 G_tBookMarks = VB6.CopyArray(WW_BookMarks)
             Case AP_TypeEditor.AP_Writer
@@ -139,7 +139,7 @@ Erreur:
     Sub GotoEndOfLine()
         On Error GoTo Erreur
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 ' Each helper traps and reports its own errors, so they never reach this handler
                 ' or the caller.
                 WW_GotoEndOfLine()
@@ -164,7 +164,7 @@ Erreur:
 
     Private Sub WW_GotoEndOfLine()
         On Error GoTo Erreur
-        WW_Word.Selection.EndKey(Unit:=Word.WdUnits.wdLine)
+        WW_Word.Selection.EndKey(Unit:=Microsoft.Office.Interop.Word.WdUnits.wdLine)
         Exit Sub
 Erreur:
         ERREUR("WW_GotoEndOfLine", Err.Number, Err.Description)
@@ -173,7 +173,7 @@ Erreur:
     Sub GotoStartOfLine()
         On Error GoTo Erreur
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GotoStartOfLine()
             Case AP_TypeEditor.AP_Writer
                 OO_GotoStartOfLine()
@@ -194,7 +194,7 @@ Erreur:
 
     Private Sub WW_GotoStartOfLine()
         On Error GoTo Erreur
-        WW_Word.Selection.HomeKey(Unit:=Word.WdUnits.wdLine)
+        WW_Word.Selection.HomeKey(Unit:=Microsoft.Office.Interop.Word.WdUnits.wdLine)
         Exit Sub
 Erreur:
         ERREUR("WW_GotoStartOfLine", Err.Number, Err.Description)
@@ -204,7 +204,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GoUp()
             Case AP_TypeEditor.AP_Writer
                 OO_GoUp()
@@ -235,7 +235,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GoDown()
             Case AP_TypeEditor.AP_Writer
                 OO_GoDown()
@@ -267,7 +267,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GoNextCell()
             Case AP_TypeEditor.AP_Writer
                 OO_GoNextCell()
@@ -289,7 +289,7 @@ Erreur:
 
     Private Sub WW_GoNextCell()
         On Error GoTo Erreur
-        WW_Word.Selection.MoveRight(Unit:=Word.WdUnits.wdCell)
+        WW_Word.Selection.MoveRight(Unit:=Microsoft.Office.Interop.Word.WdUnits.wdCell)
         Exit Sub
 Erreur:
         ERREUR("WW_GoNextCell", Err.Number, Err.Description)
@@ -299,7 +299,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GoRight()
             Case AP_TypeEditor.AP_Writer
                 OO_GoRight()
@@ -331,7 +331,7 @@ Erreur:
         On Error GoTo Erreur
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_SelectCell()
             Case AP_TypeEditor.AP_Writer
         End Select
@@ -353,7 +353,7 @@ Erreur:
         On Error GoTo Erreur
         ' Extend moves only the end of the selection down one paragraph and keeps its start in
         ' place.
-        WW_Word.Selection.MoveDown(Unit:=Word.WdUnits.wdParagraph, Count:=1, Extend:=Word.WdMovementType.wdExtend)
+        WW_Word.Selection.MoveDown(Unit:=Microsoft.Office.Interop.Word.WdUnits.wdParagraph, Count:=1, Extend:=Microsoft.Office.Interop.Word.WdMovementType.wdExtend)
         Exit Sub
 Erreur:
         ERREUR("WW_SelectCell", Err.Number, Err.Description)
@@ -366,7 +366,7 @@ Erreur:
         bExist = False
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_WordMail, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 bExist = WW_SearchWord(sWord)
             Case AP_TypeEditor.AP_Writer
                 bExist = OO_SearchWord(sWord)

@@ -98,14 +98,14 @@ Err_Handler:
     End Function
 
     ''' <summary>
-    ''' AP_Calculator and AP_Spreadsheet go to Word, AP_Writer to OpenOffice. Any other editor type
+    ''' AP_Word97 and AP_Word2000 go to Word, AP_Writer to OpenOffice. Any other editor type
     ''' returns Nothing.
     ''' </summary>
     Public Function CellTextSelected() As String
         On Error GoTo Err_Handler
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Return WW_CellTextSelected()
             Case AP_TypeEditor.AP_Writer
                 Return OO_CellTextSelected()
@@ -142,7 +142,7 @@ Err_Handler:
         On Error GoTo Err_Handler
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Return WW_TextSelected()
             Case AP_TypeEditor.AP_Writer
                 Return OO_TextSelected()
@@ -189,7 +189,7 @@ Err_Handler:
         bFindMergeFields = False
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 G_tMergeFields = WW_MergeFields(bOnlyInIncludeText)
                 ' Only the Word branch can set True. It does so when the joined list is not empty.
                 If Join(G_tMergeFields, " ") <> "" Then bFindMergeFields = True
@@ -211,7 +211,7 @@ Err_Handler:
         Dim iMergeFieldsCount As Integer
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 iMergeFieldsCount = WW_MergeFieldsCount(bOnlyInIncludeText)
             Case AP_TypeEditor.AP_Writer
                 iMergeFieldsCount = OO_MergeFieldsCount()
@@ -228,7 +228,7 @@ Err_Handler:
 
         ' Only the Word types act here. AP_Writer does nothing.
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Call WW_UnlinkIncludeText()
             Case AP_TypeEditor.AP_Writer
         End Select
@@ -243,7 +243,7 @@ Err_Handler:
 
         ' Only AP_Writer fills G_tDatabaseFieldsObject. The Word types leave it unchanged.
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
             Case AP_TypeEditor.AP_Writer
                 G_tDatabaseFieldsObject = VB6.CopyArray(OO_DatabaseFieldsObject())
         End Select
@@ -256,7 +256,7 @@ Err_Handler:
         On Error GoTo Err_Handler
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Calculator, AP_TypeEditor.AP_Spreadsheet
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
             Case AP_TypeEditor.AP_Writer
                 Return OO_ReplaceDatabaseFieldByMergeField()
         End Select
@@ -309,8 +309,8 @@ Err_Handler:
             For Each oMergeField In oStoryRange.Fields
                 ' 59 is Word's merge-field type. Results of two characters or fewer are skipped.
                 If oMergeField.Type = 59 _
-                    AndAlso Len(oMergeField.result) > 2 Then
-                    Call Mid(oMergeField.result, 2, Len(oMergeField.result) - 2)
+                    AndAlso Len(oMergeField.result.Text) > 2 Then
+                    Call Mid(oMergeField.result.Text, 2, Len(oMergeField.result.Text) - 2)
                     ' The counter is raised before storing, so slot 0 stays Nothing and fields
                     ' occupy 1 to iCpt. iCpt is Short, so more than 32767 matches overflow into
                     ' the handler.

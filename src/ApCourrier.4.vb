@@ -165,7 +165,7 @@ ERR_OO_PublishPDF:
     Private Sub Class_Initialize_Renamed()
         G_TempDirectory = Environ("TEMP")
         ' Seeding from the timer makes the temporary file names differ from one run to the next.
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         G_TempFile = CStr(CInt((1000000 * Rnd()) + 1)) & ".txt"
 
         G_AccesDocument = True
@@ -200,11 +200,11 @@ ERR_WW_InsertText:
 #Enable Warning IDE1006 ' Naming Styles
         On Error GoTo ERR_InsertText
 
-        ' AP_Writer1 takes the Word path like AP_Word. oPos is used only on the OpenOffice path.
+        ' AP_Word97 and AP_Word2000 take the Word path. oPos is used only on the OpenOffice path.
         ' Any other editor type does nothing, and the same routing applies to the cursor moves
         ' below.
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Writer1, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_InsertText(sText, bReturn)
             Case AP_TypeEditor.AP_Writer
                 OO_InsertText(sText, oPos, bReturn)
@@ -221,7 +221,7 @@ ERR_InsertText:
         On Error GoTo ERR_GotoStartOfDoc
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Writer1, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GotoStartOfDoc()
             Case AP_TypeEditor.AP_Writer
                 OO_GotoStartOfDoc()
@@ -238,7 +238,7 @@ ERR_GotoStartOfDoc:
         On Error GoTo ERR_GotoEndOfDoc
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Writer1, AP_TypeEditor.AP_Word
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_GotoEndOfDoc()
             Case AP_TypeEditor.AP_Writer
                 OO_GotoEndOfDoc()

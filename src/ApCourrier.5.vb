@@ -8,7 +8,7 @@ Partial Friend Class ApCourrier
         On Error GoTo ErrorHandler
         ' Editor types not listed here are ignored without error.
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_InsertTextToTable(sText)
             Case AP_TypeEditor.AP_Writer
                 OO_InsertTextToTable(sText)
@@ -136,7 +136,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         MaximizeEditor()
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 'Suppression des champs dans le doc publier
                 CreateTempFileMerge()
                 If bClose Then
@@ -185,7 +185,7 @@ ErrorHandler:
         ' then closed.
         Call MailMerge(False)
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Call WW_SaveDocument(G_SaveDirectory & "\" & sFileName, attachementAuto)
                 Call WW_CloseDocument(True)
             Case AP_TypeEditor.AP_Writer
@@ -204,9 +204,9 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim sFile As String = ""
         'sortie aleatoire si erreur lors de la creation d'un fichier temporaire
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 ' Rnd lies in [0,1), so the name is an integer from 1 to 1000001; for example, Rnd
                 ' 0.25 gives 250001.dot.
                 sFile = G_TempDirectory & "\" & CStr(CInt(1000000 * Rnd() + 1)) & ".dot"
@@ -226,7 +226,7 @@ ErrorHandler:
     Public Function SaveDocumentTemplate(ByRef sFile As String)
         On Error GoTo ErrorHandler
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Call WW_SaveDocument(sFile, False)
             Case AP_TypeEditor.AP_Writer
                 Call OO_SaveDocument(sFile)
@@ -240,7 +240,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 CreateTempFileMerge()
                 MailMerge = WW_MailMerge(attachementAuto)
                 Kill(TempFilePath)
@@ -257,7 +257,7 @@ ErrorHandler:
     Public Function InsertBookMarksValues() As Boolean
         On Error GoTo ErrorHandler
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 InsertBookMarksValues = WW_InsertBookMarksValues()
             Case AP_TypeEditor.AP_Writer
                 InsertBookMarksValues = OO_InsertBookMarksValues()
@@ -270,7 +270,7 @@ ErrorHandler:
     Private Function MailMergeShowFields(Optional ByRef attachementAuto As Boolean = False) As String
         On Error GoTo ErrorHandler
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2010, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 ' Bookmarks are filled before the merge, so their values are in place when the
                 ' fields are merged.
                 Call WW_InsertBookMarksValues()

@@ -16,7 +16,7 @@ Partial Friend Class ApCourrier
         On Error GoTo Erreur
         ' Any other editor type closes nothing.
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2003, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_CloseDocument(bCloseDocumentOpened)
             Case AP_TypeEditor.AP_Writer
                 OO_CloseDocument(bCloseDocumentOpened)
@@ -217,7 +217,7 @@ Erreur:
         Dim choixFichier As String
         choixFichier = ""
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2003, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 choixFichier = "Modèles Word (*.dot,*.dotx)|*.dot;*.dotx"
             Case AP_TypeEditor.AP_Writer
                 choixFichier = "Modèles OpenOffice (*.ott)|*.ott"
@@ -280,7 +280,7 @@ Erreur:
             Case Else
                 sExt = ".txt"
         End Select
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         ' Gives names from 1 to 1000001; for example Rnd() = 0.25 gives "250001.rtf".
         sName = CStr(CInt((1000000 * Rnd()) + 1)) & sExt
         sFile = G_TempDirectory & "\" & sName
@@ -310,7 +310,7 @@ Erreur:
                 Exit Sub
             End If
             Select Case pTypeEditor
-                Case AP_TypeEditor.AP_Word2003, AP_TypeEditor.AP_Word2007
+                Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                     WW_InsertTextRTF(sRTF)
 
                 Case AP_TypeEditor.AP_Writer
@@ -335,7 +335,7 @@ Erreur:
             Exit Sub
         End If
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2003, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_InsertTextRTF(sRTF, bReturn)
             Case AP_TypeEditor.AP_Writer
                 OO_InsertTextRTF(sRTF, oPos, bReturn)
@@ -352,7 +352,7 @@ Erreur:
             Exit Sub
         End If
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word2003, AP_TypeEditor.AP_Word2007
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_InsertTextRTF(sFileRTF)
 
             Case AP_TypeEditor.AP_Writer

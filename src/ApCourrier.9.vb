@@ -118,7 +118,7 @@ L0:
         SelectionToRTF = ""
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word_2010, AP_TypeEditor.AP_WordPad
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 SelectionToRTF = WW_SelectionToText(TextDataFormat.Rtf)
 
             Case AP_TypeEditor.AP_Writer
@@ -139,7 +139,7 @@ L0:
         SelectionToText = ""
 
         Select Case pTypeEditor
-            Case AP_TypeEditor.AP_Word_2010, AP_TypeEditor.AP_WordPad
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 SelectionToText = WW_SelectionToText(Windows.Forms.TextDataFormat.UnicodeText)
 
             Case AP_TypeEditor.AP_Writer
@@ -170,10 +170,10 @@ L0:
             My.Computer.Clipboard.Clear()
             WW_Word.Selection.Copy()
             WW_SelectionToText = My.Computer.Clipboard.GetText(vType)
-            lTimer = Timer
+            lTimer = DateAndTime.Timer
             ' Poll for about one second, pumping messages so the copy can complete. The result
             ' stays empty if nothing arrives.
-            While WW_SelectionToText = "" And Timer - lTimer < 1
+            While WW_SelectionToText = "" And DateAndTime.Timer - lTimer < 1
                 WW_SelectionToText = My.Computer.Clipboard.GetText(vType)
                 System.Windows.Forms.Application.DoEvents()
             End While
@@ -206,8 +206,8 @@ L0:
         oUnoDispatcher.executeDispatch(OO_DocFrame, ".uno:Copy", "", 0, tArg)
 
         OO_SelectionToText = My.Computer.Clipboard.GetText(vType)
-        lTimer = Timer
-        While OO_SelectionToText = "" And Timer - lTimer < 1
+        lTimer = DateAndTime.Timer
+        While OO_SelectionToText = "" And DateAndTime.Timer - lTimer < 1
             OO_SelectionToText = My.Computer.Clipboard.GetText(vType)
             System.Windows.Forms.Application.DoEvents()
         End While
@@ -250,7 +250,7 @@ L0:
         Dim lBegin As Integer
         Dim lPosFormat As Integer
 
-        If Len(fi.result) > 2 Then
+        If Len(fi.result.text) > 2 Then
 
             ' Drop the first and last characters of the result, the surrounding guillemets, and
             ' uppercase the rest for the prefix test and lookup.

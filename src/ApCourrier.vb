@@ -5,8 +5,8 @@ Imports Microsoft.VisualBasic.PowerPacks.Printing.Compatibility.VB6
 Partial Friend Class ApCourrier
 
     Public Printer As Printer
-    Private WW_Word As Word.Application
-    Private WW_Document As Word.Document
+    Private WW_Word As Microsoft.Office.Interop.Word.Application
+    Private WW_Document As Microsoft.Office.Interop.Word.Document
     Private OO_ServiceManager As Object
     Private OO_Desktop As Object
     Private OO_Document As Object
@@ -88,14 +88,14 @@ Partial Friend Class ApCourrier
 
             pTypeEditor = Value
 
-            ' AP_WordEmbedded shares Word's extensions. Any other editor type changes pTypeEditor
+            ' AP_Word2000 shares AP_Word97's extensions. Any other editor type changes pTypeEditor
             ' but keeps the previous Extension and template list.
             Select Case pTypeEditor
                 Case AP_TypeEditor.AP_Writer
                     Extension = ".ott"
                     _Array = Split(".ott;.html;.htm", ";")
                     ExtensionListeModeles = CType(VB6.CopyArray(_Array), String())
-                Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+                Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                     Extension = ".dot"
                     _Array = Split(".dot;.dotx;.html;.htm", ";")
                     ExtensionListeModeles = CType(VB6.CopyArray(_Array), String())
@@ -204,7 +204,7 @@ Partial Friend Class ApCourrier
                 tPdf(3) = TmpNomPdf
 
                 CreateTempPdf = tPdf
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 Dim version As Double
 
                 ' Vérif version d'offce
@@ -221,15 +221,15 @@ Partial Friend Class ApCourrier
                 ' wdExportAllDocument the From and To values have no effect, and UseISO19005_1
                 ' False produces plain PDF rather than PDF/A.
                 WW_Word.ActiveDocument.ExportAsFixedFormat(OutputFileName:=TmpCheminPdf,
-                                                           ExportFormat:=Word.WdExportFormat.wdExportFormatPDF,
+                                                           ExportFormat:=Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF,
                                                            OpenAfterExport:=False,
-                                                           OptimizeFor:=Word.WdExportOptimizeFor.wdExportOptimizeForPrint,
-                                                           Range:=Word.WdExportRange.wdExportAllDocument,
+                                                           OptimizeFor:=Microsoft.Office.Interop.Word.WdExportOptimizeFor.wdExportOptimizeForPrint,
+                                                           Range:=Microsoft.Office.Interop.Word.WdExportRange.wdExportAllDocument,
                                                            From:=1, To:=1,
-                                                           Item:=Word.WdExportItem.wdExportDocumentContent,
+                                                           Item:=Microsoft.Office.Interop.Word.WdExportItem.wdExportDocumentContent,
                                                            IncludeDocProps:=False,
                                                            KeepIRM:=True,
-                                                           CreateBookmarks:=Word.WdExportCreateBookmarks.wdExportCreateNoBookmarks,
+                                                           CreateBookmarks:=Microsoft.Office.Interop.Word.WdExportCreateBookmarks.wdExportCreateNoBookmarks,
                                                            DocStructureTags:=True,
                                                            BitmapMissingFonts:=True,
                                                            UseISO19005_1:=False)
@@ -265,7 +265,7 @@ GestError:
             Case AP_TypeEditor.AP_Writer
                 OO_ServiceManager = Nothing
                 OO_Desktop = Nothing
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_Word = Nothing
         End Select
 
@@ -285,7 +285,7 @@ GestError:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 OO_Orientation(oOrientation)
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_Orientation(oOrientation)
         End Select
 
@@ -302,7 +302,7 @@ GestError:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 OO_SetRange(lStart, lEnd)
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_SetRange(lStart, lEnd)
         End Select
 
@@ -351,7 +351,7 @@ GestError:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 OO_ZoomToPage()
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_ZoomToPage()
         End Select
 
@@ -367,8 +367,8 @@ GestError:
         On Error GoTo GestError
 
         ' Both values are assigned in turn, and the window ends on best fit.
-        WW_Word.ActiveWindow.ActivePane.View.Zoom.PageFit = Word.WdPageFit.wdPageFitFullPage
-        WW_Word.ActiveWindow.ActivePane.View.Zoom.PageFit = Word.WdPageFit.wdPageFitBestFit
+        WW_Word.ActiveWindow.ActivePane.View.Zoom.PageFit = Microsoft.Office.Interop.Word.WdPageFit.wdPageFitFullPage
+        WW_Word.ActiveWindow.ActivePane.View.Zoom.PageFit = Microsoft.Office.Interop.Word.WdPageFit.wdPageFitBestFit
 
 Epilogue:
         Exit Function
@@ -419,7 +419,7 @@ GestError:
         Select Case pTypeEditor
             Case AP_TypeEditor.AP_Writer
                 tArgument(0) = OO_GetCursorPos()
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 tArgument(0) = WW_GetCursorPos()
         End Select
 
@@ -500,9 +500,9 @@ GestError:
 
         Select Case oOrientation
             Case PrinterConstants.cdlPDPageNums
-                WW_Word.ActiveDocument.PageSetup.Orientation = Word.WdOrientation.wdOrientLandscape
+                WW_Word.ActiveDocument.PageSetup.Orientation = Microsoft.Office.Interop.Word.WdOrientation.wdOrientLandscape
             Case PrinterConstants.cdlPDSelection
-                WW_Word.ActiveDocument.PageSetup.Orientation = Word.WdOrientation.wdOrientPortrait
+                WW_Word.ActiveDocument.PageSetup.Orientation = Microsoft.Office.Interop.Word.WdOrientation.wdOrientPortrait
         End Select
 
 Epilogue:
@@ -539,9 +539,9 @@ GestError:
                 WindowHandle = iFrame.getWindowHandle(New Object() {}, 1)
                 iFrame.SetVisible(True)
                 FormMinimize(CInt(WindowHandle))
-            Case AP_TypeEditor.AP_Word, AP_TypeEditor.AP_WordEmbedded
+            Case AP_TypeEditor.AP_Word97, AP_TypeEditor.AP_Word2000
                 WW_Word.Visible = True
-                WW_Word.WindowState = Word.WdWindowState.wdWindowStateMinimize
+                WW_Word.WindowState = Microsoft.Office.Interop.Word.WdWindowState.wdWindowStateMinimize
         End Select
 
         ' The result is True only when every step succeeded; every error path returns False.

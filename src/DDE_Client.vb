@@ -617,7 +617,7 @@ Module DDE_Client
     ''' </summary>
     Public Function CryptageCleExecutionVisuAPPIA() As Integer
         'On cherche a encrypter la date du jour
-        CryptageCleExecutionVisuAPPIA = 11 * Day(Today) + 23 * Year(Today) + 7 * Month(Today)
+        CryptageCleExecutionVisuAPPIA = 11 * DateAndTime.Day(Today) + 23 * Year(Today) + 7 * Month(Today)
 
     End Function
 

@@ -112,16 +112,16 @@ Module DDE_DDC
 
     Public Sub DDC_ListeDossierParNomAjouter(ByRef strNom As String)
         ' Every Flash relay below follows this pattern. The named function is invoked in the movie
-        ' with the given arguments, and its XML result is forwarded unchanged to myFlash. Any
+        ' with the given arguments, and its XML result is forwarded unchanged to the DDC movie. Any
         ' error is reported through Erreur under this routine's name and does not reach the
         ' caller.
         On Error GoTo L0
 
         Dim ResultatRequete As String
 
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ListeDossierParNomAjouter", New String() {strNom})
+        ResultatRequete = sInvokeFlashXML("DDC_ListeDossierParNomAjouter", New String() {strNom})
 
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
 
         ' Exit Sub stops the success path from falling into the handler.
         Exit Sub
@@ -181,8 +181,8 @@ L0:
         Dim ResultatRequete As String
         ' The Flash function called here is DDC_ParcelleSelectionRapide, not one named after this
         ' routine.
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ParcelleSelectionRapide", New String() {sRefCad})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("DDC_ParcelleSelectionRapide", New String() {sRefCad})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
 
 
         Exit Sub
@@ -198,8 +198,8 @@ L0:
     Public Sub DDC_DossierSelectionRapide(ByRef Id_dossier As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_DossierSelectionRapide", New String() {Id_dossier})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("DDC_DossierSelectionRapide", New String() {Id_dossier})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
 
         Exit Sub
 L0:
@@ -215,8 +215,8 @@ L0:
     Public Sub DDC_ListeDossierParParcelleInitialiser()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ListeDossierParParcelleInitialiser", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("DDC_ListeDossierParParcelleInitialiser", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
 
         Exit Sub
 L0:
@@ -233,8 +233,8 @@ L0:
     Public Sub DDC_ListeDossierParParcelleAjouter(ByRef sRefCad As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ListeDossierParParcelleAjouter", New String() {sRefCad})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("DDC_ListeDossierParParcelleAjouter", New String() {sRefCad})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("DDC_ListeDossierParParcelleAjouter", Err.Number, Err.Description)
@@ -255,9 +255,9 @@ L0:
         ' converts it with Sig_ConstituerIdParcelleDDC.
         Id_Parcelle = Sig_ConstituerIdParcelleDDC(sRefCad)
 
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ListeDossierParParcelleAjouter", New String() {Id_Parcelle})
+        ResultatRequete = sInvokeFlashXML("DDC_ListeDossierParParcelleAjouter", New String() {Id_Parcelle})
 
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
 
         Exit Sub
 L0:
@@ -273,8 +273,8 @@ L0:
     Public Sub DDC_ListeDossierParParcelleSelectionner()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "DDC_ListeDossierParParcelleSelectionner", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("DDC_ListeDossierParParcelleSelectionner", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("DDC_ListeDossierParParcelleSelectionner", Err.Number, Err.Description)
@@ -604,8 +604,8 @@ L1:
     Public Sub VisDGI_ParcelleAjouter(ByRef sParcelle As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_ParcelleAjouter", New String() {sParcelle})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_ParcelleAjouter", New String() {sParcelle})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_ParcelleAjouter", Err.Number, Err.Description)
@@ -618,8 +618,8 @@ L0:
     Public Sub VisDGI_ParcelleUniqueRechercher(ByRef sParcelle As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_ParcelleUniqueRechercher", New String() {sParcelle})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_ParcelleUniqueRechercher", New String() {sParcelle})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_ParcelleUniqueRechercher", Err.Number, Err.Description)
@@ -632,8 +632,8 @@ L0:
     Public Sub VisDGI_ParcIndividuParParcRechercher(ByRef sParcelle As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_ParcIndividuParParcRechercher", New String() {sParcelle})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_ParcIndividuParParcRechercher", New String() {sParcelle})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_ParcIndividuParParcRechercher", Err.Number, Err.Description)
@@ -646,8 +646,8 @@ L0:
     Public Sub VisDGI_ParcelleRechercher()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_ParcelleRechercher", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_ParcelleRechercher", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_ParcelleRechercher", Err.Number, Err.Description)
@@ -661,8 +661,8 @@ L0:
     Public Sub VisDGI_ParcelleInitialiser()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_ParcelleInitialiser", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_ParcelleInitialiser", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_ParcelleInitialiser", Err.Number, Err.Description)
@@ -675,8 +675,8 @@ L0:
     Public Sub VisDGI_VoieLibelleRechercher()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_VoieLibelleRechercher", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_VoieLibelleRechercher", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_VoieLibelleRechercher", Err.Number, Err.Description)
@@ -689,8 +689,8 @@ L0:
     Public Sub VisDGI_VoieLibelleInitialiser()
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_VoieLibelleInitialiser", New String() {})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_VoieLibelleInitialiser", New String() {})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_VoieLibelleInitialiser", Err.Number, Err.Description)
@@ -703,8 +703,8 @@ L0:
     Public Sub VisDGI_VoieLibelleAjouter(ByRef sVoie As String)
         On Error GoTo L0
         Dim ResultatRequete As String
-        ResultatRequete = sInvokeFlashXML(NavFrm, PrisaliaMovie, "VisDGI_VoieLibelleAjouter", New String() {sVoie})
-        Call DDC_EnvoyerChaineVersFlex(myFlash, ResultatRequete)
+        ResultatRequete = sInvokeFlashXML("VisDGI_VoieLibelleAjouter", New String() {sVoie})
+        Call DDC_EnvoyerChaineVersFlex(ResultatRequete)
         Exit Sub
 L0:
         Erreur("VisDGI_VoieLibelleAjouter", Err.Number, Err.Description)

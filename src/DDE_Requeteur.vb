@@ -13,7 +13,7 @@ Module DDE_Requeteur
         Dim parcelle_Ancien As String
 
         path = Environ("TEMP")
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         ' Random name from 1 to 1000001, e.g. Rnd 0.25 gives "250001.txt".
         nom = CStr(CInt(((1000000) * Rnd()) + 1)) & ".txt"
         ' Add a backslash only when TEMP lacks one.

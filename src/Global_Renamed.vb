@@ -53,15 +53,18 @@ Module Global_Renamed
         logPath += "rapport.log"
 
         ' Without the Flash control only FrmNoFlash is shown and the main window never opens.
-        If CreateObject("ShockwaveFlash.ShockwaveFlash") Is Nothing Then
+        ' CreateObject raises an error when no class has the ProgId.
+        Dim flash As Object = Nothing
+        Try : flash = CreateObject("ShockwaveFlash.ShockwaveFlash") : Catch : End Try
+        If flash Is Nothing Then
             Dim uiError As New FrmNoFlash
 
-            uiError.Show()
+            Application.Run(uiError)
 
             Exit Sub
         End If
 
-        mainApp.Show()
+        Application.Run(PrisaliaMainForm)
 
     End Sub
 
@@ -279,7 +282,7 @@ SubError:
         End Select
 
         Dim AleaNom As Integer
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
         ' Gives a name from 1 to 1000001; tempPath must already end with a backslash because the
         ' name is appended to it directly.
         AleaNom = CInt(Rnd() * 1000000 + 1)
@@ -455,9 +458,10 @@ SubError:
 
     Public Sub WriteLog(ByVal methodName As String, ByVal number As Integer, ByVal description As String)
 
-        ' Builds the same path as Main so that errors can be logged even before Main has run.
+        ' Builds the path from TEMP so that errors can be logged even before Main has run; not
+        ' through API_GetLongFileName, which logs its own failures here.
         If logPath Is Nothing Then
-            logPath = API_GetLongFileName(Environ("TEMP"))
+            logPath = Environ("TEMP")
             If Right(logPath, 1) <> "\" Then logPath = logPath & "\"
             logPath += "rapport.log"
         End If

@@ -12,8 +12,12 @@ Module HarmanUtil
         Dim dllHandle As IntPtr
         Dim bRet As Boolean = False
 
-        ' load the latest FlashPlayer version (from ocx folder)
-        dllHandle = LoadLibrary("./ocx/" & GetOcxHarman())
+        ' load the latest FlashPlayer version (from ocx folder); where kernel32 itself is missing
+        ' nothing can be loaded, as when the file is missing
+        Try
+            dllHandle = mapDLL.LoadLibrary("./ocx/" & GetOcxHarman())
+        Catch ex As DllNotFoundException
+        End Try
 
         ' The relative path resolves against the working directory, while the file name comes from
         ' a scan of Application.StartupPath\ocx. When no file matches, the name is "" and loading
@@ -26,7 +30,7 @@ Module HarmanUtil
         Else
             ' now get the function ptr
             Dim funcPtr As IntPtr
-            funcPtr = GetProcAddress(dllHandle, "DllLocalRegister")
+            funcPtr = mapDLL.GetProcAddress(dllHandle, "DllLocalRegister")
 
             Dim dllLocalRegister As DllLocalRegisterDelegate = Nothing
             If (funcPtr <> IntPtr.Zero) Then

@@ -42,6 +42,7 @@ Public Interface IAbstractApplication
     Sub DetachApplication(Optional ByVal TopMost As Boolean = False, Optional ByVal HideOthers As Boolean = False, Optional ByVal WindowState As FormWindowState = FormWindowState.Normal, Optional ByVal Location As Point = Nothing, Optional ByVal Size As Size = Nothing, Optional ByVal Modal As Boolean = False) 'Detache le logiciel
     Sub AttachApplication() 'Raccroche le logiciel
     Sub InitialPaint()
+    Function SendMessageToContainer(ByVal scriptName As String, ByVal ParamArray args() As Object) As Boolean 'Appel d'une fonction du logiciel hébergé
 
     'Evénements
     Event ApplicationClosed (ByVal application As IAbstractApplication) 'Le logiciel courant est fermé

@@ -549,7 +549,7 @@ gestion_erreur:
             If IsDate(TheDate) Then
                 SysTime.wYear = Year(TheDate)
                 SysTime.wMonth = Month(TheDate)
-                SysTime.wDay = Day(TheDate)
+                SysTime.wDay = DateAndTime.Day(TheDate)
                 SysTime.wDayOfWeek = Weekday(TheDate, vbSunday) - 1
                 SysTime.wHour = Hour(TheDate)
                 SysTime.wMinute = Minute(TheDate)

@@ -200,7 +200,7 @@ ControleErreur:
 
     Public Function EcrireContenuFichierHTMLTemporaire(ByRef sFichierHtmlFusion As String) As String
 
-        Randomize(Timer)
+        Randomize(DateAndTime.Timer)
 
         Dim sNomFichier As String = CStr(CInt(Rnd() * 1000000 + 1)) & ".html"
 

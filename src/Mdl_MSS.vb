@@ -33,8 +33,8 @@ Module Mdl_MSS
         idBat = Shell(My.Application.Info.DirectoryPath & "\appelMSS.bat " & sDossierBat & " " & pathNumDoss, 1)
         hBat = OpenProcess(SYNCHRONIZE, 0, idBat)
         If hBat <> 0 Then
-            Call WaitForSingleObject(hBat, INFINITE)
-            Call CloseHandle(hBat)
+            Call mapDLL.WaitForSingleObject(hBat, INFINITE)
+            Call mapDLL.CloseHandle(hBat)
         End If
         '
         Call initXMLParam(aXMLParam)

@@ -30,7 +30,7 @@ Module Mdl_TaxeExterne
             sFile = tParam(0)
 
             G_ApTableur.OpenCalc()
-            G_ApTableur.OpenDocument(sFile)
+            G_ApTableur.OpenDocument(sFile, DBNull.Value)
             G_ApTableur.MinimizeCalc()
             G_ApTableur.GotoSheetIndex(2)
             G_ApTableur.FindMergeFields(True)
@@ -82,7 +82,7 @@ DDC_TaxeInitialiserErr:
             End If
 
             G_ApTableur.OpenCalc()
-            G_ApTableur.OpenDocument(G_sFileDocumentTaxe)
+            G_ApTableur.OpenDocument(G_sFileDocumentTaxe, DBNull.Value)
             G_ApTableur.MaximizeCalc()
 
             'Retourner

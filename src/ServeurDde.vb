@@ -255,7 +255,7 @@ erreurconnexion:
     ''' the next.
     ''' </summary>
     Private Function CryptageCleExecutionVisuAPPIA() As Integer
-        CryptageCleExecutionVisuAPPIA = 11 * Day(Today) + 23 * Year(Today) + 7 * Month(Today)
+        CryptageCleExecutionVisuAPPIA = 11 * DateAndTime.Day(Today) + 23 * Year(Today) + 7 * Month(Today)
     End Function
 
     Private Sub ActiverApplication()

@@ -1,7 +1,6 @@
 ''' <summary>
 ''' Exposed to COM; its public members form the COM interface.
 ''' </summary>
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
 <System.Runtime.InteropServices.ComVisible(True)> _
 <ComClass(InterfaceShadows:=False)> _
 Public Class WebApplication

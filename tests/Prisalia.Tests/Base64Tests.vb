@@ -1,0 +1,21 @@
+Imports Prisalia
+
+Public Class Base64Tests
+
+    ' A file goes out as Base64 (Global_Renamed.FileToBase64, through Mdl_Utils.encodeBase64) and
+    ' comes back byte for byte (Base64ToFile, through its own decoder and Mdl_Utils.decodeBase64).
+    <Fact>
+    Public Sub FileRoundTripsThroughBase64()
+        Dim source As String = Path.GetTempFileName()
+        Dim bytes As Byte() = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray()
+        File.WriteAllBytes(source, bytes)
+
+        Dim encoded As String = Global_Renamed.FileToBase64(source)
+        Dim target As String = Path.GetTempFileName()
+
+        Assert.Equal(target, Global_Renamed.Base64ToFile(target, encoded, ""))
+        Assert.Equal(bytes, File.ReadAllBytes(target))
+        Assert.Equal(bytes, Mdl_Utils.decodeBase64(encoded))
+    End Sub
+
+End Class
