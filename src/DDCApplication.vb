@@ -6,6 +6,10 @@ Public Class DdCApplication
     Public Sub New(ByVal applicationName As String, ByVal applicationType As String, applicationUrl As String, Optional applicationTitle As String = Nothing)
         MyBase.New(applicationName, applicationType, applicationUrl, applicationTitle, True)
         myDDC_MDI = Me
+        ' Separators of the DDC lists: between entries, records and fields
+        G_SEPARATEUR1 = Chr(136)
+        G_SEPARATEUR2 = Chr(137)
+        G_SEPARATEUR3 = Chr(138)
         G_ApCourrier = New ApCourrier
         G_ApTableur = New ApTableur
         G_ApParametre = New ApParametre

@@ -8,6 +8,9 @@ Public Class FlashApplication
     Public Sub New(ByVal applicationName As String, ByVal applicationType As String, ByVal applicationUrl As String, ByVal applicationTitle As String, ByVal moduleFramework As Boolean)
         MyBase.New(applicationName, applicationType, applicationUrl, applicationTitle, moduleFramework)
         AddHandler applicationContainer.FlashCall, AddressOf applicationContainer_FlashCall
+        ' The movie covers the whole application, which may then never paint: its own first paint
+        ' loads it too.
+        AddHandler applicationContainer.Paint, Sub(sender, e) InitialPaint()
     End Sub
 
     Private Sub applicationContainer_FlashCall(ByVal eventSender As Object, ByVal eventArgs As AxShockwaveFlashObjects._IShockwaveFlashEvents_FlashCallEvent)

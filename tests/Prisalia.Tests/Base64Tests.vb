@@ -1,16 +1,18 @@
 Imports Prisalia
 
+<Collection("UI")>
 Public Class Base64Tests
 
     ' A file goes out as Base64 (Global_Renamed.FileToBase64, through Mdl_Utils.encodeBase64) and
     ' comes back byte for byte (Base64ToFile, through its own decoder and Mdl_Utils.decodeBase64).
+    ' FileToBase64 waits on the connector window's timer, so it runs on the UI thread.
     <Fact>
     Public Sub FileRoundTripsThroughBase64()
         Dim source As String = Path.GetTempFileName()
         Dim bytes As Byte() = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray()
         File.WriteAllBytes(source, bytes)
 
-        Dim encoded As String = Global_Renamed.FileToBase64(source)
+        Dim encoded As String = OnUi(Function() Global_Renamed.FileToBase64(source))
         Dim target As String = Path.GetTempFileName()
 
         Assert.Equal(target, Global_Renamed.Base64ToFile(target, encoded, ""))
