@@ -383,7 +383,7 @@ Public Class ApplicationManager
         Dim a As IAbstractApplication = Me.GetApplicationByName(applicationName)
         If Not (a Is Nothing) Then
             a.CloseApplication()
-            Me.AddApplicationByNameUrl(applicationName, applicationUrl, Nothing)
+            Me.AddApplicationByNameUrl(applicationName, a.ApplicationType & FavoriUtil.SEP_REGISTRY & applicationUrl, Nothing)
         End If
     End Sub
     Public Sub SwitchPleinEcran(frm As Form, ParamArray controls() As Control)

@@ -135,11 +135,13 @@ Public Class PrisaliaMainForm
             majVerifiee = VerifierVersionPrisalia()
         End If
 
+        ' The favourites key must exist before the first-run wizard of LoadSuite saves into it.
+        FavoriUtil.initialiserFavoris()
+
         If Not majVerifiee Then
             LoadSuite(CBool(majAuthorised))
         End If
 
-        FavoriUtil.initialiserFavoris()
         LoadPreferences()
     End Sub
 
@@ -962,8 +964,8 @@ Public Class PrisaliaMainForm
             Dim valeur As String = CStr(key.GetValue(applicationName))
             key.Close()
             If Not String.IsNullOrEmpty(valeur) Then
-                Dim favoris() As String = valeur.Split("ñ")
-                applicationManager.AddApplicationByNameUrl(applicationName, favoris(1), Nothing, applicationName, True)
+                ' The stored value keeps its type, which chooses the application's class.
+                applicationManager.AddApplicationByNameUrl(applicationName, valeur, Nothing, applicationName, True)
             End If
         End If
         reg64.Close()

@@ -26,7 +26,7 @@ Friend Module Harness
                 Dim dismiss As New Windows.Forms.Timer With {.Interval = 200}
                 AddHandler dismiss.Tick, Sub()
                                              For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                                 If f.GetType().Name = "MessageBoxForm" Then f.Close()
+                                                 If f.GetType().Name = "MessageBoxForm" Then Answer(f)
                                              Next
                                          End Sub
                 dismiss.Start()
@@ -37,6 +37,21 @@ Friend Module Harness
         thread.IsBackground = True
         thread.Start()
         ready.Wait()
+    End Sub
+
+    ''' <summary>Whether message boxes are answered with their first button (OK, Yes) or closed.</summary>
+    Public AcceptMessages As Boolean = True
+
+    ''' <summary>The texts of the message boxes the program showed.</summary>
+    Public ReadOnly Messages As New List(Of String)
+
+    Private Sub Answer(ByVal box As Form)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        SyncLock Messages
+            Messages.Add(CStr(box.GetType().GetField("msgbox_text", flags).GetValue(box)))
+        End SyncLock
+        Dim buttons As Button() = CType(box.GetType().GetField("buttons", flags).GetValue(box), Button())
+        If AcceptMessages AndAlso buttons IsNot Nothing AndAlso buttons(0) IsNot Nothing Then buttons(0).PerformClick() Else box.Close()
     End Sub
 
     ''' <summary>Runs the action on the UI thread; fails when a dialog keeps it busy.</summary>
@@ -120,8 +135,28 @@ Friend Module Harness
                     End Function)
     End Function
 
+    ''' <summary>The main window, shown later (a dialog it opens at start keeps the UI thread).</summary>
+    Public Function ShowMainWindowLater() As PrisaliaMainForm
+        Return OnUi(Function()
+                        Dim form As PrisaliaMainForm = Prisalia.My.MyProject.Forms.PrisaliaMainForm
+                        ui.BeginInvoke(New Action(AddressOf form.Show))
+                        Return form
+                    End Function)
+    End Function
+
+    ''' <summary>The open window of that type, once there is one.</summary>
+    Public Function WaitForWindow(Of T As Form)() As T
+        Dim window As T = Nothing
+        WaitFor(Function()
+                    window = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                    Return window IsNot Nothing
+                End Function, GetType(T).Name)
+        Return window
+    End Function
+
     ''' <summary>Closes the main window and every application, as quitting does after they agreed.</summary>
     Public Sub StopMainWindow()
+        AcceptMessages = True
         OnUi(Sub()
                  For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                      f.Dispose()
