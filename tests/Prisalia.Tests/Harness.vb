@@ -8,16 +8,65 @@ Imports Microsoft.Win32
 ''' reads the lines the Flash stand-in prints. At each start the program says it cannot load the
 ''' Flash Player OCX, which this machine lacks: the harness closes that message box.
 ''' </summary>
+<CollectionDefinition("UI")>
+Public Class UiCollection
+    Implements ICollectionFixture(Of UiThreadEnd)
+End Class
+
+''' <summary>Ends the UI thread after the last test of the collection.</summary>
+Public Class UiThreadEnd
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Harness.Shutdown()
+    End Sub
+End Class
+
 Friend Module Harness
 
+    ' Writes to the runner's output and to what the tests read.
+    Private Class Tee
+        Inherits IO.TextWriter
+        Private ReadOnly first, second As IO.TextWriter
+
+        Public Sub New(ByVal first As IO.TextWriter, ByVal second As IO.TextWriter)
+            Me.first = first
+            Me.second = second
+        End Sub
+
+        Public Overrides ReadOnly Property Encoding As Text.Encoding
+            Get
+                Return first.Encoding
+            End Get
+        End Property
+
+        Public Overrides Sub Write(ByVal value As Char)
+            first.Write(value)
+            second.Write(value)
+        End Sub
+
+        Public Overrides Sub Write(ByVal value As String)
+            first.Write(value)
+            second.Write(value)
+        End Sub
+    End Class
+
     Private ui As Control
+    Private uiThread As Thread
+
+    ''' <summary>Ends the UI thread's message loop, once the tests are over.</summary>
+    Public Sub Shutdown()
+        If Not started Then Return
+        ui.BeginInvoke(New Action(AddressOf Application.ExitThread))
+        uiThread.Join(TimeSpan.FromSeconds(10))
+    End Sub
     Private ReadOnly printed As New IO.StringWriter()
     Private started As Boolean
 
     Private Sub Start()
         If started Then Return
         started = True
-        Console.SetOut(IO.TextWriter.Synchronized(printed))
+        Console.SetOut(IO.TextWriter.Synchronized(New Tee(Console.Out, printed)))
         Dim ready As New ManualResetEventSlim()
         Dim thread As New Thread(
             Sub()
@@ -33,8 +82,9 @@ Friend Module Harness
                 ready.Set()
                 Application.Run()
             End Sub)
-        thread.SetApartmentState(ApartmentState.STA)
+        uiThread = thread
         thread.IsBackground = True
+        thread.SetApartmentState(ApartmentState.STA)
         thread.Start()
         ready.Wait()
     End Sub
@@ -58,7 +108,7 @@ Friend Module Harness
     Public Function OnUi(Of T)(ByVal action As Func(Of T)) As T
         Start()
         Dim pending As IAsyncResult = ui.BeginInvoke(action)
-        If Not pending.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(60)) Then Throw New TimeoutException("The UI thread is busy (a dialog?).")
+        If Not pending.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(60)) Then Throw New TimeoutException("The UI thread is busy: " & String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & " " & f.Text)))
         Return CType(ui.EndInvoke(pending), T)
     End Function
 
@@ -115,8 +165,14 @@ Friend Module Harness
     ''' machine-wide favourites.
     ''' </summary>
     Public Sub Favourites(ByVal defaut As String, ByVal ParamArray favourites() As String)
-        Registry.CurrentUser.DeleteSubKeyTree("Software\TORRIRIA", False)
-        Dim key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\favoris")
+        Dim prisalia As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia")
+        For Each path As String In {"", "favoris", "Preferences"}
+            Dim emptied As RegistryKey = If(path = "", prisalia, prisalia.CreateSubKey(path))
+            For Each name As String In emptied.GetValueNames()
+                emptied.DeleteValue(name)
+            Next
+        Next
+        Dim key As RegistryKey = prisalia.CreateSubKey("favoris")
         For i As Integer = 0 To favourites.Length - 1 Step 2
             key.SetValue(favourites(i), favourites(i + 1))
         Next

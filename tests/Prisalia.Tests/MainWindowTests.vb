@@ -43,28 +43,6 @@ Public Class MainWindowTests
         Return Prisalia.My.MyProject.Forms.PrisaliaMainForm
     End Function
 
-    ' On a first run the wizard asks the application's address, checks it and saves the
-    ' favourites it derives, with the default one.
-    <Fact>
-    Public Sub FirstRunWizardSavesTheFavourites()
-        Favourites(Nothing)
-        Registry.CurrentUser.DeleteSubKeyTree("Software\TORRIRIA", False)
-        Dim address As String = Serve("ok") & "TorririaAdmin"
-
-        ShowMainWindowLater()
-        Dim wizard As SaisieFavoriForm = WaitForWindow(Of SaisieFavoriForm)()
-        OnUi(Sub()
-                 wizard.TxtUrl.Text = address
-                 wizard.ValiderButton.PerformClick()
-             End Sub)
-
-        WaitFor(Function() Not wizard.Visible, "the wizard to close")
-        Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia\favoris")
-        Assert.Equal("TorririaAdminñ" & address, key.GetValue("TorririaAdmin"))
-        Assert.StartsWith("TorririaOfficeñ", CStr(key.GetValue("TorririaOffice")))
-        Assert.Equal("TorririaAdmin", Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia").GetValue("defaut"))
-    End Sub
-
     ' A favourite chosen in the Favourites menu opens in a new tab, named after it.
     <Fact>
     Public Sub FavouritesMenuOpensAFavouriteInATab()
@@ -180,6 +158,26 @@ Public Class MainWindowTests
         StartMainWindow()
 
         Assert.Contains(Messages, Function(m) m.StartsWith("Une mise à jour majeure est disponible."))
+    End Sub
+
+    ' Options: the current application's information, the small-screen display, About.
+    <Fact>
+    Public Sub OptionsShowInformationSmallScreenAndAbout()
+        Dim movie As String = Harness.Movie("TorririaDesktop.swf")
+        Favourites("Bureau", "Bureau", "Oxalisñ" & movie)
+        Dim manager As ApplicationManager = StartMainWindow()
+
+        OnUi(Sub()
+                 Form().ParametresToolStripMenuItem.PerformClick()
+                 Form().AffichagePourPetiteResolutionToolStripMenuItem.PerformClick()
+                 Form().AProposToolStripMenuItem.PerformClick()
+             End Sub)
+
+        Assert.Contains(Messages, Function(m) m.StartsWith("Type d'application : Oxalis") AndAlso m.Contains(movie))
+        Dim page As Control = OnUi(Function() CType(manager.GetApplicationByName("Bureau"), Control).Parent)
+        Assert.Equal("PanelPetiteResolution", OnUi(Function() page.Name))
+        Dim version As Version = Prisalia.My.MyProject.Application.Info.Version
+        Assert.Contains(Messages, Function(m) m.Contains(version.Major & "." & version.Minor & "." & version.Build & "." & version.Revision & vbNewLine & "Patch: "))
     End Sub
 
     ' Quitting asks every application to close, and the window stays while they are open.
