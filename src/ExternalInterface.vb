@@ -187,10 +187,16 @@ Module ExternalInterface
     End Sub
 
     ' Calls the public function of that name (case aside) whose parameters take the arguments,
-    ' each converted to its parameter's type; missing optional ones take their default.
+    ' each converted to its parameter's type; missing optional ones take their default. The
+    ' document functions are those of the chosen writer (APIOffice.SetWriter).
     Private Function CallApi(ByVal name As String, ByVal arguments() As Object) As Object
+        Dim targets As New List(Of Tuple(Of Object, MethodInfo()))
         For Each apiModule As Type In apiModules
-            For Each method As MethodInfo In apiModule.GetMethods(BindingFlags.Public Or BindingFlags.Static)
+            targets.Add(Tuple.Create(Of Object, MethodInfo())(Nothing, apiModule.GetMethods(BindingFlags.Public Or BindingFlags.Static)))
+        Next
+        If APIOffice.myWriter IsNot Nothing Then targets.Add(Tuple.Create(Of Object, MethodInfo())(APIOffice.myWriter, GetType(_Office).GetMethods()))
+        For Each target As Tuple(Of Object, MethodInfo()) In targets
+            For Each method As MethodInfo In target.Item2
                 Dim parameters As ParameterInfo() = method.GetParameters()
                 If Not String.Equals(method.Name, name, StringComparison.OrdinalIgnoreCase) OrElse arguments.Length > parameters.Length _
                     OrElse parameters.Skip(arguments.Length).Any(Function(p) Not p.IsOptional) Then Continue For
@@ -206,7 +212,7 @@ Module ExternalInterface
                         values(i) = CTypeDynamic(arguments(i), parameterType)
                     End If
                 Next
-                Return method.Invoke(Nothing, values)
+                Return method.Invoke(target.Item1, values)
             Next
         Next
         Throw New MissingMethodException("Fonction inconnue : " & name)
