@@ -164,14 +164,14 @@ Namespace Microsoft.Office.Interop.Word
             Return Register(d)
         End Function
 
-        Public Function Add(Optional ByVal Template As Object = Nothing, Optional ByVal NewTemplate As Object = Nothing, Optional ByVal DocumentType As Object = Nothing, Optional ByVal Visible As Object = Nothing) As Document
+        Public Overloads Function Add(Optional ByVal Template As Object = Nothing, Optional ByVal NewTemplate As Object = Nothing, Optional ByVal DocumentType As Object = Nothing, Optional ByVal Visible As Object = Nothing) As Document
             Dim d As New Document(word) With {.FullName = "Document" & (Count + 1)}
             If Template IsNot Nothing AndAlso CStr(Template) <> "" Then d.Load(File.ReadAllText(CStr(Template)))
             Return Register(d)
         End Function
 
         Friend Function Register(ByVal d As Document) As Document
-            Add(d)
+            MyBase.Add(d)
             word.activeDoc = d
             Return d
         End Function
