@@ -43,6 +43,28 @@ Public Class MainWindowTests
         Return Prisalia.My.MyProject.Forms.PrisaliaMainForm
     End Function
 
+    ' On a first run the wizard asks the application's address, checks it and saves the
+    ' favourites it derives, with the default one.
+    <Fact>
+    Public Sub FirstRunWizardSavesTheFavourites()
+        Favourites(Nothing)
+        Dim address As String = Serve("ok") & "TorririaAdmin"
+
+        ShowMainWindowLater()
+        Dim wizard As SaisieFavoriForm = WaitForWindow(Of SaisieFavoriForm)()
+        OnUi(Sub()
+                 wizard.TxtUrl.Text = address
+                 wizard.ValiderButton.PerformClick()
+             End Sub)
+
+        ' The preferences are read last, once the start that opened the wizard is over.
+        WaitFor(Function() Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia\Preferences").GetValue("OpenSIGInWebBrowser") IsNot Nothing, "the start to end")
+        Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia\favoris")
+        Assert.Equal("TorririaAdminñ" & address, key.GetValue("TorririaAdmin"))
+        Assert.Equal("TorririaOfficeñ" & address.Replace("Admin", "Office"), key.GetValue("TorririaOffice"))
+        Assert.Equal("TorririaAdmin", Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia").GetValue("defaut"))
+    End Sub
+
     ' A favourite chosen in the Favourites menu opens in a new tab, named after it.
     <Fact>
     Public Sub FavouritesMenuOpensAFavouriteInATab()
