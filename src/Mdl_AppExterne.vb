@@ -75,7 +75,7 @@ Module Mdl_AppExterne
             ElseIf parameterType.IsArray OrElse parameters(i).Name = "tParam" Then
                 values(i) = tParam
             ElseIf parameters(i).IsOptional Then
-                values(i) = If(parameterType Is GetType(Boolean), attacher, parameters(i).DefaultValue)
+                values(i) = If(attacher AndAlso parameterType Is GetType(Boolean), True, parameters(i).DefaultValue)
             Else
                 values(i) = If(nextValue < tParam.Length AndAlso Not IsDBNull(tParam(nextValue)), CTypeDynamic(tParam(nextValue), parameterType), Nothing)
                 nextValue += 1
