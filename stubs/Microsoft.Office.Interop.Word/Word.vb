@@ -241,6 +241,10 @@ Namespace Microsoft.Office.Interop.Word
         Friend doc As Document
         Friend spanStart As Integer
         Friend spanEnd As Integer
+
+        Public Sub [Select]()
+            doc.selection.SetRange(spanStart, spanEnd)
+        End Sub
     End Class
 
     Public Class Bookmark
@@ -252,10 +256,6 @@ Namespace Microsoft.Office.Interop.Word
                 Return New Range(doc, spanStart, spanEnd)
             End Get
         End Property
-
-        Public Sub [Select]()
-            doc.selection.SetRange(spanStart, spanEnd)
-        End Sub
 
         Public Sub Delete()
             doc.Edit(Sub() doc.bookmarkList.Remove(Me))
@@ -285,10 +285,6 @@ Namespace Microsoft.Office.Interop.Word
                 Return New FieldText(Function() doc.body.ToString(spanStart, spanEnd - spanStart), Sub(v) doc.Replace(spanStart, spanEnd, v))
             End Get
         End Property
-
-        Public Sub [Select]()
-            doc.selection.SetRange(spanStart, spanEnd)
-        End Sub
 
         Public Sub Delete()
             doc.Edit(Sub() doc.fieldList.Remove(Me))
