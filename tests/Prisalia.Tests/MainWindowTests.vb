@@ -25,17 +25,20 @@ Public Class MainWindowTests
         server.Prefixes.Add("http://127.0.0.1:" & port & "/")
         server.Start()
         Dim listener As HttpListener = server
-        Threading.Tasks.Task.Run(Sub()
-                                     While listener.IsListening
-                                         Try
-                                             Dim context As HttpListenerContext = listener.GetContext()
-                                             Dim body As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
-                                             context.Response.OutputStream.Write(body, 0, body.Length)
-                                             context.Response.Close()
-                                         Catch ex As Exception
-                                         End Try
-                                     End While
-                                 End Sub)
+        ' Each request is answered from a callback, so no thread waits on the listener when it
+        ' closes.
+        Dim answer As AsyncCallback = Nothing
+        answer = Sub(pending)
+                     Try
+                         Dim context As HttpListenerContext = listener.EndGetContext(pending)
+                         listener.BeginGetContext(answer, Nothing)
+                         Dim body As Byte() = System.Text.Encoding.UTF8.GetBytes(text)
+                         context.Response.OutputStream.Write(body, 0, body.Length)
+                         context.Response.Close()
+                     Catch ex As Exception
+                     End Try
+                 End Sub
+        listener.BeginGetContext(answer, Nothing)
         Return "http://127.0.0.1:" & port & "/"
     End Function
 
