@@ -2,7 +2,8 @@
 ' that can't be had here. It plays no movie: its Movie (a path, a file: or an http(s) address) is
 ' read as a text file of ExternalInterface requests, one
 '   <invoke name="…" returntype="xml"><arguments>…</arguments></invoke>
-' a line. Once the control is shown it raises FlashCall for each such line in order, on the UI
+' a line (a request ends at its </invoke>, so a string in it may hold line breaks). Once the
+' control is shown it raises FlashCall for each request in order, on the UI
 ' thread. Every request given to CallFunction and every value given to SetReturnValue is written
 ' as one line on standard output, prefixed "CallFunction: " and "SetReturnValue: ".
 Imports System.ComponentModel
@@ -94,7 +95,7 @@ Namespace AxShockwaveFlashObjects
                 Console.Error.WriteLine("Flash stand-in: cannot read movie " & address & ": " & ex.Message)
                 Return
             End Try
-            For Each line As String In content.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            For Each line As String In System.Text.RegularExpressions.Regex.Split(content, "(?<=</invoke>)\r?\n")
                 If line.TrimStart().StartsWith("<invoke", StringComparison.Ordinal) Then
                     RaiseEvent FlashCall(Me, New _IShockwaveFlashEvents_FlashCallEvent(line.Trim()))
                 End If

@@ -5,8 +5,10 @@
 '   the text, line for paragraph, where
 '   <bookmark name="NAME">text</bookmark>  marks a bookmark,
 '   <field code=" MERGEFIELD NAME ">result</field>  a field (an INCLUDETEXT field the same way),
-'   <picture file="PATH"/>  a picture;
-'   a file without these marks is plain text.
+'   <picture file="PATH"/>  a picture,
+'   <table>rows</table>  a table: its rows are paragraphs, its cells are separated by tabs;
+'   a file without these marks is plain text. Selection.InsertFile takes an RTF file's text
+'   without its control words and groups, and an HTML file's without its tags.
 ' ExportAsFixedFormat writes the plain text alone; PrintOut writes it to "Word-PrintOut-<n>.txt" in
 ' TEMP, after a line naming the printer and the copies. MailMerge.Execute makes a new document, one
 ' copy of the main one for each record of its data source (a header line of field names, then one
@@ -159,14 +161,14 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Function Open(ByVal FileName As Object, Optional ByVal ConfirmConversions As Object = Nothing, Optional ByVal [ReadOnly] As Object = Nothing) As Document
             Dim d As New Document(word) With {.FullName = Path.GetFullPath(CStr(FileName))}
-            d.Load(File.ReadAllText(d.FullName))
+            d.Load(Regex.Replace(File.ReadAllText(d.FullName), "\r?\n$", ""))
             d.Saved = True
             Return Register(d)
         End Function
 
         Public Overloads Function Add(Optional ByVal Template As Object = Nothing, Optional ByVal NewTemplate As Object = Nothing, Optional ByVal DocumentType As Object = Nothing, Optional ByVal Visible As Object = Nothing) As Document
             Dim d As New Document(word) With {.FullName = "Document" & (Count + 1)}
-            If Template IsNot Nothing AndAlso CStr(Template) <> "" Then d.Load(File.ReadAllText(CStr(Template)))
+            If Template IsNot Nothing AndAlso CStr(Template) <> "" Then d.Load(Regex.Replace(File.ReadAllText(CStr(Template)), "\r?\n$", ""))
             Return Register(d)
         End Function
 
@@ -565,7 +567,7 @@ Namespace Microsoft.Office.Interop.Word
 
         ' Writes this part of the document to a file, the document itself unchanged.
         Public Sub ExportFragment(ByVal FileName As String, ByVal Format As Integer)
-            File.WriteAllText(FileName, doc.Fragment(Start, [End]).Serialize())
+            File.WriteAllText(FileName, doc.Fragment(Start, [End]).Serialize() & Environment.NewLine)
         End Sub
 
         Public Overrides Function ToString() As String
@@ -658,6 +660,20 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         Public Function MoveRight(Optional ByVal Unit As Object = 1, Optional ByVal Count As Object = 1, Optional ByVal Extend As Object = Nothing) As Integer
+            Dim table As Table = doc.tableList.FirstOrDefault(Function(t) t.spanStart <= [End] AndAlso [End] <= t.spanEnd)
+            If CInt(Unit) = WdUnits.wdCell AndAlso table IsNot Nothing Then
+                ' The next cell's text is selected; from the last cell, a new row is added.
+                For i As Integer = 1 To CInt(Count)
+                    Dim nextCell As Integer = doc.body.ToString().IndexOfAny({ControlChars.Tab, ControlChars.Cr}, [End])
+                    If nextCell < 0 OrElse nextCell >= table.spanEnd Then
+                        nextCell = table.spanEnd
+                        doc.Replace(nextCell, nextCell, vbCr & New String(ControlChars.Tab, table.Columns.Count - 1))
+                    End If
+                    Dim cellEnd As Integer = doc.body.ToString().IndexOfAny({ControlChars.Tab, ControlChars.Cr}, nextCell + 1)
+                    SetRange(nextCell + 1, If(cellEnd < 0 OrElse cellEnd > table.spanEnd, table.spanEnd, cellEnd))
+                Next
+                Return CInt(Count)
+            End If
             MoveTo(Moved([End], CInt(Unit), CInt(Count)), Extend)
             Return CInt(Count)
         End Function
@@ -695,7 +711,25 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         Public Sub InsertFile(ByVal FileName As String, Optional ByVal Range As Object = Nothing, Optional ByVal ConfirmConversions As Object = Nothing, Optional ByVal Link As Object = Nothing, Optional ByVal Attachment As Object = Nothing)
-            Dim inserted As Document = doc.Parse(File.ReadAllText(FileName))
+            Dim text As String = File.ReadAllText(FileName)
+            If text.StartsWith("{\rtf") Then
+                text = Regex.Replace(text, "\\par[d]?\b ?", vbCr)
+                text = Regex.Replace(text, "\\'([0-9a-fA-F]{2})", Function(m) Encoding.GetEncoding(1252).GetString({Convert.ToByte(m.Groups(1).Value, 16)}))
+                Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
+                Do While group.Success
+                    Dim depth As Integer = 0, position As Integer = group.Index
+                    Do
+                        depth += If(text(position) = "{"c, 1, If(text(position) = "}"c, -1, 0))
+                        position += 1
+                    Loop Until depth = 0
+                    text = text.Remove(group.Index, position - group.Index)
+                    group = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
+                Loop
+                text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim()
+            ElseIf {".htm", ".html"}.Contains(Path.GetExtension(FileName).ToLowerInvariant()) Then
+                text = Net.WebUtility.HtmlDecode(Regex.Replace(Regex.Replace(text, "<br\s*/?>|</p>", vbCr, RegexOptions.IgnoreCase), "<[^>]*>|\r?\n", "")).Trim()
+            End If
+            Dim inserted As Document = doc.Parse(text)
             doc.Insert(Start, [End], inserted)
             SetRange(Start + inserted.body.Length, Start + inserted.body.Length)
         End Sub
@@ -841,7 +875,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub Save()
-            File.WriteAllText(FullName, Serialize())
+            File.WriteAllText(FullName, Serialize() & Environment.NewLine)
             Saved = True
         End Sub
 
@@ -872,10 +906,22 @@ Namespace Microsoft.Office.Interop.Word
             File.WriteAllText(Path.Combine(Path.GetTempPath(), "Word-SendMail-" & Name & ".txt"), PlainText())
         End Sub
 
+        ' Each step undone selects the text it brings back.
         Public Sub Undo(Optional ByVal Times As Object = 1)
             For i As Integer = 1 To CInt(Times)
                 If undoStack.Count = 0 Then Exit For
-                Restore(undoStack.Pop())
+                Dim before As String = body.ToString()
+                Load(undoStack.Pop())
+                Dim after As String = body.ToString()
+                Dim same As Integer = 0
+                Do While same < Math.Min(before.Length, after.Length) AndAlso before(same) = after(same)
+                    same += 1
+                Loop
+                Dim sameEnd As Integer = 0
+                Do While sameEnd < Math.Min(before.Length, after.Length) - same AndAlso before(before.Length - 1 - sameEnd) = after(after.Length - 1 - sameEnd)
+                    sameEnd += 1
+                Loop
+                selection.SetRange(same, Math.Max(same, after.Length - sameEnd))
             Next
         End Sub
 
@@ -895,6 +941,12 @@ Namespace Microsoft.Office.Interop.Word
             Edit(Sub()
                      body.Remove(start, finish - start).Insert(start, text)
                      Dim shift As Integer = text.Length - (finish - start)
+                     ' A bookmark, field, picture or table whose whole text is replaced goes with it.
+                     Dim gone As Predicate(Of Span) = Function(s) finish > start AndAlso s.spanStart >= start AndAlso s.spanEnd <= finish AndAlso (s.spanEnd > s.spanStart OrElse (start < s.spanStart AndAlso s.spanStart < finish))
+                     bookmarkList.RemoveAll(gone)
+                     fieldList.RemoveAll(gone)
+                     pictureList.RemoveAll(gone)
+                     tableList.RemoveAll(gone)
                      For Each s As Span In Spans()
                          If s.spanStart >= finish AndAlso s.spanStart > start Then s.spanStart += shift Else If s.spanStart > start Then s.spanStart = start
                          If s.spanEnd >= finish Then s.spanEnd += shift Else If s.spanEnd > start Then s.spanEnd = start + text.Length
@@ -914,6 +966,9 @@ Namespace Microsoft.Office.Interop.Word
             For Each p As InlineShape In other.pictureList
                 pictureList.Add(New InlineShape With {.doc = Me, .FileName = p.FileName, .spanStart = p.spanStart + start, .spanEnd = p.spanEnd + start})
             Next
+            For Each t As Table In other.tableList
+                tableList.Add(New Table With {.doc = Me, .spanStart = t.spanStart + start, .spanEnd = t.spanEnd + start})
+            Next
         End Sub
 
         ' A new document holding the text between start and end with the spans inside it.
@@ -923,6 +978,7 @@ Namespace Microsoft.Office.Interop.Word
             part.bookmarkList.RemoveAll(Function(b) b.spanStart < start OrElse b.spanEnd > finish)
             part.fieldList.RemoveAll(Function(f) f.spanStart < start OrElse f.spanEnd > finish)
             part.pictureList.RemoveAll(Function(p) p.spanStart < start OrElse p.spanEnd > finish)
+            part.tableList.RemoveAll(Function(t) t.spanStart < start OrElse t.spanEnd > finish)
             For Each s As Span In part.Spans()
                 s.spanStart -= start
                 s.spanEnd -= start
@@ -945,6 +1001,10 @@ Namespace Microsoft.Office.Interop.Word
                 marks.Add(Tuple.Create(f.spanStart, 2, "<field code=""" & f.codeText & """>"))
                 marks.Add(Tuple.Create(f.spanEnd, -1, "</field>"))
             Next
+            For Each t As Table In tableList
+                marks.Add(Tuple.Create(t.spanStart, 0, "<table>"))
+                marks.Add(Tuple.Create(t.spanEnd, 0, "</table>"))
+            Next
             Dim text As New StringBuilder()
             Dim position As Integer = 0
             For Each mark In marks.OrderBy(Function(m) m.Item1).ThenBy(Function(m) m.Item2)
@@ -952,11 +1012,8 @@ Namespace Microsoft.Office.Interop.Word
                 position = mark.Item1
             Next
             text.Append(body.ToString(position, body.Length - position))
-            Dim result As String = text.ToString()
-            For Each p As InlineShape In pictureList
-                result = result.Replace(ChrW(&HFFFC), "<picture file=""" & p.FileName & """/>")
-            Next
-            Return result.Replace(vbCr, Environment.NewLine)
+            Dim pictures As New Queue(Of InlineShape)(pictureList.OrderBy(Function(p) p.spanStart))
+            Return Regex.Replace(text.ToString(), ChrW(&HFFFC), Function(m) If(pictures.Count = 0, m.Value, "<picture file=""" & pictures.Dequeue().FileName & """/>")).Replace(vbCr, Environment.NewLine)
         End Function
 
         Friend Sub Load(ByVal text As String)
@@ -965,11 +1022,10 @@ Namespace Microsoft.Office.Interop.Word
             bookmarkList = parsed.bookmarkList
             fieldList = parsed.fieldList
             pictureList = parsed.pictureList
-            tableList = New List(Of Table)
+            tableList = parsed.tableList
             For Each s As Span In Spans()
                 s.doc = Me
             Next
-            undoStack.Clear()
         End Sub
 
         Friend Function Parse(ByVal text As String) As Document
@@ -977,7 +1033,7 @@ Namespace Microsoft.Office.Interop.Word
             Dim open As New Stack(Of Span)
             Dim position As Integer = 0
             text = text.Replace(vbCrLf, vbCr).Replace(vbLf, vbCr)
-            For Each m As Match In Regex.Matches(text, "<bookmark name=""([^""]*)"">|</bookmark>|<field code=""([^""]*)"">|</field>|<picture file=""([^""]*)""/>")
+            For Each m As Match In Regex.Matches(text, "<bookmark name=""([^""]*)"">|</bookmark>|<field code=""([^""]*)"">|</field>|<picture file=""([^""]*)""/>|<table>|</table>")
                 parsed.body.Append(text, position, m.Index - position)
                 position = m.Index + m.Length
                 Dim here As Integer = parsed.body.Length
@@ -985,24 +1041,23 @@ Namespace Microsoft.Office.Interop.Word
                     open.Push(New Bookmark With {.doc = parsed, .Name = m.Groups(1).Value, .spanStart = here})
                 ElseIf m.Value.StartsWith("<field") Then
                     open.Push(New Field With {.doc = parsed, .codeText = m.Groups(2).Value, .spanStart = here})
+                ElseIf m.Value = "<table>" Then
+                    open.Push(New Table With {.doc = parsed, .spanStart = here})
                 ElseIf m.Value.StartsWith("<picture") Then
                     parsed.body.Append(ChrW(&HFFFC))
                     parsed.pictureList.Add(New InlineShape With {.doc = parsed, .FileName = m.Groups(3).Value, .spanStart = here, .spanEnd = here + 1})
                 ElseIf open.Count > 0 Then
                     Dim s As Span = open.Pop()
                     s.spanEnd = here
-                    If TypeOf s Is Bookmark Then parsed.bookmarkList.Add(CType(s, Bookmark)) Else parsed.fieldList.Add(CType(s, Field))
+                    If TypeOf s Is Bookmark Then parsed.bookmarkList.Add(CType(s, Bookmark))
+                    If TypeOf s Is Field Then parsed.fieldList.Add(CType(s, Field))
+                    If TypeOf s Is Table Then parsed.tableList.Add(CType(s, Table))
                 End If
             Next
             parsed.body.Append(text, position, text.Length - position)
             Return parsed
         End Function
 
-        Private Sub Restore(ByVal text As String)
-            Dim selectionStart As Integer = selection.Start
-            Load(text)
-            selection.SetRange(selectionStart, selectionStart)
-        End Sub
     End Class
 
 End Namespace

@@ -112,4 +112,100 @@ Public Class WordTests
         Assert.Equal("Imprimante : Imprimante, copies : 2" & Environment.NewLine & "Bonjour Dupont, de Paris.", File.ReadAllText(printed).Trim())
     End Sub
 
+    ' The merge rules: escape tokens in values, a bookmark value going to every "<id>__suffix"
+    ' bookmark, lines of text, a table's rows, an image and a document line of HTML.
+    <Fact>
+    Public Sub MergeRulesFillEveryKindOfBookmark()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "modeles-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        template = Path.Combine(folder, "regles.dot")
+        File.WriteAllText(template, "<field code="" MERGEFIELD nom "">«nom»</field> habite <bookmark name=""ville"">VILLE</bookmark> (<bookmark name=""ville__bis"">VILLE</bookmark>)." & vbLf &
+                                    "<bookmark name=""note"">NOTE</bookmark>" & vbLf &
+                                    "<table><bookmark name=""liste"">Nom</bookmark>" & vbTab & "Ville</table>" & vbLf &
+                                    "<bookmark name=""plan"">PLAN</bookmark>|<bookmark name=""annexe"">ANNEXE</bookmark>")
+        Dim image As String = Convert.ToBase64String({137, 80, 78, 71})
+        Dim bookmarks As String = String.Join("ñ", "villeòTEXTEòParis", "noteòTEXTEòa{OPERISFRAMEWORK_O_GRAVE}b{OPERISFRAMEWORK_CRLF}c",
+                                              "listeòTABLEAUòDupont" & vbTab & "Paris" & vbLf & "Martin" & vbTab & "Lyon", "planòIMAGEòpng_" & image,
+                                              "annexeòDOCUMENTò4?<p>Texte <b>gras</b></p>")
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>0</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
+            Invoke("LoadMultipleFieldsAndBookmarks", "nomòTEXTEòDupont{OPERISFRAMEWORK_N_TILDE}fils", bookmarks),
+            "<invoke name=""Mailmerge"" returntype=""xml""><arguments><false/><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        Dim letter As String() = File.ReadAllText(ReplyPath("Mailmerge", "regles.doc")).Split({Environment.NewLine}, StringSplitOptions.None)
+        Assert.Equal("Dupontñfils habite Paris (Paris).", letter(0))
+        Assert.Equal({"aòb", "c"}, letter.Skip(1).Take(2))
+        Assert.Equal({"<table>Nom" & vbTab & "Ville", "Dupont" & vbTab & "Paris", "Martin" & vbTab & "Lyon</table>"}, letter.Skip(3).Take(3))
+        Assert.Matches("^<picture file=""[^""]*\.png""/>\|Texte gras", letter(6))
+    End Sub
+
+    ' Opened from Base64, the document comes back in Base64 with what was inserted; a path is
+    ' taken as a file in Windows forms alone (X:\ or \\), so TEMP is given as \\tmp\….
+    <Fact>
+    Public Sub OpenedFromBase64ComesBackInBase64()
+        Dim temp As String = Environ("TEMP")
+        Environment.SetEnvironmentVariable("TEMP", "\" & temp.Replace("/", "\"))
+        Try
+            Dim content As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Bonjour <bookmark name=""nom"">NOM</bookmark>."))
+            Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+                "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>0</number></arguments></invoke>",
+                Invoke("OpenDocFromBase64", content, "courrier.dot"), Invoke("InsertText", "Madame, "), Invoke("GetBase64")))
+
+            StartMainWindow()
+
+            Assert.Matches("^" & Text.RegularExpressions.Regex.Escape("\" & temp.Replace("/", "\") & "\courrier") & "\d+\.dot$", ReplyPath("OpenDocFromBase64", "courrier"))
+            Dim reply As String = WaitForLine("name=""GetBase64""", "<string>0</string>", ".dot")
+            Dim base64 As String = reply.Split({"<string>"}, StringSplitOptions.None)(2).Split(","c)(0)
+            Assert.Equal("Madame, Bonjour <bookmark name=""nom"">NOM</bookmark>.", Text.Encoding.UTF8.GetString(Convert.FromBase64String(base64)).Trim())
+        Finally
+            Environment.SetEnvironmentVariable("TEMP", temp)
+        End Try
+    End Sub
+
+    ' Text, RTF (plain and in Base64), HTML, a file and an image are inserted where the cursor is.
+    <Fact>
+    Public Sub TextRtfHtmlFileAndImageAreInserted()
+        Dim saved As String = Path.Combine(Path.GetTempPath(), "insertions-" & Guid.NewGuid().ToString("N") & ".doc")
+        Dim included As String = Path.Combine(Path.GetTempPath(), "inclus-" & Guid.NewGuid().ToString("N") & ".txt")
+        File.WriteAllText(included, "[fichier]")
+        Dim rtf As String = "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0 [rtf \'e9t\'e9]}"
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & WordMovie(
+            Invoke("InsertText", "[texte]"), Invoke("InsertTextRTF", rtf),
+            Invoke("InsertTextRTFBase64", "rtf_" & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("{\rtf1 [base64]}"))),
+            Invoke("InsertTextHTML", "<p>[html &amp; <i>gras</i>]</p>"), Invoke("InsertFile", included),
+            Invoke("InsertImageBase64", Convert.ToBase64String({71, 73, 70}), "gif"),
+            "<invoke name=""SaveDoc"" returntype=""xml""><arguments><string>" & saved & "</string><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        WaitFor(Function() File.Exists(saved), saved)
+        Assert.Matches("^\[texte\]\[rtf été\]\[base64\]\[html & gras\]\[fichier\]<picture file=""[^""]*\.gif""/>Bonjour ", File.ReadAllText(saved))
+    End Sub
+
+    ' A report with breaks: the header, then for each value of the break field its break part and
+    ' a body line for each of its records, then the footer.
+    <Fact>
+    Public Sub ReportWithBreaksGroupsTheRecords()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "modeles-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        template = Path.Combine(folder, "rapport.dot")
+        File.WriteAllText(template, "Rapport <field code="" MERGEFIELD titre "">«titre»</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_DEBUT_RUPTURE"">RAPPORT_DEBUT_RUPTURE</bookmark>Ville <field code="" MERGEFIELD ville "">«ville»</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_FIN_RUPTURE"">RAPPORT_FIN_RUPTURE</bookmark><bookmark name=""RAPPORT_DEBUT_RAPPORT"">RAPPORT_DEBUT_RAPPORT</bookmark>- <field code="" MERGEFIELD nom "">«nom»</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_FIN_RAPPORT"">RAPPORT_FIN_RAPPORT</bookmark>Fin <field code="" MERGEFIELD titre "">«titre»</field>")
+        Dim record = Function(ville As String, nom As String) String.Join("ñ", "titreòTEXTEòCourriers", "villeòTEXTEò" & ville, "nomòTEXTEò" & nom)
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>0</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
+            "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
+                String.Join("ø", record("Paris", "Dupont"), record("Paris", "Martin"), record("Lyon", "Durand")) & "</string><string>øø</string><true/><string>ville</string></arguments></invoke>",
+            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        Dim report As String() = File.ReadAllLines(ReplyPath("EditReport", "rapport.dot"))
+        Assert.Equal({"Rapport Courriers", "Ville Paris", "- Dupont", "- Martin", "Ville Lyon", "- Durand", "Fin Courriers"}, report.Where(Function(l) l <> ""))
+    End Sub
+
 End Class
