@@ -40,6 +40,14 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Title As String
         Friend activeBook As Workbook
 
+        ' The Excel instances started, as the running object table would show them to another
+        ' program (GetObject); a user's view of what the code left open.
+        Public Shared ReadOnly Running As New List(Of Application)
+
+        Public Sub New()
+            Running.Add(Me)
+        End Sub
+
         Public ReadOnly Property Application As Application
             Get
                 Return Me
@@ -182,7 +190,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' "A1" or "$B$12" as a row and a column.
         Public Function Address(ByVal reference As String, ByRef row As Integer, ByRef column As Integer) As Boolean
-            Dim m As Match = Regex.Match(reference.Replace("$", ""), "^([A-Za-z]+)(\d*)$")
+            Dim m As Match = Regex.Match(reference.Replace("$", ""), "^([A-Za-z]{1,3})(\d*)$")
             If Not m.Success Then Return False
             column = 0
             For Each c As Char In m.Groups(1).Value.ToUpperInvariant()
@@ -391,12 +399,16 @@ Namespace Microsoft.Office.Interop.Excel
             If Cell2 IsNot Nothing Then reference &= ":" & CStr(Cell2)
             Dim parts As String() = reference.Split(":"c)
             Dim r1, c1, r2, c2 As Integer
-            If Address(parts(0), r1, c1) AndAlso Address(parts(parts.Length - 1), r2, c2) Then
+            ' A reference without a row number is a column only in the "A:A" form.
+            If (parts.Length > 1 OrElse Regex.IsMatch(reference, "\d")) AndAlso Address(parts(0), r1, c1) AndAlso Address(parts(parts.Length - 1), r2, c2) Then
                 If r1 = 0 Then r1 = 1
                 If r2 = 0 Then r2 = Math.Max(1, LastRow)
                 Return New Range(Me, r1, c1, r2, c2)
             End If
-            Return book.Names.Item(reference).RefersToRange
+            ' As in Excel, a name is reached from the sheet it refers to only.
+            Dim named As Range = book.Names.Item(reference).RefersToRange
+            If named.sheet IsNot Me Then Throw New COMException("La méthode Range de l'objet _Global a échoué")
+            Return named
         End Function
 
         Public ReadOnly Property UsedRange As Range
