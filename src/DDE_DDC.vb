@@ -561,7 +561,7 @@ L1:
             ' Cadrer sur les parcelles correspondants aux dossiers
             ' ---------------------------------------------------
             ' On sélectionne l'option de cadr
-            If ColDDEServeur("NEW").DDESRV_Executer("SIG_ParcelleInitialiser", True) Then
+            If ColDDEServeur("NEW").DDESRV_Executer("SIG_ParcelleInitialiser", True, True) Then
 
                 ' No error handler here: a failing conversion or a missing "NEW" entry throws to
                 ' the caller.
@@ -585,9 +585,9 @@ L1:
                     Global_Renamed.mainApp.DdeSend.Text = ""
                     Global_Renamed.mainApp.DdeSend.Text = sParcelle
 
-                    ' Notifies DDE clients holding an advise loop on topic DDCV3, item NEW, once
-                    ' per parcel.
-                    ddeServer.Advise("DDCV3", "NEW")
+                    ' Notifies DDE clients holding an advise loop on topic DDCV3, item DDESEND
+                    ' (the item of DdeSend), once per parcel.
+                    ddeServer.Advise("DDCV3", "DDESEND")
 
                 Next
 

@@ -166,6 +166,12 @@ Friend Class ServeurDde
             ActiverApplication()
         End If
 
+        ' La commande part au programme par une conversation DDE sur son service et son sujet
+        Dim conversation As New NDde.Client.DdeClient(pNomAppli, pTopic)
+        conversation.Connect()
+        conversation.Execute(CStr(cmd), 6000)
+        conversation.Disconnect()
+
         Executer = True
         Exit Function
 

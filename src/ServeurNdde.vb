@@ -54,7 +54,8 @@ Public Class ServeurNdde
     End Function
 
     Protected Overrides Function OnExecute(ByVal conversation As NDde.Server.DdeConversation, ByVal command As String) As NDde.Server.DdeServer.ExecuteResult
-        ' Commands are reported as processed and nothing is done with them.
+        ' Les commandes recues du SIG vont a APPIA_ReceptionDDE, comme le faisait LinkExecute
+        APISig.APPIA_ReceptionDDE(command)
         Return NDde.Server.DdeServer.ExecuteResult.Processed
     End Function
 
@@ -89,7 +90,7 @@ Public Class ServeurNdde
     ByVal format As Integer) As NDde.Server.DdeServer.RequestResult
         ' Any item requested in format 1 returns the current time; other formats are refused.
         If format = 1 Then
-            Return New NDde.Server.DdeServer.RequestResult(System.Text.Encoding.ASCII.GetBytes("Time=" + System.DateTime.Now.ToString + "\0"))
+            Return New NDde.Server.DdeServer.RequestResult(System.Text.Encoding.ASCII.GetBytes("Time=" + System.DateTime.Now.ToString + System.Convert.ToChar(0)))
         End If
         Return NDde.Server.DdeServer.RequestResult.NotProcessed
     End Function

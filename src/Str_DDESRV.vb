@@ -280,6 +280,12 @@ DDESRV_Deconnecteer:
 			Call DDESRV_ActiverApplication()
 		End If
 		
+		' La commande part au programme par une conversation DDE sur son service et son sujet
+		Dim conversation As New NDde.Client.DdeClient(locNomAppli, Topic)
+		conversation.Connect()
+		conversation.Execute(CStr(cmd), 6000)
+		conversation.Disconnect()
+		
 		DDESRV_Executer = 1
 DDESRV_Executertsortir: 
 		Exit Function
