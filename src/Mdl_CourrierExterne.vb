@@ -308,12 +308,12 @@ gestion_erreur:
             Kill(Environ("TEMP") & "\" & sTempFileName & "." & Split(sFichier, ".")(UBound(Split(sFichier, "."))))
             On Error GoTo gestion_erreur
             Rename(sTempFullName, Environ("TEMP") & "\" & sTempFileName & "." & Split(sFichier, ".")(UBound(Split(sFichier, "."))))
-            ReDim tParam(UBound(tParam) + 3)
+            ReDim Preserve tParam(UBound(tParam) + 3)
             tParam(UBound(tParam) - 3) = sTempFileName & "." & Split(sFichier, ".")(UBound(Split(sFichier, ".")))
             tParam(UBound(tParam) - 2) = Environ("TEMP") & "\" & sTempFileName & "." & Split(sFichier, ".")(UBound(Split(sFichier, ".")))
             tParam(UBound(tParam) - 1) = encodeBase64(GetFileData(tParam(UBound(tParam) - 2)))
         Else
-            ReDim tParam(UBound(tParam) + 3)
+            ReDim Preserve tParam(UBound(tParam) + 3)
             tParam(UBound(tParam) - 3) = ""
             tParam(UBound(tParam) - 2) = ""
             tParam(UBound(tParam) - 1) = ""
@@ -451,7 +451,7 @@ gestion_erreur:
         MkDir(sRepDest)
         Dim sDirectoryName As String
         sDirectoryName = sRepDest & "\" & tParam(1)
-        Dim bCheminValide As Boolean = bCheminDansRepertoire(sDirectoryName & "\" & CStr(tParam(2)), sRepDest)
+        Dim bCheminValide As Boolean = bCheminDansRepertoire(sDirectoryName & "\" & CStr(tParam(0)), sRepDest)
         If bCheminValide Then MkDir(sDirectoryName)
         On Error GoTo gestion_erreur
         If Not bCheminValide Then Err.Raise(75)

@@ -1,0 +1,28 @@
+Imports Prisalia
+
+''' <summary>The DDC letters, with Word as the editor (DDC.INI's TYPE_EDITEUR, 2 by default).</summary>
+<Collection("UI")>
+Public Class CourrierTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopMainWindow()
+    End Sub
+
+    ' A letter template gives its merge fields and bookmarks, then takes their values and opens
+    ' merged; the reply gives back the request's parameters.
+    <Fact>
+    Public Sub LetterIsInitialisedThenMergedAndOpened()
+        Dim fields As String = ChrW(&H160)
+        Dim template As String = Path.Combine(Path.GetTempPath(), "courrier-" & Guid.NewGuid().ToString("N") & ".dot")
+        File.WriteAllText(template, "Monsieur <field code="" MERGEFIELD NOM "">«NOM»</field>, <bookmark name=""ADRESSE"">ADRESSE</bookmark>.")
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", ""), Invoke("DDC_CourrierInitialiser", template),
+            Invoke("DDC_CourrierOuvrir", template, "PC0001", "dossier", "courrier", "0", "", "Dupont", "1 rue de Lyon")))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierValeursChampsSignets</string>", "<string>NOM</string>", "<string>ADRESSE</string>")
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierOuvrir</string>", "<string>" & template & "</string>", "<string>PC0001</string>")
+    End Sub
+
+End Class
