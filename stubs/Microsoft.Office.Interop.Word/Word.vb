@@ -161,14 +161,14 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Function Open(ByVal FileName As Object, Optional ByVal ConfirmConversions As Object = Nothing, Optional ByVal [ReadOnly] As Object = Nothing) As Document
             Dim d As New Document(word) With {.FullName = Path.GetFullPath(CStr(FileName))}
-            d.Load(Regex.Replace(File.ReadAllText(d.FullName), "\r?\n$", ""))
+            d.Load(Document.ReadFile(d.FullName))
             d.Saved = True
             Return Register(d)
         End Function
 
         Public Overloads Function Add(Optional ByVal Template As Object = Nothing, Optional ByVal NewTemplate As Object = Nothing, Optional ByVal DocumentType As Object = Nothing, Optional ByVal Visible As Object = Nothing) As Document
             Dim d As New Document(word) With {.FullName = "Document" & (Count + 1)}
-            If Template IsNot Nothing AndAlso CStr(Template) <> "" Then d.Load(Regex.Replace(File.ReadAllText(CStr(Template)), "\r?\n$", ""))
+            If Template IsNot Nothing AndAlso CStr(Template) <> "" Then d.Load(Document.ReadFile(CStr(Template)))
             Return Register(d)
         End Function
 
@@ -567,7 +567,7 @@ Namespace Microsoft.Office.Interop.Word
 
         ' Writes this part of the document to a file, the document itself unchanged.
         Public Sub ExportFragment(ByVal FileName As String, ByVal Format As Integer)
-            File.WriteAllText(FileName, doc.Fragment(Start, [End]).Serialize() & Environment.NewLine)
+            Document.WriteFile(FileName, doc.Fragment(Start, [End]).Serialize())
         End Sub
 
         Public Overrides Function ToString() As String
@@ -715,15 +715,16 @@ Namespace Microsoft.Office.Interop.Word
             If text.StartsWith("{\rtf") Then
                 text = Regex.Replace(text, "\\par[d]?\b ?", vbCr)
                 text = Regex.Replace(text, "\\'([0-9a-fA-F]{2})", Function(m) Encoding.GetEncoding(1252).GetString({Convert.ToByte(m.Groups(1).Value, 16)}))
-                Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
-                Do While group.Success
+                ' Groups that hold no text (font and colour tables, styles, information) go whole.
+                Do
+                    Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
+                    If Not group.Success Then Exit Do
                     Dim depth As Integer = 0, position As Integer = group.Index
                     Do
                         depth += If(text(position) = "{"c, 1, If(text(position) = "}"c, -1, 0))
                         position += 1
                     Loop Until depth = 0
                     text = text.Remove(group.Index, position - group.Index)
-                    group = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
                 Loop
                 text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim()
             ElseIf {".htm", ".html"}.Contains(Path.GetExtension(FileName).ToLowerInvariant()) Then
@@ -875,9 +876,18 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub Save()
-            File.WriteAllText(FullName, Serialize() & Environment.NewLine)
+            WriteFile(FullName, Serialize())
             Saved = True
         End Sub
+
+        ' A file ends with the document's final paragraph mark, which is not part of its text.
+        Friend Shared Sub WriteFile(ByVal fileName As String, ByVal text As String)
+            File.WriteAllText(fileName, text & Environment.NewLine)
+        End Sub
+
+        Friend Shared Function ReadFile(ByVal fileName As String) As String
+            Return Regex.Replace(File.ReadAllText(fileName), "\r?\n$", "")
+        End Function
 
         Public Sub SaveAs(ByVal FileName As Object, Optional ByVal FileFormat As Object = Nothing)
             FullName = Path.GetFullPath(CStr(FileName))
@@ -1057,7 +1067,6 @@ Namespace Microsoft.Office.Interop.Word
             parsed.body.Append(text, position, text.Length - position)
             Return parsed
         End Function
-
     End Class
 
 End Namespace

@@ -58,9 +58,14 @@ Public Class DdeTests
         If gisProgram IsNot Nothing Then gisProgram.Dispose()
     End Sub
 
-    ' The connector's parameters (rows ñ, fields ð; category, item and value in fields 4, 5 and 8).
+    ' Parameters: category, item and value in fields 4, 5 and 8 of each row.
+    Private Shared Function Parameters(ByVal rows As String, ByVal fields As String, ByVal settings() As String) As String
+        Return String.Join(rows, Enumerable.Range(0, settings.Length \ 3).Select(Function(i) String.Join(fields, "0", "0", "0", "0", settings(3 * i), settings(3 * i + 1), "0", "0", settings(3 * i + 2))))
+    End Function
+
+    ' The connector's parameters: rows ñ, fields ð.
     Private Shared Function ApiParameters(ByVal ParamArray settings() As String) As String
-        Return String.Join("ñ", Enumerable.Range(0, settings.Length \ 3).Select(Function(i) String.Join("ð", "0", "0", "0", "0", settings(3 * i), settings(3 * i + 1), "0", "0", settings(3 * i + 2))))
+        Return Parameters("ñ", "ð", settings)
     End Function
 
     ' A request of the movie, as the program's Flash call handler hands it on; the reply.
@@ -108,13 +113,12 @@ Public Class DdeTests
     <Fact>
     Public Sub DdcMovieFramesTheGisOnParcels()
         gisProgram = New Gis("GeoCarto")
-        Dim records As String = ChrW(&H2030), fields As String = ChrW(&H160)
         Dim settings As String() = {"DDE", "MODE", "2", "DDE_NEW", "SIG_NOMAPPLI", "GeoCarto", "DDE_NEW", "SIG_TOPIC", "CARTO",
                                     "DDE_NEW", "SIG_REF_DPT", "XX", "DDE_NEW", "SIG_REF_COMMUNE", "XXX", "DDE_NEW", "SIG_REF_SEPCOMPREF", "-",
                                     "DDE_NEW", "SIG_REF_PREFIX", "XXX", "DDE_NEW", "SIG_REF_SEPPREFSEC", "-", "DDE_NEW", "SIG_REF_SECTION", "BB",
                                     "DDE_NEW", "SIG_REF_SEPSECNUM", "-", "DDE_NEW", "SIG_REF_NUMERO", "XXXX"}
-        Dim parameters As String = String.Join(records, Enumerable.Range(0, settings.Length \ 3).Select(Function(i) String.Join(fields, "0", "0", "0", "0", settings(3 * i), settings(3 * i + 1), "0", "0", settings(3 * i + 2))))
-        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", parameters),
+        ' The DDC parameters: rows ‰, fields Š.
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", Parameters(ChrW(&H2030), ChrW(&H160), settings)),
             Invoke("SIG_ParcelleUniqueCadrer", "751056000AB0012"), Invoke("SIG_ParcelleMultipleCadrer", "751056000AB0012;751056000CD0345")))
         StartMainWindow()
 
