@@ -1,0 +1,95 @@
+Imports Prisalia
+
+''' <summary>The connector's document functions with OpenOffice as the writer (SetWriter 1).</summary>
+<Collection("UI")>
+Public Class OpenOfficeTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopMainWindow()
+    End Sub
+
+    Private Shared ReadOnly o As Char = ChrW(&HF2)
+
+    ' A movie that chooses OpenOffice and opens a template made for the test, then sends requests.
+    Private Function WriterMovie(ByRef template As String, ByVal ParamArray requests() As String) As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "modeles-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        template = Path.Combine(folder, "lettre.ott")
+        File.WriteAllText(template, "Bonjour <field name=""prenom"">prenom</field> <field name=""nom"">nom</field>," & vbLf &
+                                    "de <bookmark name=""ville"">VILLE</bookmark>.")
+        Return Harness.Movie("TorririaFlexConnect.swf",
+            {"<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>", Invoke("OpenDocFromPath", template)}.Concat(requests).ToArray())
+    End Function
+
+    ' The path given back by the reply to that request.
+    Private Function ReplyPath(ByVal request As String, ByVal ParamArray parts() As String) As String
+        Dim reply As String = WaitForLine({"CallFunction: ", "name=""" & request & """", "<string>0</string>"}.Concat(parts).ToArray())
+        Return reply.Split({"<string>"}, StringSplitOptions.None)(2).Split(","c)(0)
+    End Function
+
+    ' Field and bookmark values loaded, then merged: the letter given back holds them.
+    <Fact>
+    Public Sub MergeGivesALetterHoldingTheValues()
+        Dim template As String = Nothing
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
+            Invoke("GetMergeFields"), Invoke("GetBookmarks"),
+            Invoke("LoadMultipleFieldsAndBookmarks", "prenom" & o & "TEXTE" & o & "Jeanne" & "ñ" & "nom" & o & "TEXTE" & o & "Dupont",
+                                                      "ville" & o & "TEXTE" & o & "Paris"),
+            "<invoke name=""Mailmerge"" returntype=""xml""><arguments><false/><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        WaitForLine("CallFunction: ", "name=""GetMergeFields""", "<string>prenom,nom</string>")
+        WaitForLine("CallFunction: ", "name=""GetBookmarks""", "<string>ville</string>")
+        Dim letter As String = ReplyPath("Mailmerge", "lettre.odt")
+        Assert.Equal("Bonjour Jeanne Dupont," & vbLf & "de Paris.", File.ReadAllText(letter))
+    End Sub
+
+    ' The merged letter exported to PDF, saved under a path and printed twice.
+    <Fact>
+    Public Sub PdfSaveAndPrintAnswerWithWhatWasProduced()
+        Dim template As String = Nothing
+        Dim saved As String = Path.Combine(Path.GetTempPath(), "enregistre-" & Guid.NewGuid().ToString("N") & ".odt")
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
+            Invoke("LoadMultipleFieldsAndBookmarks", "nom" & o & "TEXTE" & o & "Dupont", "ville" & o & "TEXTE" & o & "Paris"),
+            "<invoke name=""Mailmerge"" returntype=""xml""><arguments><false/><false/></arguments></invoke>",
+            "<invoke name=""ExportDocToPdf"" returntype=""xml""><arguments><false/><false/></arguments></invoke>",
+            "<invoke name=""SaveDoc"" returntype=""xml""><arguments><string>" & saved & "</string><true/></arguments></invoke>",
+            "<invoke name=""PrintDoc"" returntype=""xml""><arguments><number>2</number></arguments></invoke>"))
+
+        StartMainWindow()
+
+        ' The merge leaves every field as plain text, one without a value showing its name.
+        Dim letter As String = "Bonjour prenom Dupont," & vbLf & "de Paris."
+        Assert.Equal(letter, File.ReadAllText(ReplyPath("ExportDocToPdf", "lettre.pdf")))
+        WaitForLine("name=""SaveDoc""", "<string>0</string><true/>")
+        Assert.Equal(letter, File.ReadAllText(saved))
+        WaitForLine("name=""PrintDoc""", "<string>0</string><true/>")
+        Dim printed As String = Directory.GetFiles(Path.GetTempPath(), "Writer-PrintOut-*.txt").OrderBy(Function(f) File.GetLastWriteTime(f)).Last()
+        Assert.Equal("Imprimante : Imprimante par défaut, copies : 2" & Environment.NewLine & letter, File.ReadAllText(printed))
+    End Sub
+
+    ' A CSV given in Base64 fills the sheet of a new spreadsheet; one inserted goes into the sheet
+    ' DONNEES, its first column named OCOL1.
+    <Fact>
+    Public Sub CsvGoesIntoASheetAndIntoDonnees()
+        Dim csv As String = "nom;ville" & vbLf & "Dupont;Paris" & vbLf & "Martin;Lyon" & vbLf
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>",
+            Invoke("OpenCSVFromBase64", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(csv)), "TypeTexte,TypeTexte"),
+            Invoke("InsertCSV", "code;quantite" & vbLf & "A;1" & vbLf & "B;2", "TypeTexte,TypeEntier")))
+
+        StartMainWindow()
+
+        WaitForLine("name=""OpenCSVFromBase64""", "<string>0</string><string>true</string>")
+        WaitForLine("name=""InsertCSV""", "<string>0</string><string>true</string>")
+        Dim book As Object = com.sun.star.Desktop.Current.CurrentComponent
+        Dim first As Object = book.Sheets.getByIndex(0)
+        Assert.Equal({"nom", "ville", "Martin", "Lyon"}, {first.getCellByPosition(0, 0).String, first.getCellByPosition(1, 0).String, first.getCellByPosition(0, 2).String, first.getCellByPosition(1, 2).String})
+        Dim donnees As Object = book.Sheets.getByName("DONNEES")
+        Assert.Equal({"code", "quantite", "B", "2"}, {donnees.getCellByPosition(0, 0).String, donnees.getCellByPosition(1, 0).String, donnees.getCellByPosition(0, 2).String, donnees.getCellByPosition(1, 2).String})
+        Assert.Equal("DONNEES.$A$2:$A$3", book.NamedRanges.getByName("OCOL1").Content)
+    End Sub
+
+End Class
