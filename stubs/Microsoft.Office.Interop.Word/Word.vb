@@ -6,9 +6,11 @@
 '   <bookmark name="NAME">text</bookmark>  marks a bookmark,
 '   <field code=" MERGEFIELD NAME ">result</field>  a field (an INCLUDETEXT field the same way),
 '   <picture file="PATH"/>  a picture,
-'   <table>rows</table>  a table: its rows are paragraphs, its cells are separated by tabs;
+'   <table>rows</table>  a table: its rows are paragraphs, its cells are separated by tabs (a
+'   paragraph always follows it; in it a cell is a paragraph);
 '   a file without these marks is plain text. Selection.InsertFile takes an RTF file's text
 '   without its control words and groups, and an HTML file's without its tags.
+' Selection.Copy puts the selection on the system clipboard as text and as RTF.
 ' ExportAsFixedFormat writes the plain text alone; PrintOut writes it to "Word-PrintOut-<n>.txt" in
 ' TEMP, after a line naming the printer and the copies. MailMerge.Execute makes a new document, one
 ' copy of the main one for each record of its data source (a header line of field names, then one
@@ -605,7 +607,9 @@ Namespace Microsoft.Office.Interop.Word
             If CInt(Direction) = 1 Then SetRange(Start, Start) Else SetRange([End], [End])
         End Sub
 
+        ' A CR LF pair is one paragraph mark.
         Public Sub TypeText(ByVal Text As String)
+            Text = Text.Replace(vbCrLf, vbCr)
             doc.Replace(Start, [End], Text)
             SetRange(Start + Text.Length, Start + Text.Length)
         End Sub
@@ -630,7 +634,12 @@ Namespace Microsoft.Office.Interop.Word
                     Case WdUnits.wdStory
                         position = If(count < 0, 0, content.Length)
                     Case WdUnits.wdLine, WdUnits.wdParagraph
-                        If count < 0 Then
+                        Dim here As Integer = position
+                        If unit = WdUnits.wdParagraph AndAlso count > 0 AndAlso doc.tableList.Any(Function(t) t.spanStart <= here AndAlso here <= t.spanEnd) Then
+                            ' In a table a cell is a paragraph: to the cell's end.
+                            Dim cellEnd As Integer = content.IndexOfAny({ControlChars.Tab, ControlChars.Cr}, position)
+                            position = If(cellEnd < 0, content.Length, cellEnd)
+                        ElseIf count < 0 Then
                             position = If(position = 0, 0, content.LastIndexOf(vbCr, Math.Max(0, position - 2)) + 1)
                         Else
                             Dim nextEnd As Integer = content.IndexOf(vbCr, position)
@@ -684,7 +693,7 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         Public Function MoveDown(Optional ByVal Unit As Object = 5, Optional ByVal Count As Object = 1, Optional ByVal Extend As Object = Nothing) As Integer
-            MoveTo(Moved([End], WdUnits.wdLine, CInt(Count)), Extend)
+            MoveTo(Moved([End], CInt(Unit), CInt(Count)), Extend)
             Return CInt(Count)
         End Function
 
@@ -726,7 +735,7 @@ Namespace Microsoft.Office.Interop.Word
                     Loop Until depth = 0
                     text = text.Remove(group.Index, position - group.Index)
                 Loop
-                text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim()
+                text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim(" "c)
             ElseIf {".htm", ".html"}.Contains(Path.GetExtension(FileName).ToLowerInvariant()) Then
                 text = Net.WebUtility.HtmlDecode(Regex.Replace(Regex.Replace(text, "<br\s*/?>|</p>", vbCr, RegexOptions.IgnoreCase), "<[^>]*>|\r?\n", "")).Trim()
             End If
@@ -735,11 +744,21 @@ Namespace Microsoft.Office.Interop.Word
             SetRange(Start + inserted.body.Length, Start + inserted.body.Length)
         End Sub
 
+        ' The selection goes to the system clipboard as text and as RTF.
         Public Sub Copy()
-            Clipboard = Text
+            Dim rtf As New StringBuilder("{\rtf1\ansi ")
+            For Each c As Char In Text
+                Select Case c
+                    Case "\"c, "{"c, "}"c : rtf.Append("\" & c)
+                    Case ControlChars.Cr : rtf.Append("\par ")
+                    Case Else : rtf.Append(If(AscW(c) < 128, CStr(c), "\'" & Encoding.GetEncoding(1252).GetBytes({c})(0).ToString("x2")))
+                End Select
+            Next
+            Dim data As New System.Windows.Forms.DataObject()
+            data.SetText(Text.Replace(vbCr, vbCrLf), System.Windows.Forms.TextDataFormat.UnicodeText)
+            data.SetText(rtf.Append("}").ToString(), System.Windows.Forms.TextDataFormat.Rtf)
+            System.Windows.Forms.Clipboard.SetDataObject(data, True)
         End Sub
-
-        Friend Shared Clipboard As String
 
         ' True for wdWithInTable (12) when the selection starts inside a table.
         Public Function Information(ByVal Type As Integer) As Boolean
@@ -750,8 +769,10 @@ Namespace Microsoft.Office.Interop.Word
             Return New Cell(Range)
         End Function
 
-        ' Cells go by tabs and rows by paragraphs: the selected text becomes the table.
+        ' Cells go by tabs and rows by paragraphs: the selected text becomes the table, a paragraph
+        ' following it.
         Public Function ConvertToTable(Optional ByVal Separator As Object = Nothing, Optional ByVal NumRows As Object = Nothing, Optional ByVal NumColumns As Object = Nothing, Optional ByVal InitialColumnWidth As Object = Nothing, Optional ByVal Format As Object = Nothing, Optional ByVal ApplyBorders As Object = Nothing, Optional ByVal ApplyShading As Object = Nothing, Optional ByVal ApplyFont As Object = Nothing, Optional ByVal ApplyColor As Object = Nothing, Optional ByVal ApplyHeadingRows As Object = Nothing, Optional ByVal ApplyLastRow As Object = Nothing, Optional ByVal ApplyFirstColumn As Object = Nothing, Optional ByVal ApplyLastColumn As Object = Nothing, Optional ByVal AutoFit As Object = Nothing) As Range
+            If [End] = doc.body.Length OrElse doc.body([End]) <> vbCr Then doc.Replace([End], [End], vbCr)
             doc.Edit(Sub() doc.tableList.Add(New Table With {.doc = doc, .spanStart = Start, .spanEnd = [End]}))
             Return Range
         End Function

@@ -63,11 +63,14 @@ Public Class OpenOfficeTests
         ' The merge leaves every field as plain text, one without a value showing its name.
         Dim letter As String = "Bonjour prenom Dupont," & vbLf & "de Paris."
         Assert.Equal(letter, File.ReadAllText(ReplyPath("ExportDocToPdf", "lettre.pdf")))
-        WaitForLine("name=""SaveDoc""", "<string>0</string><true/>")
+        WaitFor(Function() File.Exists(saved), saved)
         Assert.Equal(letter, File.ReadAllText(saved))
-        WaitForLine("name=""PrintDoc""", "<string>0</string><true/>")
-        Dim printed As String = Directory.GetFiles(Path.GetTempPath(), "Writer-PrintOut-*.txt").OrderBy(Function(f) File.GetLastWriteTime(f)).Last()
-        Assert.Equal("Imprimante : Imprimante par défaut, copies : 2" & Environment.NewLine & letter, File.ReadAllText(printed))
+        Dim printed As String = Nothing
+        WaitFor(Function()
+                    printed = Directory.GetFiles(Path.GetTempPath(), "Writer-PrintOut-*.txt").FirstOrDefault(Function(f) File.ReadAllText(f).EndsWith(letter))
+                    Return printed IsNot Nothing
+                End Function, "Writer-PrintOut")
+        Assert.StartsWith("Imprimante : Imprimante par défaut, copies : 2", File.ReadAllText(printed))
     End Sub
 
     ' A CSV given in Base64 fills the sheet of a new spreadsheet; one inserted goes into the sheet

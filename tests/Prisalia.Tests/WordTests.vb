@@ -104,7 +104,7 @@ Public Class WordTests
         StartMainWindow()
 
         ' The merged letter is a new document, which the PDF is named after.
-        Assert.Equal("Bonjour Dupont, de Paris.", File.ReadAllText(ReplyPath("ExportDocToPdf", ".pdf")).Trim())
+        Assert.Equal("Bonjour Dupont, de Paris.", File.ReadAllText(ReplyPath("ExportDocToPdf", "Lettres types")).Trim())
         WaitForLine("name=""SaveDoc""", "<string>0</string><true/>")
         Assert.Equal("Bonjour Dupont, de Paris.", File.ReadAllText(saved).Trim())
         WaitForLine("name=""PrintDoc""", "<string>0</string><true/>")
