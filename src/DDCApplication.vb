@@ -15,6 +15,8 @@ Public Class DdCApplication
         G_ApParametre = New ApParametre
         G_colTheme = New Collection
         G_Theme = New Collection
+        ' The V3 catalogue and the V2 to V3 equivalences used to convert arrêté templates.
+        ChargerEquivalence()
 
     End Sub
 
