@@ -259,7 +259,7 @@ L0:
 
                 'Ajouter automatiquement DS_ suivit de la formule en chemin complet
                 '                        ET SANS ESPACES
-                sChampEquiv0 = Left("DS_" & Replace(Mid(sCode, 3), " ", "_"), 30)
+                sChampEquiv0 = Left("DS_" & Replace(Mid(sCode, 4), " ", "_"), 30)
                 ' The search text is taken from the result as displayed, not the uppercased code.
                 ' The new name is capped at 30 characters.
                 fi.Code.text = Replace(fi.Code.text, Mid(fi.result.text, 2, Len(fi.result.text) - 2), sChampEquiv0)

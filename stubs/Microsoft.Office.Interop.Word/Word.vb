@@ -9,7 +9,8 @@
 '   <table>rows</table>  a table: its rows are paragraphs, its cells are separated by tabs (a
 '   paragraph always follows it; in it a cell is a paragraph);
 '   a file without these marks is plain text. Selection.InsertFile takes an RTF file's text
-'   without its control words and groups, and an HTML file's without its tags.
+'   (with its fields and bookmarks) without its control words and groups, and an HTML file's
+'   without its tags.
 ' Selection.Copy puts the selection on the system clipboard as text and as RTF.
 ' ExportAsFixedFormat writes the plain text alone; PrintOut writes it to "Word-PrintOut-<n>.txt" in
 ' TEMP, after a line naming the printer and the copies. MailMerge.Execute makes a new document, one
@@ -286,7 +287,15 @@ Namespace Microsoft.Office.Interop.Word
 
         Public ReadOnly Property Result As FieldText
             Get
-                Return New FieldText(Function() doc.body.ToString(spanStart, spanEnd - spanStart), Sub(v) doc.Replace(spanStart, spanEnd, v))
+                ' A new result leaves the field in place around it.
+                Return New FieldText(Function() doc.body.ToString(spanStart, spanEnd - spanStart),
+                                     Sub(v)
+                                         Dim start As Integer = spanStart
+                                         doc.Replace(spanStart, spanEnd, v)
+                                         If Not doc.fieldList.Contains(Me) Then doc.fieldList.Add(Me)
+                                         spanStart = start
+                                         spanEnd = start + v.Length
+                                     End Sub)
             End Get
         End Property
 
@@ -724,6 +733,9 @@ Namespace Microsoft.Office.Interop.Word
             If text.StartsWith("{\rtf") Then
                 text = Regex.Replace(text, "\\par[d]?\b ?", vbCr)
                 text = Regex.Replace(text, "\\'([0-9a-fA-F]{2})", Function(m) Encoding.GetEncoding(1252).GetString({Convert.ToByte(m.Groups(1).Value, 16)}))
+                ' Fields and bookmarks become the text form's marks.
+                text = Regex.Replace(text, "\{\\field\{\\\*\\fldinst( [^}]*)\}\{\\fldrslt ?([^}]*)\}\}", "<field code=""$1"">$2</field>")
+                text = Regex.Replace(Regex.Replace(text, "\{\\\*\\bkmkstart ([^}]*)\}", "<bookmark name=""$1"">"), "\{\\\*\\bkmkend [^}]*\}", "</bookmark>")
                 ' Groups that hold no text (font and colour tables, styles, information) go whole.
                 Do
                     Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")

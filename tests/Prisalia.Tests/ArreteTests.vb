@@ -26,4 +26,34 @@ Public Class ArreteTests
         Assert.Equal("Arrêté pour Dupont, 1 rue de Lyon.", Text.Encoding.UTF8.GetString(Convert.FromBase64String(pdf)).Trim())
     End Sub
 
+    ' An arrêté given as RTF with V2 merge fields and bookmark: with the V3 catalogue and the
+    ' equivalences beside the program, its fields and bookmark take their V3 names (an EL_ field
+    ' becomes DS_ and the rest of its name).
+    <Fact>
+    Public Sub V2ArreteIsConvertedToV3()
+        Dim folder As String = My.Application.Info.DirectoryPath
+        Dim files As New Dictionary(Of String, String) From {
+            {"Var_Catalogue_V3.csv", "CHAMP;ECRAN;CODE;LIBELLE;TYPE;LG;UNITE;DEC" & vbCrLf & "NOM_DEMANDEUR;E1;C1;Nom du demandeur;VARCHAR2;30;;0"},
+            {"SIG_Catalogue_V3.csv", "SIGNET" & vbCrLf & "ADRESSE_V3"},
+            {"Var_Equiv_V2_V3.csv", "NOM;NOM_DEMANDEUR;c"},
+            {"SIG_Equiv_V2_V3.csv", "ADRESSE;ADRESSE_V3"}}
+        For Each f As KeyValuePair(Of String, String) In files
+            File.WriteAllText(Path.Combine(folder, f.Key), f.Value)
+        Next
+        ' The errors of earlier loads in this process are forgotten, as at a program's start.
+        clserr = New ErreurTxt
+        Dim field = Function(name As String) "{\field{\*\fldinst MERGEFIELD " & name & " }{\fldrslt \'ab" & name & "\'bb}}"
+        Dim rtf As String = "{\rtf1\ansi Arr\'eat\'e9 pour " & field("NOM") & ", " & field("EL_SURFACE") & ", {\*\bkmkstart ADRESSE}ADRESSE{\*\bkmkend ADRESSE}.\par}"
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", ""), Invoke("DDC_ArreteChargerRTF", rtf, "modele")))
+        Try
+            StartMainWindow()
+
+            WaitForLine("SetReturnValue: ", "<string>DDC_ArreteValeursChampsSignets</string>", "<string>NOM_DEMANDEUR" & ChrW(&H160) & "DS_SURFACE</string>", "<string>ADRESSE_V3</string>")
+        Finally
+            For Each f As String In files.Keys
+                File.Delete(Path.Combine(folder, f))
+            Next
+        End Try
+    End Sub
+
 End Class
