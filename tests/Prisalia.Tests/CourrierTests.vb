@@ -43,4 +43,32 @@ Public Class CourrierTests
         Assert.Equal("Monsieur Dupont, 1 rue de Lyon.", letter.Text.getString())
     End Sub
 
+    ' A letter merged and printed twice, then merged and saved for deferred printing in the folder
+    ' of letters waiting (EDITION/REP_COURRIERATTENTE), under a name made of the request's (the
+    ' template's file name first).
+    <Fact>
+    Public Sub LetterIsPrintedAndSavedForLater()
+        Dim template As String = Path.Combine(Path.GetTempPath(), "courrier-" & Guid.NewGuid().ToString("N") & ".dot")
+        File.WriteAllText(template, "Monsieur <field code="" MERGEFIELD NOM "">«NOM»</field>.")
+        Dim waiting As String = Path.Combine(Path.GetTempPath(), "attente-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(waiting)
+        Dim settings As String = String.Join(ChrW(&H160), {"0", "0", "0", "0", "EDITION", "REP_COURRIERATTENTE", "0", "0", waiting & ""})
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings),
+            Invoke("DDC_CourrierInitialiser", template), Invoke("DDC_CourrierImprimer", template, "PC0002", "dossier", "courrier", "2", "", "Martin", ""),
+            Invoke("DDC_CourrierInitialiser", template), Invoke("DDC_CourrierImpressionDifferee", Path.GetFileName(template), "PC0002", "dossier", "courrier", "1", "", "Durand", "")))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierImprimer</string>", "<string>PC0002</string>")
+        Dim printed As String = Nothing
+        WaitFor(Function()
+                    printed = Directory.GetFiles(Path.GetTempPath(), "Word-PrintOut-*.txt").FirstOrDefault(Function(f) File.ReadAllText(f).Contains("Monsieur Martin."))
+                    Return printed IsNot Nothing
+                End Function, "Word-PrintOut")
+        Assert.Contains("copies : 2", File.ReadAllText(printed))
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierImpressionDifferee</string>", "<string>PC0002</string>")
+        Dim saved As String = Path.Combine(waiting, Path.GetFileNameWithoutExtension(template) & "_dossier_1_courrier_PC0002.dot")
+        Assert.Equal("Monsieur Durand.", File.ReadAllText(saved).Trim())
+    End Sub
+
 End Class
