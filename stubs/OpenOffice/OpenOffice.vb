@@ -5,7 +5,8 @@
 ' named bookmarks and user fields (a field shows its master's Content). It is read and written as
 ' a text file:
 '   <bookmark name="NAME">text</bookmark>  marks a bookmark,
-'   <field name="NAME">text</field>  a user field whose master is NAME;
+'   <field name="NAME">text</field>  a user field whose master is NAME,
+'   <picture file="URL"/>  a picture (a graphic object);
 '   a file without these marks is plain text; .uno:InsertDoc takes an RTF file's text without its
 '   control words and groups, and an HTML file's without its tags.
 ' A spreadsheet is sheets of cells and named ranges, in the text form of the Excel stand-in:
@@ -372,12 +373,27 @@ Namespace com.sun.star
         End Function
     End Class
 
-    ' A bookmark or a user field over a span of the text.
+    ' A bookmark or a user field over a span of the text, or a picture at a place of it.
     Public Class Mark
         Friend doc As TextDocument
         Friend Name As String
         Friend Master As FieldMaster
         Friend StartPos, EndPos As Integer
+        Public Property GraphicURL As String
+
+        Friend ReadOnly Property Kind As String
+            Get
+                Return If(Master IsNot Nothing, "field", If(GraphicURL IsNot Nothing, "picture", "bookmark"))
+            End Get
+        End Property
+
+        Public Sub setPropertyValue(ByVal name As String, ByVal value As Object)
+            CallByName(Me, name, CallType.Let, CStr(value))
+        End Sub
+
+        Public Function getPropertyValue(ByVal name As String) As Object
+            Return CallByName(Me, name, CallType.Get)
+        End Function
 
         Public ReadOnly Property Anchor As TextRange
             Get
@@ -434,23 +450,23 @@ Namespace com.sun.star
         End Function
     End Class
 
-    ' The bookmarks of a text document, or its field masters, by name.
+    ' The bookmarks or the pictures of a text document, or its field masters, by name.
     Public Class NamedMarks
         Private ReadOnly doc As TextDocument
-        Private ReadOnly masters As Boolean
+        Private ReadOnly kind As String
         Private Const Prefix As String = "com.sun.star.text.fieldmaster.User."
 
-        Friend Sub New(ByVal doc As TextDocument, ByVal masters As Boolean)
+        Friend Sub New(ByVal doc As TextDocument, ByVal kind As String)
             Me.doc = doc
-            Me.masters = masters
+            Me.kind = kind
         End Sub
 
         Private Function Find(ByVal name As String) As Object
-            If masters Then
+            If kind = "master" Then
                 If Not name.StartsWith(Prefix, StringComparison.OrdinalIgnoreCase) Then Return Nothing
                 Return doc.masters.FirstOrDefault(Function(m) m.Name = name.Substring(Prefix.Length))
             End If
-            Return doc.marks.FirstOrDefault(Function(m) m.Master Is Nothing AndAlso m.Name = name)
+            Return doc.marks.FirstOrDefault(Function(m) m.Kind = kind AndAlso m.Name = name)
         End Function
 
         Public Function hasByName(ByVal name As String) As Boolean
@@ -464,8 +480,8 @@ Namespace com.sun.star
         End Function
 
         Public Function getElementNames() As String()
-            If masters Then Return doc.masters.Select(Function(m) Prefix & m.Name).ToArray()
-            Return doc.marks.Where(Function(m) m.Master Is Nothing).OrderBy(Function(m) m.StartPos).Select(Function(m) m.Name).ToArray()
+            If kind = "master" Then Return doc.masters.Select(Function(m) Prefix & m.Name).ToArray()
+            Return doc.marks.Where(Function(m) m.Kind = kind).OrderBy(Function(m) m.StartPos).Select(Function(m) m.Name).ToArray()
         End Function
 
         Public Function getCount() As Integer
@@ -686,7 +702,7 @@ Namespace com.sun.star
 
         Public ReadOnly Property Bookmarks As NamedMarks
             Get
-                Return New NamedMarks(Me, False)
+                Return New NamedMarks(Me, "bookmark")
             End Get
         End Property
 
@@ -699,15 +715,21 @@ Namespace com.sun.star
         End Function
 
         Public Function getTextFieldMasters() As NamedMarks
-            Return New NamedMarks(Me, True)
+            Return New NamedMarks(Me, "master")
+        End Function
+
+        Public Function getGraphicObjects() As NamedMarks
+            Return New NamedMarks(Me, "picture")
         End Function
 
         ' Replaces the span from startPos to endPos with text. Marks after it move; a field wholly
-        ' in a replaced span goes; a mark that starts or ends inside it keeps the new text.
+        ' in a replaced span goes, and a picture inside it; a mark that starts or ends inside it
+        ' keeps the new text.
         Friend Sub Edit(ByVal startPos As Integer, ByVal endPos As Integer, ByVal text As String)
             text = If(text, "")
             body = body.Substring(0, startPos) & text & body.Substring(endPos)
-            marks.RemoveAll(Function(m) m.Master IsNot Nothing AndAlso startPos < endPos AndAlso m.StartPos >= startPos AndAlso m.EndPos <= endPos)
+            marks.RemoveAll(Function(m) (m.Master IsNot Nothing AndAlso startPos < endPos AndAlso m.StartPos >= startPos AndAlso m.EndPos <= endPos) OrElse
+                                (m.Kind = "picture" AndAlso m.StartPos > startPos AndAlso m.StartPos < endPos))
             Dim delta As Integer = text.Length - (endPos - startPos)
             For Each m As Mark In marks
                 Dim collapsed As Boolean = m.StartPos = m.EndPos
@@ -764,8 +786,10 @@ Namespace com.sun.star
         Private Function Parse(ByVal text As String, ByVal at As Integer) As Integer
             Dim plain As New StringBuilder()
             Dim open As New Stack(Of Mark), added As New List(Of Mark)
-            For Each token As Match In Regex.Matches(text, "<(bookmark|field) name=""([^""]*)"">|</(bookmark|field)>|[^<]+|<")
-                If token.Groups(1).Success Then
+            For Each token As Match In Regex.Matches(text, "<(bookmark|field) name=""([^""]*)"">|</(bookmark|field)>|<picture file=""([^""]*)""/>|[^<]+|<")
+                If token.Groups(4).Success Then
+                    added.Add(New Mark With {.doc = Me, .Name = "Image" & (marks.Count + added.Count + 1), .GraphicURL = token.Groups(4).Value, .StartPos = at + plain.Length, .EndPos = at + plain.Length})
+                ElseIf token.Groups(1).Success Then
                     Dim m As New Mark With {.doc = Me, .Name = token.Groups(2).Value, .StartPos = at + plain.Length}
                     If token.Groups(1).Value = "field" Then
                         m.Master = masters.FirstOrDefault(Function(f) f.Name = m.Name)
@@ -789,7 +813,7 @@ Namespace com.sun.star
         End Function
 
         Friend Overrides Function Serialize() As String
-            Dim tag = Function(m As Mark) If(m.Master Is Nothing, "bookmark", "field")
+            Dim tag = Function(m As Mark) m.Kind
             Dim result As New StringBuilder()
             For pos As Integer = 0 To body.Length
                 ' At each place: the marks that end, the empty ones, then the marks that start.
@@ -797,6 +821,7 @@ Namespace com.sun.star
                     result.Append("</" & tag(m) & ">")
                 Next
                 For Each m As Mark In marks.Where(Function(x) x.StartPos = pos).OrderByDescending(Function(x) x.EndPos)
+                    If m.Kind = "picture" Then result.Append("<picture file=""" & m.GraphicURL & """/>") : Continue For
                     result.Append("<" & tag(m) & " name=""" & If(m.Master Is Nothing, m.Name, m.Master.Name) & """>" & If(m.EndPos = pos, "</" & tag(m) & ">", ""))
                 Next
                 If pos < body.Length Then result.Append(body(pos))
@@ -813,10 +838,14 @@ Namespace com.sun.star
                     TypeText("")
                 Case "InsertBookmark"
                     Dim name As String = CStr(Arg(props, "Bookmark"))
-                    marks.RemoveAll(Function(m) m.Master Is Nothing AndAlso m.Name = name)
+                    marks.RemoveAll(Function(m) m.Kind = "bookmark" AndAlso m.Name = name)
                     marks.Add(New Mark With {.doc = Me, .Name = name, .StartPos = View.StartPos, .EndPos = View.EndPos})
                 Case "DeleteBookmark"
-                    marks.RemoveAll(Function(m) m.Master Is Nothing AndAlso m.Name = CStr(Arg(props, "Bookmark")))
+                    marks.RemoveAll(Function(m) m.Kind = "bookmark" AndAlso m.Name = CStr(Arg(props, "Bookmark")))
+                Case "InsertGraphic"
+                    Dim at As Integer = View.StartPos
+                    TypeText("")
+                    marks.Add(New Mark With {.doc = Me, .Name = "Image" & (marks.Count + 1), .GraphicURL = CStr(Arg(props, "FileName")), .StartPos = at, .EndPos = at})
                 Case "GoToStartOfDoc" : View.SetSpan(0, 0)
                 Case "GoToEndOfDoc" : View.SetSpan(body.Length, body.Length)
                 Case "StartOfDocumentSel" : View.gotoStart(True)

@@ -25,22 +25,24 @@ Public Class CourrierTests
         WaitForLine("SetReturnValue: ", "<string>DDC_CourrierOuvrir</string>", "<string>" & template & "</string>", "<string>PC0001</string>")
     End Sub
 
-    ' The same with Writer as the editor (TYPE_EDITEUR 4): the letter saved in the folder of
-    ' letters waiting holds the values.
+    ' The same with Writer as the editor (TYPE_EDITEUR 4): the letter holds the values, and its
+    ' pictures' addresses the commune's INSEE code.
     <Fact>
     Public Sub LetterIsMergedWithWriter()
         Dim template As String = Path.Combine(Path.GetTempPath(), "courrier-" & Guid.NewGuid().ToString("N") & ".ott")
-        File.WriteAllText(template, "Monsieur <field name=""NOM"">NOM</field>, <bookmark name=""ADRESSE"">ADRESSE</bookmark>.")
+        File.WriteAllText(template, "Monsieur <field name=""NOM"">NOM</field>, <bookmark name=""ADRESSE"">ADRESSE</bookmark>." &
+                                    "<picture file=""plans/_COMMUNEINSEECODE_.png""/><field name=""COMMUNEINSEECODE"">COMMUNEINSEECODE</field>")
         Dim settings As String = String.Join(ChrW(&H160), {"0", "0", "0", "0", "EDITION", "TYPE_EDITEUR", "0", "0", "4"})
         Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings), Invoke("DDC_CourrierInitialiser", template),
-            Invoke("DDC_CourrierOuvrir", template, "PC0001", "dossier", "courrier", "0", "", "Dupont", "1 rue de Lyon")))
+            Invoke("DDC_CourrierOuvrir", template, "PC0001", "dossier", "courrier", "0", "", "Dupont" & ChrW(&H160) & "75056", "1 rue de Lyon")))
 
         StartMainWindow()
 
-        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierValeursChampsSignets</string>", "<string>NOM</string>", "<string>ADRESSE</string>")
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierValeursChampsSignets</string>", "<string>NOM" & ChrW(&H160) & "COMMUNEINSEECODE</string>", "<string>ADRESSE</string>")
         WaitForLine("SetReturnValue: ", "<string>DDC_CourrierOuvrir</string>", "<string>" & template & "</string>", "<string>PC0001</string>")
         Dim letter As Object = com.sun.star.Desktop.Current.CurrentComponent
-        Assert.Equal("Monsieur Dupont, 1 rue de Lyon.", letter.Text.getString())
+        Assert.Equal("Monsieur Dupont, 1 rue de Lyon.75056", letter.Text.getString())
+        Assert.Equal("plans/75056.png", letter.getGraphicObjects().getByName(letter.getGraphicObjects().getElementNames()(0)).GraphicURL)
     End Sub
 
     ' A letter merged and printed twice, then merged and saved for deferred printing in the folder
