@@ -15,7 +15,8 @@
 ' A .csv file (or the filter "Text - txt - csv (StarCalc)") is read with its FilterFlags: the
 ' separators' codes, the text delimiter's, the character set, the first line.
 ' .uno:ExportDirectToPDF writes the plain text alone to its URL; .uno:Print writes it to
-' "Writer-PrintOut-<n>.txt" in TEMP, after a line naming the printer and the copies. Dispatch
+' "Writer-PrintOut-<n>.txt" in TEMP, after a line naming the printer and the copies. .uno:Undo
+' undoes the last change to the text and selects what it brings back. Dispatch
 ' commands and properties with no effect on the model keep what they are given (Given) and do
 ' nothing else.
 Imports System.IO
@@ -280,15 +281,15 @@ Namespace com.sun.star
         Public Property title As String
         Friend Location As String
         Private modified As Boolean
-        Private view As Controller
+        Protected viewController As Controller
         ' What the dispatch commands were last given, by command.
         Public ReadOnly Given As New Dictionary(Of String, Object)
         Friend Printer As String = "Imprimante par défaut"
 
         Public ReadOnly Property CurrentController As Controller
             Get
-                If view Is Nothing Then view = New Controller(Me)
-                Return view
+                If viewController Is Nothing Then viewController = New Controller(Me)
+                Return viewController
             End Get
         End Property
 
@@ -586,6 +587,13 @@ Namespace com.sun.star
             EndPos = Math.Max(anchorPos, position)
         End Sub
 
+        ' Follows an edit that replaced startPos to endPos with length characters: text put at
+        ' the cursor goes before it.
+        Friend Sub Follow(ByVal startPos As Integer, ByVal endPos As Integer, ByVal length As Integer)
+            Dim map = Function(p As Integer) If(p < startPos, p, If(p >= endPos AndAlso (p > startPos OrElse startPos = endPos), p + length - (endPos - startPos), startPos + length))
+            SetSpan(map(anchorPos), map(position))
+        End Sub
+
         Private Sub MoveTo(ByVal pos As Integer, ByVal expand As Boolean)
             SetSpan(If(expand, anchorPos, pos), pos)
         End Sub
@@ -677,6 +685,9 @@ Namespace com.sun.star
         Friend ReadOnly marks As New List(Of Mark)
         Friend ReadOnly masters As New List(Of FieldMaster)
         Private Shared printed As Integer
+        ' The text form before each change, for .uno:Undo.
+        Private ReadOnly undoStack As New Stack(Of String)
+        Private restoring As Boolean
 
         Private ReadOnly Property View As Cursor
             Get
@@ -722,14 +733,15 @@ Namespace com.sun.star
             Return New NamedMarks(Me, "picture")
         End Function
 
-        ' Replaces the span from startPos to endPos with text. Marks after it move; a field wholly
-        ' in a replaced span goes, and a picture inside it; a mark that starts or ends inside it
-        ' keeps the new text.
+        ' Replaces the span from startPos to endPos with text. Marks after it move; a mark wholly
+        ' in a replaced span goes with it; a mark that starts or ends inside it keeps the new text.
         Friend Sub Edit(ByVal startPos As Integer, ByVal endPos As Integer, ByVal text As String)
             text = If(text, "")
+            If startPos = endPos AndAlso text = "" Then Return
+            If Not restoring Then undoStack.Push(Serialize())
             body = body.Substring(0, startPos) & text & body.Substring(endPos)
-            marks.RemoveAll(Function(m) (m.Master IsNot Nothing AndAlso startPos < endPos AndAlso m.StartPos >= startPos AndAlso m.EndPos <= endPos) OrElse
-                                (m.Kind = "picture" AndAlso m.StartPos > startPos AndAlso m.StartPos < endPos))
+            marks.RemoveAll(Function(m) startPos < endPos AndAlso m.StartPos >= startPos AndAlso m.EndPos <= endPos AndAlso (m.StartPos < m.EndPos OrElse m.StartPos > startPos))
+            If viewController IsNot Nothing Then View.Follow(startPos, endPos, text.Length)
             Dim delta As Integer = text.Length - (endPos - startPos)
             For Each m As Mark In marks
                 Dim collapsed As Boolean = m.StartPos = m.EndPos
@@ -846,6 +858,25 @@ Namespace com.sun.star
                     Dim at As Integer = View.StartPos
                     TypeText("")
                     marks.Add(New Mark With {.doc = Me, .Name = "Image" & (marks.Count + 1), .GraphicURL = CStr(Arg(props, "FileName")), .StartPos = at, .EndPos = at})
+                Case "Undo"
+                    ' The last change undone; what it brings back is selected.
+                    If undoStack.Count = 0 Then Return
+                    Dim before As String = body
+                    restoring = True
+                    marks.Clear()
+                    masters.Clear()
+                    body = ""
+                    Parse(undoStack.Pop(), 0)
+                    restoring = False
+                    Dim same As Integer = 0, sameEnd As Integer = 0
+                    Do While same < Math.Min(before.Length, body.Length) AndAlso before(same) = body(same)
+                        same += 1
+                    Loop
+                    Do While sameEnd < Math.Min(before.Length, body.Length) - same AndAlso before(before.Length - 1 - sameEnd) = body(body.Length - 1 - sameEnd)
+                        sameEnd += 1
+                    Loop
+                    View.SetSpan(same, body.Length - sameEnd)
+                Case "SelectAll" : View.SetSpan(0, body.Length)
                 Case "GoToStartOfDoc" : View.SetSpan(0, 0)
                 Case "GoToEndOfDoc" : View.SetSpan(body.Length, body.Length)
                 Case "StartOfDocumentSel" : View.gotoStart(True)

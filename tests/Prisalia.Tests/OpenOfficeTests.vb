@@ -46,6 +46,43 @@ Public Class OpenOfficeTests
         Assert.Equal("Bonjour Jeanne Dupont," & vbLf & "de Paris.", File.ReadAllText(letter))
     End Sub
 
+    ' Records separated by ø: one copy of the template for each, a page break between.
+    <Fact>
+    Public Sub MultipleMergeGivesOneCopyPerRecord()
+        Dim template As String = Nothing
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
+            Invoke("LoadMultipleFieldsAndBookmarks", "nom" & o & "TEXTE" & o & "Dupont" & ChrW(&HF8) & "nom" & o & "TEXTE" & o & "Martin",
+                                                      "ville" & o & "TEXTE" & o & "Paris" & ChrW(&HF8) & "ville" & o & "TEXTE" & o & "Lyon"),
+            "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        Dim copies As String() = File.ReadAllText(ReplyPath("MultipleMailMerge", "lettre.ott")).Split(ChrW(12))
+        Assert.Equal({"Bonjour prenom Dupont," & vbLf & "de Paris.", "Bonjour prenom Martin," & vbLf & "de Lyon."}, copies)
+    End Sub
+
+    ' A report with breaks: the header, then for each value of the break field its break part and
+    ' a body line for each of its records, then the footer.
+    <Fact>
+    Public Sub ReportWithBreaksGroupsTheRecords()
+        Dim template As String = Path.Combine(Path.GetTempPath(), "rapport-" & Guid.NewGuid().ToString("N") & ".ott")
+        File.WriteAllText(template, "Rapport <field name=""titre"">titre</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_DEBUT_RUPTURE"">RAPPORT_DEBUT_RUPTURE</bookmark>Ville <field name=""ville"">ville</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_FIN_RUPTURE"">RAPPORT_FIN_RUPTURE</bookmark><bookmark name=""RAPPORT_DEBUT_RAPPORT"">RAPPORT_DEBUT_RAPPORT</bookmark>- <field name=""nom"">nom</field>" & vbLf &
+                                    "<bookmark name=""RAPPORT_FIN_RAPPORT"">RAPPORT_FIN_RAPPORT</bookmark>Fin <field name=""titre"">titre</field>")
+        Dim record = Function(ville As String, nom As String) String.Join("ñ", "titreòTEXTEòCourriers", "villeòTEXTEò" & ville, "nomòTEXTEò" & nom)
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
+            "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
+                String.Join("ø", record("Paris", "Dupont"), record("Paris", "Martin"), record("Lyon", "Durand")) & "</string><string>øø</string><true/><string>ville</string></arguments></invoke>",
+            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        Dim report As String() = File.ReadAllText(ReplyPath("EditReport", Path.GetFileName(template))).Split({vbLf, ChrW(12)}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"Rapport Courriers", "Ville Paris", "- Dupont", "- Martin", "Ville Lyon", "- Durand", "Fin Courriers"}, report)
+    End Sub
+
     ' The merged letter exported to PDF, saved under a path and printed twice.
     <Fact>
     Public Sub PdfSaveAndPrintAnswerWithWhatWasProduced()
