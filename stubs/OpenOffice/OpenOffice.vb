@@ -828,11 +828,12 @@ Namespace com.sun.star
             Dim tag = Function(m As Mark) m.Kind
             Dim result As New StringBuilder()
             For pos As Integer = 0 To body.Length
-                ' At each place: the marks that end, the empty ones, then the marks that start.
+                ' At each place: the marks that end, the empty ones, then the marks that start, the
+                ' longest first.
                 For Each m As Mark In marks.Where(Function(x) x.EndPos = pos AndAlso x.StartPos < pos).OrderByDescending(Function(x) x.StartPos)
                     result.Append("</" & tag(m) & ">")
                 Next
-                For Each m As Mark In marks.Where(Function(x) x.StartPos = pos).OrderByDescending(Function(x) x.EndPos)
+                For Each m As Mark In marks.Where(Function(x) x.StartPos = pos).OrderBy(Function(x) If(x.EndPos = pos, 0, 1)).ThenByDescending(Function(x) x.EndPos)
                     If m.Kind = "picture" Then result.Append("<picture file=""" & m.GraphicURL & """/>") : Continue For
                     result.Append("<" & tag(m) & " name=""" & If(m.Master Is Nothing, m.Name, m.Master.Name) & """>" & If(m.EndPos = pos, "</" & tag(m) & ">", ""))
                 Next

@@ -46,6 +46,55 @@ Public Class OpenOfficeTests
         Assert.Equal("Bonjour Jeanne Dupont," & vbLf & "de Paris.", File.ReadAllText(letter))
     End Sub
 
+    ' Text, RTF, HTML, a file and an image inserted where the cursor is, then a merge field and a
+    ' bookmark: each is reached and listed, and the saved document holds them.
+    <Fact>
+    Public Sub InsertionsBookmarksAndFieldsAreKept()
+        Dim template As String = Nothing
+        Dim saved As String = Path.Combine(Path.GetTempPath(), "insertions-" & Guid.NewGuid().ToString("N") & ".odt")
+        Dim included As String = Path.Combine(Path.GetTempPath(), "inclus-" & Guid.NewGuid().ToString("N") & ".txt")
+        File.WriteAllText(included, "[fichier]")
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
+            Invoke("InsertText", "[texte]"), Invoke("InsertTextRTF", "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0 [rtf \'e9t\'e9]}"),
+            Invoke("InsertTextHTML", "<p>[html &amp; <i>gras</i>]</p>"), Invoke("InsertFile", included),
+            Invoke("InsertImageBase64", Convert.ToBase64String({71, 73, 70}), "gif"),
+            Invoke("InsertMergeField", "champ2"), Invoke("InsertBookmark", "signet2"),
+            Invoke("GoToBookmark", "signet2"), Invoke("GoToBookmark", "absent"), Invoke("GoToMergeField", "champ2"),
+            Invoke("GetBookmarks"), Invoke("GetMergeFields"),
+            "<invoke name=""SaveDoc"" returntype=""xml""><arguments><string>" & saved & "</string><true/></arguments></invoke>"))
+
+        StartMainWindow()
+
+        WaitForLine("name=""GoToBookmark""", "<string>0</string><string>signet2</string>")
+        WaitForLine("name=""GoToBookmark""", "<string>0</string><string></string>")
+        WaitForLine("name=""GoToMergeField""", "<string>0</string><string>champ2</string>")
+        WaitForLine("name=""GetBookmarks""", "<string>0</string><string>signet2,ville</string>")
+        WaitForLine("name=""GetMergeFields""", "<string>0</string><string>champ2,prenom,nom</string>")
+        WaitFor(Function() File.Exists(saved), saved)
+        Assert.Matches("^\[texte\]\[rtf été\]\[html & gras\]\[fichier\]<picture file=""[^""]*\.gif""/><field name=""champ2"">champ2</field><bookmark name=""signet2"">signet2</bookmark>Bonjour ", File.ReadAllText(saved))
+    End Sub
+
+    ' Opened from Base64, the document comes back in Base64 with what was inserted (TEMP given as
+    ' \\tmp\…, see the Word test).
+    <Fact>
+    Public Sub OpenedFromBase64ComesBackInBase64()
+        Dim temp As String = Environ("TEMP")
+        Environment.SetEnvironmentVariable("TEMP", "\" & temp.Replace("/", "\"))
+        Try
+            Dim content As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Bonjour <bookmark name=""nom"">NOM</bookmark>."))
+            Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+                "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>",
+                Invoke("OpenDocFromBase64", content, "courrier.ott"), Invoke("InsertText", "Madame, "), Invoke("GetBase64")))
+
+            StartMainWindow()
+
+            Dim base64 As String = WaitForLine("name=""GetBase64""", "<string>0</string>", ".ott").Split({"<string>"}, StringSplitOptions.None)(2).Split(","c)(0)
+            Assert.Equal("Madame, Bonjour <bookmark name=""nom"">NOM</bookmark>.", Text.Encoding.UTF8.GetString(Convert.FromBase64String(base64)))
+        Finally
+            Environment.SetEnvironmentVariable("TEMP", temp)
+        End Try
+    End Sub
+
     ' Records separated by ø: one copy of the template for each, a page break between.
     <Fact>
     Public Sub MultipleMergeGivesOneCopyPerRecord()
