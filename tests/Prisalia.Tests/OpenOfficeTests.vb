@@ -58,20 +58,20 @@ Public Class OpenOfficeTests
             Invoke("InsertText", "[texte]"), Invoke("InsertTextRTF", "{\rtf1\ansi{\fonttbl{\f0 Arial;}}\f0 [rtf \'e9t\'e9]}"),
             Invoke("InsertTextHTML", "<p>[html &amp; <i>gras</i>]</p>"), Invoke("InsertFile", included),
             Invoke("InsertImageBase64", Convert.ToBase64String({71, 73, 70}), "gif"),
-            Invoke("InsertMergeField", "champ2"), Invoke("InsertBookmark", "signet2"),
-            Invoke("GoToBookmark", "signet2"), Invoke("GoToBookmark", "absent"), Invoke("GoToMergeField", "champ2"),
+            Invoke("InsertMergeField", "champ3"), Invoke("InsertBookmark", "signet3"),
+            Invoke("GoToBookmark", "signet3"), Invoke("GoToBookmark", "absent"), Invoke("GoToMergeField", "champ3"),
             Invoke("GetBookmarks"), Invoke("GetMergeFields"),
             "<invoke name=""SaveDoc"" returntype=""xml""><arguments><string>" & saved & "</string><true/></arguments></invoke>"))
 
         StartMainWindow()
 
-        WaitForLine("name=""GoToBookmark""", "<string>0</string><string>signet2</string>")
+        WaitForLine("name=""GoToBookmark""", "<string>0</string><string>signet3</string>")
         WaitForLine("name=""GoToBookmark""", "<string>0</string><string></string>")
-        WaitForLine("name=""GoToMergeField""", "<string>0</string><string>champ2</string>")
-        WaitForLine("name=""GetBookmarks""", "<string>0</string><string>signet2,ville</string>")
-        WaitForLine("name=""GetMergeFields""", "<string>0</string><string>champ2,prenom,nom</string>")
+        WaitForLine("name=""GoToMergeField""", "<string>0</string><string>champ3</string>")
+        WaitForLine("name=""GetBookmarks""", "<string>0</string><string>signet3,ville</string>")
+        WaitForLine("name=""GetMergeFields""", "<string>0</string><string>champ3,prenom,nom</string>")
         WaitFor(Function() File.Exists(saved), saved)
-        Assert.Matches("^\[texte\]\[rtf été\]\[html & gras\]\[fichier\]<picture file=""[^""]*\.gif""/><field name=""champ2"">champ2</field><bookmark name=""signet2"">signet2</bookmark>Bonjour ", File.ReadAllText(saved))
+        Assert.Matches("^\[texte\]\[rtf été\]\[html & gras\]\[fichier\]<picture file=""[^""]*\.gif""/><field name=""champ3"">champ3</field><bookmark name=""signet3"">signet3</bookmark>Bonjour ", File.ReadAllText(saved))
     End Sub
 
     ' Opened from Base64, the document comes back in Base64 with what was inserted (TEMP given as

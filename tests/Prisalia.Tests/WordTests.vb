@@ -155,7 +155,7 @@ Public Class WordTests
 
             StartMainWindow()
 
-            Assert.Matches("^" & Text.RegularExpressions.Regex.Escape("\" & temp.Replace("/", "\") & "\courrier") & "\d+\.dot$", ReplyPath("OpenDocFromBase64", "courrier"))
+            Assert.Matches("^" & Text.RegularExpressions.Regex.Escape("\" & temp.Replace("/", "\") & "\courrier") & "\d+\.dot$", ReplyPath("OpenDocFromBase64", "courrier", ".dot"))
             Dim reply As String = WaitForLine("name=""GetBase64""", "<string>0</string>", ".dot")
             Dim base64 As String = reply.Split({"<string>"}, StringSplitOptions.None)(2).Split(","c)(0)
             Assert.Equal("Madame, Bonjour <bookmark name=""nom"">NOM</bookmark>.", Text.Encoding.UTF8.GetString(Convert.FromBase64String(base64)).Trim())
