@@ -973,7 +973,8 @@ Namespace com.sun.star
 
         Public ReadOnly Property AbsoluteName As String
             Get
-                Return "$" & sheet.Name & "." & Sheet.CellName(Address.StartRow, Address.StartColumn) & ":" & Sheet.CellName(Address.EndRow, Address.EndColumn)
+                Return "$" & If(sheet.Name.Contains(" "), "'" & sheet.Name & "'", sheet.Name) & "." & Sheet.CellName(Address.StartRow, Address.StartColumn) &
+                    If(Address.EndRow = Address.StartRow AndAlso Address.EndColumn = Address.StartColumn, "", ":" & Sheet.CellName(Address.EndRow, Address.EndColumn))
             End Get
         End Property
 
@@ -1037,6 +1038,16 @@ Namespace com.sun.star
             End Get
         End Property
 
+        ' The rows of the used area, from A1, each an array of its cells' texts.
+        Public ReadOnly Property Data As Object()
+            Get
+                Dim used As List(Of Tuple(Of Integer, Integer)) = cells.Keys.Where(Function(k) cells(k) <> "").ToList()
+                If used.Count = 0 Then Return New Object() {}
+                Return Enumerable.Range(0, used.Max(Function(k) k.Item1) + 1).Select(
+                    Function(r) CObj(Enumerable.Range(0, used.Max(Function(k) k.Item2) + 1).Select(Function(c) CObj(Item(r, c))).ToArray())).ToArray()
+            End Get
+        End Property
+
         Public Function getCellByPosition(ByVal column As Integer, ByVal row As Integer) As CellRange
             Return New CellRange(Me, column, row, column, row)
         End Function
@@ -1045,8 +1056,15 @@ Namespace com.sun.star
             Return New CellRange(Me, left, top, right, bottom)
         End Function
 
-        ' A reference such as A2 or A2:C5.
+        ' A reference such as A2 or A2:C5, or the name of a range of this sheet.
         Public Function getCellRangeByName(ByVal reference As String) As CellRange
+            If Not Regex.IsMatch(reference.Replace("$", ""), "^[A-Za-z]{1,3}\d+(:[A-Za-z]{1,3}\d+)?$") Then
+                Dim content As String = Nothing
+                If Not book.names.TryGetValue(reference, content) Then Throw New COMException("Référence inconnue : " & reference)
+                Dim named As Match = Regex.Match(content, "^\$?(?:'([^']*)'|([^.]*))\.(.*)$")
+                If named.Groups(1).Value & named.Groups(2).Value <> Name Then Throw New COMException("Le nom " & reference & " n'est pas sur la feuille " & Name)
+                reference = named.Groups(3).Value
+            End If
             Dim parts As MatchCollection = Regex.Matches(reference.Replace("$", ""), "([A-Za-z]+)(\d+)")
             Dim first As Match = parts(0), last As Match = parts(parts.Count - 1)
             Return New CellRange(Me, ColumnIndex(first.Groups(1).Value), CInt(first.Groups(2).Value) - 1, ColumnIndex(last.Groups(1).Value), CInt(last.Groups(2).Value) - 1)
@@ -1183,6 +1201,16 @@ Namespace com.sun.star
             Return Sheets
         End Function
 
+        Public ReadOnly Property CurrentSelection As CellRange
+            Get
+                Return Selection
+            End Get
+        End Property
+
+        Public Function getCurrentSelection() As CellRange
+            Return Selection
+        End Function
+
         Public ReadOnly Property NamedRanges As NamedRanges
             Get
                 Return New NamedRanges(Me)
@@ -1237,7 +1265,7 @@ Namespace com.sun.star
 
         Friend Overrides Sub Dispatch(ByVal command As String, ByVal props As Object)
             Select Case command
-                Case "SelectData"
+                Case "SelectData", "SelectAll"
                     If Active.cells.Count > 0 Then Selection = New CellRange(Active, 0, 0, Active.cells.Keys.Max(Function(k) k.Item2), Active.cells.Keys.Max(Function(k) k.Item1))
                 Case "Copy"
                     Desktop.Current.Clipboard = Enumerable.Range(Selection.Address.StartRow, Selection.Address.EndRow - Selection.Address.StartRow + 1).Select(
@@ -1254,6 +1282,25 @@ Namespace com.sun.star
                     Dim point As String = CStr(Arg(props, "ToPoint")).Replace("$", "")
                     If point.Contains(".") Then Active = Sheets.getByName(point.Substring(0, point.LastIndexOf("."c))) : point = point.Substring(point.LastIndexOf("."c) + 1)
                     Selection = Active.getCellRangeByName(point)
+                Case "GoDown"
+                    Selection = Active.getCellByPosition(Selection.Address.StartColumn, Selection.Address.StartRow + CInt(If(Arg(props, "By"), 1)))
+                Case "InsertRows"
+                    ' Empty rows in place of the selected ones, those below moving down.
+                    Dim sheet As Sheet = Selection.sheet, first As Integer = Selection.Address.StartRow, count As Integer = Selection.Address.EndRow - first + 1
+                    For Each key As Tuple(Of Integer, Integer) In sheet.cells.Keys.Where(Function(k) k.Item1 >= first).OrderByDescending(Function(k) k.Item1).ToList()
+                        sheet.cells(Tuple.Create(key.Item1 + count, key.Item2)) = sheet.cells(key)
+                        sheet.cells.Remove(key)
+                    Next
+                Case "AutoFill"
+                    ' The selection's first row copied down to EndCell's row, its relative row references following.
+                    Dim last As CellRange = Selection.sheet.getCellRangeByName(CStr(Arg(props, "EndCell")))
+                    For column As Integer = Selection.Address.StartColumn To Selection.Address.EndColumn
+                        Dim source As String = Selection.sheet.Item(Selection.Address.StartRow, column)
+                        For row As Integer = Selection.Address.StartRow + 1 To last.Address.EndRow
+                            Dim offset As Integer = row - Selection.Address.StartRow
+                            Selection.sheet.Item(row, column) = If(source.StartsWith("="), Regex.Replace(source, "(?<![A-Za-z$])(\$?[A-Za-z]{1,3})(\d+)\b", Function(m) m.Groups(1).Value & (CInt(m.Groups(2).Value) + offset)), source)
+                        Next
+                    Next
                 Case "JumpToTable"
                     Active = sheetList(CInt(Arg(props, "Nr")) - 1)
                     Selection = Active.getCellByPosition(0, 0)

@@ -95,6 +95,51 @@ Public Class OpenOfficeTests
         End Try
     End Sub
 
+    ' A DDC grid exported with Calc as the spreadsheet (TYPE_EDITEUR 4): its hidden column left out,
+    ' numbers written with a decimal comma.
+    <Fact>
+    Public Sub DdcGridIsExportedToCalc()
+        Dim records As String = ChrW(&H2030), fields As String = ChrW(&H160)
+        Dim column = Function(label As String, type As String, format As String) String.Join(fields, Enumerable.Range(0, 17).Select(Function(i) If(i = 1, label, If(i = 5, type, If(i = 16, format, "")))))
+        Dim header As String = String.Join(records, "", column("Nom", "VARCHAR2", "1"), column("Code", "VARCHAR2", "0"), column("Surface", "NUMBER", "1"))
+        Dim data As String = String.Join(records, String.Join(fields, "Dupont", "D1", "12.5"), String.Join(fields, "Martin", "M2", "7"))
+        Dim settings As String = String.Join(fields, {"0", "0", "0", "0", "EDITION", "TYPE_EDITEUR", "0", "0", "4"})
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings), Invoke("DDC_GrilleExporterTableur", header, data)))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_GrilleExporterTableur</string>")
+        Dim sheet As Object = com.sun.star.Desktop.Current.CurrentComponent.Sheets.getByIndex(0)
+        Assert.Equal({" Nom", "Surface", "Dupont", "12,5", "Martin", "7"}, Enumerable.Range(0, 6).Select(Function(i) CStr(sheet.getCellByPosition(i Mod 2, i \ 2).String)))
+    End Sub
+
+    ' The query tool with Calc: a template with its data in Donnees (COLn names), its parameters in
+    ' Parametres and its FORMULE line filled down, one row a record.
+    <Fact>
+    Public Sub DdcQueryToolOpensWithItsDataInCalc()
+        Dim records As String = ChrW(&H2030), fields As String = ChrW(&H160)
+        Dim column = Function(label As String, type As String) String.Join(fields, Enumerable.Range(0, 17).Select(Function(i) If(i = 1, label, If(i = 5, type, If(i = 16, "1", "")))))
+        Dim template As String = Path.Combine(Path.GetTempPath(), "requete-" & Guid.NewGuid().ToString("N") & ".ots")
+        File.WriteAllText(template, String.Join(vbLf, "[Feuille Listing 1]", "Nom", "=$Donnees.A2", "[Feuille Donnees]", "[Feuille Parametres]",
+                                                "[Noms]", "FORMULE=$'Listing 1'.$A$2"))
+        Dim data As String = String.Join(records, String.Join(fields, "Dupont", "12"), String.Join(fields, "Martin", "7"), String.Join(fields, "Durand", "3"))
+        Dim parameters As String = String.Join(fields, "Commune", "=", "Lyon", "1")
+        Dim settings As String = String.Join(fields, {"0", "0", "0", "0", "EDITION", "TYPE_EDITEUR", "0", "0", "4"})
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings),
+            Invoke("DDC_RequeteurOuvrir", template, String.Join(records, "", column("Nom", "VARCHAR2"), column("Surface", "NUMBER")), data,
+                   String.Join(records, "", column("Libelle", "VARCHAR2"), column("Operateur", "VARCHAR2"), column("Valeur", "VARCHAR2"), column("Actif", "VARCHAR2")), parameters, template)))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_RequeteurOuvrir</string>")
+        Dim book As Object = com.sun.star.Desktop.Current.CurrentComponent
+        Dim rows = Function(sheet As String) CType(book.Sheets.getByName(sheet).Data, Object()).Select(Function(r) String.Join("|", CType(r, Object()))).ToArray()
+        Assert.Equal({" Nom|Surface", "Dupont|12", "Martin|7", "Durand|3"}, rows("Donnees"))
+        Assert.Equal("$Donnees.$A$2:$A$4", book.NamedRanges.getByName("COL1").Content)
+        Assert.Equal({" Libelle|Operateur|Valeur|Actif", "Commune|=|Lyon|1"}, rows("Parametres"))
+        Assert.Equal({"Nom", "=$Donnees.A2", "=$Donnees.A3", "=$Donnees.A4"}, rows("Listing 1"))
+    End Sub
+
     ' Records separated by ø: one copy of the template for each, a page break between.
     <Fact>
     Public Sub MultipleMergeGivesOneCopyPerRecord()
