@@ -731,25 +731,12 @@ Namespace Microsoft.Office.Interop.Word
         Public Sub InsertFile(ByVal FileName As String, Optional ByVal Range As Object = Nothing, Optional ByVal ConfirmConversions As Object = Nothing, Optional ByVal Link As Object = Nothing, Optional ByVal Attachment As Object = Nothing)
             Dim text As String = File.ReadAllText(FileName)
             If text.StartsWith("{\rtf") Then
-                text = Regex.Replace(text, "\\par[d]?\b ?", vbCr)
-                text = Regex.Replace(text, "\\'([0-9a-fA-F]{2})", Function(m) Encoding.GetEncoding(1252).GetString({Convert.ToByte(m.Groups(1).Value, 16)}))
                 ' Fields and bookmarks become the text form's marks.
                 text = Regex.Replace(text, "\{\\field\{\\\*\\fldinst( [^}]*)\}\{\\fldrslt ?([^}]*)\}\}", "<field code=""$1"">$2</field>")
                 text = Regex.Replace(Regex.Replace(text, "\{\\\*\\bkmkstart ([^}]*)\}", "<bookmark name=""$1"">"), "\{\\\*\\bkmkend [^}]*\}", "</bookmark>")
-                ' Groups that hold no text (font and colour tables, styles, information) go whole.
-                Do
-                    Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
-                    If Not group.Success Then Exit Do
-                    Dim depth As Integer = 0, position As Integer = group.Index
-                    Do
-                        depth += If(text(position) = "{"c, 1, If(text(position) = "}"c, -1, 0))
-                        position += 1
-                    Loop Until depth = 0
-                    text = text.Remove(group.Index, position - group.Index)
-                Loop
-                text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim(" "c)
+                text = RichText.FromRtf(text, vbCr)
             ElseIf {".htm", ".html"}.Contains(Path.GetExtension(FileName).ToLowerInvariant()) Then
-                text = Net.WebUtility.HtmlDecode(Regex.Replace(Regex.Replace(text, "<br\s*/?>|</p>", vbCr, RegexOptions.IgnoreCase), "<[^>]*>|\r?\n", "")).Trim()
+                text = RichText.FromHtml(text, vbCr)
             End If
             Dim inserted As Document = doc.Parse(text)
             doc.Insert(Start, [End], inserted)

@@ -187,10 +187,6 @@ Namespace com.sun.star
         Public Function getContainerWindow() As Window
             Return ContainerWindow
         End Function
-
-        Public Function getController() As Controller
-            Return Controller
-        End Function
     End Class
 
     Public Class Window
@@ -229,10 +225,6 @@ Namespace com.sun.star
             Return ViewCursor
         End Function
 
-        Public Function getModel() As Component
-            Return Model
-        End Function
-
         ' A text range (or cursor) selects its span; a cell range becomes the spreadsheet selection.
         Public Sub [Select](ByVal what As Object)
             If TypeOf what Is TextRange Then
@@ -266,10 +258,6 @@ Namespace com.sun.star
                 DirectCast(Model, SpreadsheetDocument).Active = value
             End Set
         End Property
-
-        Public Function getActiveSheet() As Object
-            Return ActiveSheet
-        End Function
 
         Public Sub setActiveSheet(ByVal sheet As Object)
             ActiveSheet = sheet
@@ -348,11 +336,7 @@ Namespace com.sun.star
         End Sub
 
         Public Sub storeToURL(ByVal url As String, ByVal props As Object)
-            If TypeOf Me Is TextDocument AndAlso CStr(Arg(props, "FilterName")) = "writer_pdf_Export" Then
-                File.WriteAllText(PathOf(url), DirectCast(Me, TextDocument).PlainText())
-            Else
-                File.WriteAllText(PathOf(url), Serialize())
-            End If
+            File.WriteAllText(PathOf(url), Serialize())
             modified = False
         End Sub
 
@@ -368,10 +352,6 @@ Namespace com.sun.star
         Public Sub Close(ByVal deliverOwnership As Boolean)
             Desktop.Current.Components.Remove(Me)
         End Sub
-
-        Public Function supportsService(ByVal name As String) As Boolean
-            Return name = If(TypeOf Me Is TextDocument, "com.sun.star.text.TextDocument", "com.sun.star.sheet.SpreadsheetDocument")
-        End Function
     End Class
 
     ' A bookmark or a user field over a span of the text, or a picture at a place of it.
@@ -406,10 +386,6 @@ Namespace com.sun.star
             Return Anchor
         End Function
 
-        Public Function getName() As String
-            Return Name
-        End Function
-
         Public Function supportsService(ByVal service As String) As Boolean
             Return Master IsNot Nothing AndAlso service = "com.sun.star.text.TextField.User"
         End Function
@@ -417,12 +393,6 @@ Namespace com.sun.star
         Public Function getTextFieldMaster() As FieldMaster
             Return Master
         End Function
-
-        Public ReadOnly Property TextFieldMaster As FieldMaster
-            Get
-                Return Master
-            End Get
-        End Property
     End Class
 
     Public Class FieldMaster
@@ -483,10 +453,6 @@ Namespace com.sun.star
         Public Function getElementNames() As String()
             If kind = "master" Then Return doc.masters.Select(Function(m) Prefix & m.Name).ToArray()
             Return doc.marks.Where(Function(m) m.Kind = kind).OrderBy(Function(m) m.StartPos).Select(Function(m) m.Name).ToArray()
-        End Function
-
-        Public Function getCount() As Integer
-            Return getElementNames().Length
         End Function
     End Class
 
@@ -553,20 +519,6 @@ Namespace com.sun.star
         Public Function getStart() As TextRange
             Return Start
         End Function
-
-        Public Function getEnd() As TextRange
-            Return [End]
-        End Function
-
-        Public ReadOnly Property Text As DocumentText
-            Get
-                Return New DocumentText(doc)
-            End Get
-        End Property
-
-        Public Function getText() As DocumentText
-            Return Text
-        End Function
     End Class
 
     ' A text cursor or the view cursor: a selection from Anchor to Position.
@@ -607,26 +559,11 @@ Namespace com.sun.star
             Return True
         End Function
 
-        Public Function goLeft(ByVal count As Integer, ByVal expand As Boolean) As Boolean
-            MoveTo(position - count, expand)
-            Return True
-        End Function
-
         ' A line is a paragraph here.
         Public Function goUp(ByVal count As Integer, ByVal expand As Boolean) As Boolean
             Dim pos As Integer = position
             For i As Integer = 1 To count
                 pos = If(pos = 0, 0, doc.body.LastIndexOf(vbLf, Math.Max(0, doc.body.LastIndexOf(vbLf, pos - 1) - 1)) + 1)
-            Next
-            MoveTo(pos, expand)
-            Return True
-        End Function
-
-        Public Function goDown(ByVal count As Integer, ByVal expand As Boolean) As Boolean
-            Dim pos As Integer = position
-            For i As Integer = 1 To count
-                Dim nextLine As Integer = doc.body.IndexOf(vbLf, pos)
-                pos = If(nextLine < 0, doc.body.Length, nextLine + 1)
             Next
             MoveTo(pos, expand)
             Return True
@@ -774,22 +711,9 @@ Namespace com.sun.star
         Friend Overrides Sub Read(ByVal file As String, ByVal filter As String, ByVal flags As String)
             Dim text As String = IO.File.ReadAllText(file, Encoding.UTF8)
             If filter = "Rich Text Format" OrElse text.StartsWith("{\rtf") Then
-                text = Regex.Replace(text, "\\par[d]?\b ?", vbLf)
-                text = Regex.Replace(text, "\\'([0-9a-fA-F]{2})", Function(m) Encoding.GetEncoding(1252).GetString({Convert.ToByte(m.Groups(1).Value, 16)}))
-                ' Groups that hold no text (font and colour tables, styles, information) go whole.
-                Do
-                    Dim group As Match = Regex.Match(text, "\{\\(\*|fonttbl|colortbl|stylesheet|info)")
-                    If Not group.Success Then Exit Do
-                    Dim depth As Integer = 0, position As Integer = group.Index
-                    Do
-                        depth += If(text(position) = "{"c, 1, If(text(position) = "}"c, -1, 0))
-                        position += 1
-                    Loop Until depth = 0
-                    text = text.Remove(group.Index, position - group.Index)
-                Loop
-                text = Regex.Replace(text, "\\[a-z]+-?\d* ?|[{}]|\r?\n", "").Trim()
+                text = RichText.FromRtf(text, vbLf).Trim()
             ElseIf filter = "HTML (StarWriter)" OrElse {".htm", ".html"}.Contains(Path.GetExtension(file).ToLowerInvariant()) Then
-                text = Net.WebUtility.HtmlDecode(Regex.Replace(Regex.Replace(text, "<br\s*/?>|</p>", vbLf, RegexOptions.IgnoreCase), "<[^>]*>|\r?\n", "")).Trim()
+                text = RichText.FromHtml(text, vbLf)
             End If
             Parse(text.Replace(vbCrLf, vbLf), 0)
         End Sub
@@ -951,15 +875,6 @@ Namespace com.sun.star
             End Get
             Set(ByVal v As Object)
                 [String] = Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
-            End Set
-        End Property
-
-        Public Property Formula As String
-            Get
-                Return [String]
-            End Get
-            Set(ByVal value As String)
-                [String] = value
             End Set
         End Property
 
@@ -1131,10 +1046,6 @@ Namespace com.sun.star
             Return book.sheetList.Count
         End Function
 
-        Public Function getElementNames() As String()
-            Return book.sheetList.Select(Function(s) s.Name).ToArray()
-        End Function
-
         Public Sub insertNewByName(ByVal name As String, ByVal position As Integer)
             book.sheetList.Insert(position, New Sheet With {.Name = name, .book = book})
         End Sub
@@ -1143,10 +1054,6 @@ Namespace com.sun.star
     Public Class NamedRange
         Public Property Name As String
         Public Property Content As String
-
-        Public Function getContent() As String
-            Return Content
-        End Function
     End Class
 
     Public Class NamedRanges
@@ -1196,10 +1103,6 @@ Namespace com.sun.star
                 Return New Sheets(Me)
             End Get
         End Property
-
-        Public Function getSheets() As Sheets
-            Return Sheets
-        End Function
 
         Public ReadOnly Property CurrentSelection As CellRange
             Get
