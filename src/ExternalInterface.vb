@@ -212,7 +212,11 @@ Module ExternalInterface
                         values(i) = CTypeDynamic(arguments(i), parameterType)
                     End If
                 Next
-                Return method.Invoke(target.Item1, values)
+                Dim result As Object = method.Invoke(target.Item1, values)
+                ' A Sub of the API modules (GetParameter) gives its value through its ByRef String.
+                Dim given As ParameterInfo = parameters.FirstOrDefault(Function(p) p.ParameterType Is GetType(String).MakeByRefType())
+                If method.ReturnType Is GetType(Void) AndAlso target.Item1 Is Nothing AndAlso given IsNot Nothing Then Return values(given.Position)
+                Return result
             Next
         Next
         Throw New MissingMethodException("Fonction inconnue : " & name)

@@ -70,12 +70,12 @@ Public Class FlashApplication
     End Sub
 
     ''' <summary>
-    ''' Calls the movie's function with the arguments; False when the movie could not be reached.
+    ''' Calls the movie's function with the arguments; True when the movie answers true, False when it
+    ''' answers false, undefined or null, or could not be reached.
     ''' </summary>
     Protected Overrides Function SendMessageToContainer(ByVal scriptName As String, ByVal args() As Object) As Boolean
         Try
-            applicationContainer.CallFunction(ExternalInterface.InvokeXML(scriptName, If(args, New Object() {})))
-            Return True
+            Return applicationContainer.CallFunction(ExternalInterface.InvokeXML(scriptName, If(args, New Object() {}))) = "<true/>"
         Catch ex As Exception
             Return False
         End Try

@@ -49,6 +49,7 @@ Partial Class FrmApplication
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         Me.Location = New System.Drawing.Point(7, 29)
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "FrmApplication"

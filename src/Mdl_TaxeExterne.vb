@@ -398,8 +398,8 @@ DDC_TaxeChoixModeleErr:
         Dim cParamAlig As String = ""
         Dim tRetour(4) As String
 
-        prevX = PixelsToTwipsX(oForm.Left)
-        prevY = PixelsToTwipsY(oForm.Top)
+        prevX = oForm.Left
+        prevY = oForm.Top
 
         I = prevX
         J = prevY
@@ -425,8 +425,8 @@ DDC_TaxeChoixModeleErr:
             oForm.Top = J
 
             Call EffacerBarreControle(oForm.Handle.ToInt32)
-            oForm.Height = iHeight * TwipsPerPixelY()
-            oForm.Width = iWidth * TwipsPerPixelX()
+            oForm.Height = iHeight
+            oForm.Width = iWidth
             Call FormOnTop(myDDC_MDI.Handle.ToInt32, True)
 
         End If

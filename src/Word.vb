@@ -167,7 +167,7 @@ Partial Friend Class Word
                                 End If
                                 rowValue(lineId) = Replace(rowValue(lineId), APIOffice.SEP_BOOKMARK_TAB_COL_SAISIE_CLIENT, APIOffice.SEP_BOOKMARK_TAB_COL)
                                 rowValue(lineId) = Replace(rowValue(lineId), APIOffice.SEP_BOOKMARK_TAB_LINE_SAISIE_CLIENT, APIOffice.SEP_BOOKMARK_TAB_LINE)
-                                APIOffice.myWriter.InsertText(rowValue(lineId), Nothing)
+                                APIOffice.myWriter.InsertText(rowValue(lineId), Nothing, lineId < UBound(rowValue))
                             Next lineId
                         Else
                             'Insere un blanc, ca ne sert à rien d'écrire sa valeur du premier enregistrement sans le multi dans le texte

@@ -205,18 +205,39 @@ Public Class MainWindowTests
         Assert.Contains(Messages, Function(m) m.Contains(version.Major & "." & version.Minor & "." & version.Build & "." & version.Revision & vbNewLine & "Patch: "))
     End Sub
 
-    ' Quitting asks every application to close, and the window stays while they are open.
+    ' A movie that does not answer true to Quitter lets its tab close: a click on the tab's close
+    ' zone closes that tab, and closing the main window closes every application (EXIT to the
+    ' connector) and then the window.
     <Fact>
-    Public Sub QuittingAsksEveryApplicationToClose()
-        Favourites("Bureau", "Bureau", "Oxalisñ" & Harness.Movie("TorririaDesktop.swf"), "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf"))
-        StartMainWindow()
-        Dim asked As Func(Of Integer) = Function() Output.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.StartsWith("CallFunction: <invoke name=""Quitter"""))
-        Dim before As Integer = asked()
+    Public Sub QuitterAnswerDecidesTheClose()
+        Favourites("Bureau", "Bureau", "Oxalisñ" & Harness.Movie("TorririaDesktop.swf"), "Tulipe", "Tulipeñ" & Harness.Movie("Tulipe.swf"), "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf"))
+        Dim manager As ApplicationManager = StartMainWindow()
+        OnUi(Sub()
+                 Form().FavoritesButton.PerformClick()
+                 Form().FavoritesMenuStrip1.Items("Tulipe").PerformClick()
+             End Sub)
+        Dim asked As Func(Of String, Integer) = Function(name) Output.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.StartsWith("CallFunction: <invoke name=""" & name & """"))
+        Dim before As Integer = asked("Quitter"), exits As Integer = asked("EXIT")
 
-        OnUi(Sub() Form().Close())
+        OnUi(Sub()
+                 Dim page As Control = CType(manager.GetApplicationByName("Tulipe"), Control)
+                 While Not TypeOf page Is TabPage
+                     page = page.Parent
+                 End While
+                 Dim tabs As TabControlContext = CType(page.Parent, TabControlContext)
+                 tabs.SelectedTab = CType(page, TabPage)
+                 Dim zone As Drawing.Rectangle = tabs.GetTabRect(tabs.SelectedIndex)
+                 GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tabs, {New MouseEventArgs(MouseButtons.Left, 1, zone.Right - 2, zone.Top + 5, 0)})
+             End Sub)
+        Assert.Equal(before + 1, asked("Quitter"))
+        Assert.Null(OnUi(Function() manager.GetApplicationByName("Tulipe")))
+        Assert.NotNull(OnUi(Function() manager.GetApplicationByName("Bureau")))
 
-        WaitFor(Function() asked() = before + 2, "the tab and the pastille asked to quit")
-        Assert.True(OnUi(Function() Form().Visible))
+        Dim main As PrisaliaMainForm = OnUi(Function() Form())
+        OnUi(Sub() main.Close())
+        Assert.Equal(before + 3, asked("Quitter"))
+        Assert.Equal(exits + 1, asked("EXIT"))
+        Assert.True(OnUi(Function() main.IsDisposed))
     End Sub
 
 End Class

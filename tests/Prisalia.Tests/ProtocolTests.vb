@@ -111,4 +111,51 @@ Public Class ProtocolTests
         WaitForLine("CallFunction: ", "name=""DDC_ErreurContainer""", "<string>DDC_ArreteListeModele</string><string>9</string>")
     End Sub
 
+    ' GetParameter answers what SetParameters stored, and its default when the item is absent.
+    <Fact>
+    Public Sub GetParameterAnswersTheStoredValue()
+        Dim folder As String = "/tmp/modeles-" & Guid.NewGuid().ToString("N")
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            Invoke("SetParameters", "0ð0ð0ð0ðEDITIONðREP_MODELEð0ð0ð" & folder),
+            Invoke("GetParameter", "EDITION", "REP_MODELE", ""), Invoke("GetParameter", "EDITION", "ABSENT", "", folder & "-defaut")))
+
+        StartMainWindow()
+
+        WaitForLine("name=""GetParameter""", "<string>0</string><string>" & folder & "</string>")
+        WaitForLine("name=""GetParameter""", "<string>0</string><string>" & folder & "-defaut</string>")
+    End Sub
+
+    ' OpenApplication shows the movie's window at the top and left given.
+    <Fact>
+    Public Sub OpenApplicationPlacesItsWindow()
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            Invoke("OpenApplication", Harness.Movie("carnet.swf"), "", "Carnet", "100", "150", "420", "310")))
+
+        StartMainWindow()
+
+        Dim window As FrmApplication = WaitForWindow(Of FrmApplication)()
+        WaitFor(Function() window.Visible, "the window shown")
+        Assert.Equal(New Drawing.Point(150, 100), OnUi(Function() window.Location))
+    End Sub
+
+    ' DDC_TaxeEntrer sizes the DDC window in pixels and keeps its place; DDC_TaxeSortir puts it
+    ' back there.
+    <Fact>
+    Public Sub TaxWindowIsSizedInPixelsAndPutBack()
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", ""), Invoke("DDC_TaxeEntrer", "800", "600"), Invoke("DDC_TaxeSortir")))
+        Dim main As PrisaliaMainForm = OnUi(Function() Prisalia.My.MyProject.Forms.PrisaliaMainForm)
+        OnUi(Sub()
+                 main.StartPosition = FormStartPosition.Manual
+                 main.Location = New Drawing.Point(40, 30)
+             End Sub)
+
+        StartMainWindow()
+
+        Dim size As String() = WaitForLine("SetReturnValue: ", "<string>DDC_TaxeEntrer</string>").Split({"<string>"}, StringSplitOptions.None)
+        Assert.InRange(CInt(size(2).Split("<"c)(0)), 780, 800)
+        Assert.InRange(CInt(size(3).Split("<"c)(0)), 570, 600)
+        WaitForLine("SetReturnValue: ", "<string>DDC_TaxeSortir</string>")
+        Assert.Equal(New Drawing.Point(40, 30), OnUi(Function() main.Location))
+    End Sub
+
 End Class

@@ -124,7 +124,7 @@ Public Class WordTests
                                     "<table><bookmark name=""liste"">Nom</bookmark>" & vbTab & "Ville</table>" & vbLf &
                                     "<bookmark name=""plan"">PLAN</bookmark>|<bookmark name=""annexe"">ANNEXE</bookmark>")
         Dim image As String = Convert.ToBase64String({137, 80, 78, 71})
-        Dim bookmarks As String = String.Join("ñ", "villeòTEXTEòParis", "noteòTEXTEòa{OPERISFRAMEWORK_O_GRAVE}b{OPERISFRAMEWORK_CRLF}c",
+        Dim bookmarks As String = String.Join("ñ", "villeòTEXTEòParis", "noteòTEXTEòa{OPERISFRAMEWORK_O_GRAVE}b{OPERISFRAMEWORK_CRLF}c" & vbLf & "d",
                                               "listeòTABLEAUòDupont" & vbTab & "Paris" & vbLf & "Martin" & vbTab & "Lyon", "planòIMAGEòpng_" & image,
                                               "annexeòDOCUMENTò4?<p>Texte <b>gras</b></p>")
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
@@ -136,9 +136,9 @@ Public Class WordTests
 
         Dim letter As String() = File.ReadAllText(ReplyPath("Mailmerge", "regles.doc")).Split({Environment.NewLine}, StringSplitOptions.None)
         Assert.Equal("Dupontñfils habite Paris (Paris).", letter(0))
-        Assert.Equal({"aòb", "c"}, letter.Skip(1).Take(2))
-        Assert.Equal({"<table>Nom" & vbTab & "Ville", "Dupont" & vbTab & "Paris", "Martin" & vbTab & "Lyon</table>"}, letter.Skip(3).Take(3))
-        Assert.Matches("^<picture file=""[^""]*\.png""/>\|Texte gras", letter(6))
+        Assert.Equal({"aòb", "c", "d"}, letter.Skip(1).Take(3))
+        Assert.Equal({"<table>Nom" & vbTab & "Ville", "Dupont" & vbTab & "Paris", "Martin" & vbTab & "Lyon</table>"}, letter.Skip(4).Take(3))
+        Assert.Matches("^<picture file=""[^""]*\.png""/>\|Texte gras", letter(7))
     End Sub
 
     ' Opened from Base64, the document comes back in Base64 with what was inserted; a path is
