@@ -184,8 +184,9 @@ MsgErr:
                 End If
             End If
         End If
-        ' An empty text sends nothing and returns False in both branches.
-        If ok Then
+        ' An empty text sends nothing and returns False in both branches. The text is poked when this
+        ' program is the client (serclSigIsServer), and advised when it is the server.
+        If ok And serclSigIsServer Then
             If Not Vide(elements) Then
                 ' Sends the text to the SIG_SEND item with a 6000 ms timeout.
                 ddeClient.Poke(serclSigSend, elements, 6000)
@@ -481,6 +482,7 @@ MsgErr:
         'DDC_ListeDossierParParcelleInitialiser
         If command = UCase("DDC_ListeDossierParParcelleInitialiser") Then
             APPIA_ListeDossierParParcelleInitialiser()
+            DDC_ListeDossierParParcelleInitialiser()
         ElseIf command = UCase("DDC_ListeDossierParParcelleAjouter") Then
             ' Read after the command name, taking the argument up to the closing ")".
             val = DDE.DecomposerLigneReceptionDDE("", ")", ")")
@@ -488,8 +490,10 @@ MsgErr:
             ' "Y".
             If InStr(1, val, SEP_PARAM) > 0 Then val = Split(val, SEP_PARAM)(1)
             APPIA_ListeDossierParParcelleAjouter(val)
+            DDC_ListeDossierParParcelleAjouter(val)
         ElseIf command = UCase("DDC_ListeDossierParParcelleSelectionner") Then
             APPIA_ListeDossierParParcelleSelectionner()
+            DDC_ListeDossierParParcelleSelectionner()
         End If
 Exit_:
         Exit Sub

@@ -27,9 +27,11 @@ Public Class ServeurNdde
     End Function
 
     Protected Overrides Sub OnAfterConnect(ByVal conversation As NDde.Server.DdeConversation)
+        serclSigIsConnected = True
     End Sub
 
     Protected Overrides Sub OnDisconnect(ByVal conversation As NDde.Server.DdeConversation)
+        serclSigIsConnected = False
         System.Console.WriteLine("OnDisconnect:".PadRight(16) + " Service='" + conversation.Service + "' Topic='" + conversation.Topic + "' Handle=" + conversation.Handle.ToString())
 
     End Sub

@@ -15,7 +15,9 @@ Imports NDde.Server
 Module GisStandIn
 
     Private ReadOnly values As New Dictionary(Of String, String)
-    Private ReadOnly clients As New List(Of DdeClient)
+    ' Its conversations with other programs, one a service and topic, held open as a GIS holds its
+    ' links.
+    Private ReadOnly clients As New Dictionary(Of String, DdeClient)
 
     Private Class GisServer
         Inherits DdeServer
@@ -73,18 +75,19 @@ Module GisStandIn
             Try
                 Select Case words(0)
                     Case "execute", "poke", "listen"
-                        Dim client As New DdeClient(words(1), words(2))
-                        client.Connect()
+                        Dim client As DdeClient = Nothing
+                        If Not clients.TryGetValue(words(1) & vbTab & words(2), client) Then
+                            client = New DdeClient(words(1), words(2))
+                            client.Connect()
+                            AddHandler client.Advise, Sub(sender, e) Say("ADVISE " & e.Item & " " & e.Text.TrimEnd(ControlChars.NullChar))
+                            clients.Add(words(1) & vbTab & words(2), client)
+                        End If
                         If words(0) = "execute" Then
                             client.Execute(words(3), 6000)
-                            client.Disconnect()
                         ElseIf words(0) = "poke" Then
                             client.Poke(words(3), words(4), 6000)
-                            client.Disconnect()
                         Else
-                            AddHandler client.Advise, Sub(sender, e) Say("ADVISE " & e.Item & " " & e.Text.TrimEnd(ControlChars.NullChar))
                             client.StartAdvise(words(3), 1, True, 6000)
-                            clients.Add(client)
                         End If
                     Case "advise"
                         SyncLock values

@@ -75,11 +75,17 @@ Public Class DdeTests
         Return flash.Requests.Single()
     End Function
 
-    ' Server mode: the GIS advises the program's item DDESEND and pokes its item DDEGET.
+    ' Server mode: the GIS advises the program's item DDESEND and pokes its item DDEGET; once it
+    ' is connected, the permits program (SIG_PATH) is not started again.
     <Fact>
     Public Sub SerclTextGoesBothWaysWhenTheProgramServes()
+        Dim started As String = Path.Combine(Path.GetTempPath(), "serclurba-" & Guid.NewGuid().ToString("N"))
+        Dim program As String = started & ".sh"
+        File.WriteAllText(program, "#!/bin/sh" & vbLf & "touch " & started & vbLf)
+        Process.Start("chmod", "+x " & program).WaitForExit()
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
-            Invoke("SetParameters", ApiParameters("DDE", "MODE", "3", "DDE_SERCLURBA", "SIG_CONNECT", "Torriria Connect", "DDE_SERCLURBA", "SIG_TOPIC", "SERCL", "DDE_SERCLURBA", "SIG_SEND", "DDESEND", "DDE_SERCLURBA", "SIG_GET", "DDEGET"))))
+            Invoke("SetParameters", ApiParameters("DDE", "MODE", "3", "DDE_SERCLURBA", "SIG_CONNECT", "Torriria Connect", "DDE_SERCLURBA", "SIG_TOPIC", "SERCL", "DDE_SERCLURBA", "SIG_SEND", "DDESEND",
+                                                  "DDE_SERCLURBA", "SIG_GET", "DDEGET", "DDE_SERCLURBA", "SIG_PATH", program))))
         Dim replies As Func(Of Integer) = Function() Output.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("name=""SetParameters"""))
         Dim before As Integer = replies()
         StartMainWindow()
@@ -91,6 +97,8 @@ Public Class DdeTests
         gisProgram.WaitForLine("ADVISE DDESEND bonjour")
         gisProgram.Tell("poke", "Torriria Connect", "SERCL", "DDEGET", "retour")
         Assert.Contains("<string>0</string><string>retour</string>", OnUi(Function() Request("SERCL_Recevoir")))
+        Threading.Thread.Sleep(500)
+        Assert.False(File.Exists(started))
     End Sub
 
     ' Client mode: the program pokes the GIS's item SIG_SEND and advises its item SIG_GET.
@@ -108,8 +116,8 @@ Public Class DdeTests
         WaitFor(Function() Request("SERCL_Recevoir").Contains("<string>0</string><string>retour</string>"), "SERCL_Recevoir")
     End Sub
 
-    ' The DDC movie frames the GIS map on one parcel, then on several; the GIS's own commands
-    ' reach the program's reception.
+    ' The DDC movie frames the GIS map on one parcel, then on several; the GIS's list of folders
+    ' by parcel reaches the DDC movie, pushed command by command.
     <Fact>
     Public Sub DdcMovieFramesTheGisOnParcels()
         gisProgram = New Gis("GeoCarto")
@@ -126,7 +134,11 @@ Public Class DdeTests
         gisProgram.WaitForLine("EXECUTE CARTO SIG_ParcelleAjouter(75056#75056-000-CD-0345)")
         gisProgram.Tell("execute", "DDCV3", "CARTO", "DDC_ListeDossierParParcelleInitialiser")
         gisProgram.Tell("execute", "DDCV3", "CARTO", "DDC_ListeDossierParParcelleAjouter(75056#75056-000-AB-0012)")
-        Assert.Equal("75056-000-AB-0012", APISig.CLI_Reception)
+        gisProgram.Tell("execute", "DDCV3", "CARTO", "DDC_ListeDossierParParcelleAjouter(69123#69123-000-BC-0045)")
+        gisProgram.Tell("execute", "DDCV3", "CARTO", "DDC_ListeDossierParParcelleSelectionner")
+        Assert.Equal({Invoke("DDC_ListeDossierParParcelleInitialiser"), Invoke("DDC_ListeDossierParParcelleAjouter", "75056-000-AB-0012"),
+                      Invoke("DDC_ListeDossierParParcelleAjouter", "69123-000-BC-0045"), Invoke("DDC_ListeDossierParParcelleSelectionner")},
+                     Output.Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.StartsWith("CallFunction: <invoke name=""DDC_ListeDossier")).Select(Function(l) l.Substring(14).TrimEnd()))
     End Sub
 
     ' A partner's parcel reference template: department, separator, commune, separator, prefix,
