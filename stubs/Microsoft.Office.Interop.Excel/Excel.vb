@@ -5,7 +5,8 @@
 '   [Feuille NAME]          then one line a row, its cells separated by tabs,
 '   [Noms]                  then one line a name: NAME=SHEET!R1C1:R2C2.
 ' Any other file opens as delimited text (";" by default, or the delimiter given), as OpenText,
-' QueryTables and TextToColumns read it. Window members keep what they are given.
+' QueryTables and TextToColumns read it. While Visible is True the application shows a window
+' titled with its Caption; other window members keep what they are given.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
@@ -31,7 +32,6 @@ Namespace Microsoft.Office.Interop.Excel
     <ProgId("Excel.Application")>
     Public Class Application
         Public ReadOnly Property Workbooks As New Workbooks(Me)
-        Public Property Visible As Boolean
         Public Property WindowState As Integer
         Public Property ScreenUpdating As Boolean = True
         Public Property DisplayAlerts As Boolean = True
@@ -47,6 +47,19 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub New()
             Running.Add(Me)
         End Sub
+
+        ' Excel's window, titled with its Caption, shown while Visible is True.
+        Private window As Windows.Forms.Form
+
+        Public Property Visible As Boolean
+            Get
+                Return window IsNot Nothing AndAlso Not window.IsDisposed AndAlso window.Visible
+            End Get
+            Set(ByVal value As Boolean)
+                If value AndAlso (window Is Nothing OrElse window.IsDisposed) Then window = New Windows.Forms.Form With {.Text = Caption, .ShowInTaskbar = False}
+                If window IsNot Nothing AndAlso Not window.IsDisposed Then window.Visible = value
+            End Set
+        End Property
 
         Public ReadOnly Property Application As Application
             Get
@@ -390,9 +403,9 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' A1 references, "A:A" columns, "A1:C3" areas, or the name of a range.
         Public Function Range(ByVal Cell1 As Object, Optional ByVal Cell2 As Object = Nothing) As Range
-            If TypeOf Cell1 Is Range Then
-                Dim first As Range = CType(Cell1, Range)
-                Dim last As Range = If(Cell2 Is Nothing, first, CType(Cell2, Range))
+            If TypeOf Cell1 Is Range OrElse TypeOf Cell2 Is Range Then
+                Dim first As Range = If(TypeOf Cell1 Is Range, CType(Cell1, Range), Range(Cell1))
+                Dim last As Range = If(Cell2 Is Nothing, first, If(TypeOf Cell2 Is Range, CType(Cell2, Range), Range(Cell2)))
                 Return New Range(Me, first.Row, first.Column, last.Row + last.Rows.Count - 1, last.Column + last.Columns.Count - 1)
             End If
             Dim reference As String = CStr(Cell1)

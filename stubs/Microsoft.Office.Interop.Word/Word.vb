@@ -13,7 +13,8 @@
 '   without its tags.
 ' Selection.Copy puts the selection on the system clipboard as text and as RTF.
 ' ExportAsFixedFormat writes the plain text alone; PrintOut writes it to "Word-PrintOut-<n>.txt" in
-' TEMP, after a line naming the printer and the copies. MailMerge.Execute makes a new document, one
+' TEMP, after a line naming the printer and the copies; the print dialog, shown, prints as PrintOut
+' does with one copy. MailMerge.Execute makes a new document, one
 ' copy of the main one for each record of its data source (a header line of field names, then one
 ' line a record; fields separated by a tab, "|" or ";", values in optional double quotes), with each
 ' MERGEFIELD's result set to the record's value. Window, view and formatting members keep what
@@ -103,7 +104,7 @@ Namespace Microsoft.Office.Interop.Word
         Public ReadOnly Property Caption As String = "Word"
         Public ReadOnly Property Version As String = "16.0"
         Public ReadOnly Property ActiveWindow As New Window()
-        Public ReadOnly Property Dialogs As New Dialogs()
+        Public ReadOnly Property Dialogs As New Dialogs(Me)
         Friend activeDoc As Document
 
         Public ReadOnly Property Application As Application
@@ -211,17 +212,31 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Dialogs
+        Private ReadOnly word As Application
+
+        Friend Sub New(ByVal word As Application)
+            Me.word = word
+        End Sub
+
         Default Public ReadOnly Property Item(ByVal index As Object) As Dialog
             Get
-                Return New Dialog()
+                Return New Dialog(word)
             End Get
         End Property
     End Class
 
-    ' The print dialog: no user here, so it answers as a cancel.
+    ' The print dialog, answered as when its OK is pressed: the active document is printed with
+    ' PrintOut's defaults (one copy).
     Public Class Dialog
+        Private ReadOnly word As Application
+
+        Friend Sub New(ByVal word As Application)
+            Me.word = word
+        End Sub
+
         Public Function Show(Optional ByVal TimeOut As Object = Nothing) As Integer
-            Return 0
+            word.ActiveDocument.PrintOut()
+            Return -1
         End Function
     End Class
 
@@ -467,7 +482,7 @@ Namespace Microsoft.Office.Interop.Word
             Dim keyword As String = If(CInt(Type) = WdFieldType.wdFieldIncludeText, "INCLUDETEXT", "MERGEFIELD")
             Dim shown As String = If(keyword = "MERGEFIELD", "«" & CStr(Text) & "»", "")
             Dim f As New Field With {.doc = doc, .codeText = " " & keyword & " " & CStr(Text) & " "}
-            doc.Replace(Range.Start, Range.End, shown)
+            doc.Replace(Range.Start, Range.End, shown, True)
             f.spanStart = Range.Start
             f.spanEnd = Range.Start + shown.Length
             doc.Edit(Sub() doc.fieldList.Add(f))
@@ -510,7 +525,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Public Function AddPicture(ByVal FileName As String, Optional ByVal LinkToFile As Object = Nothing, Optional ByVal SaveWithDocument As Object = Nothing, Optional ByVal Range As Object = Nothing) As InlineShape
             Dim at As Integer = doc.selection.Start
-            doc.Replace(at, doc.selection.End, ChrW(&HFFFC))
+            doc.Replace(at, doc.selection.End, ChrW(&HFFFC), True)
             Dim picture As New InlineShape With {.doc = doc, .FileName = FileName, .spanStart = at, .spanEnd = at + 1}
             doc.Edit(Sub() doc.pictureList.Add(picture))
             Return picture
@@ -619,7 +634,7 @@ Namespace Microsoft.Office.Interop.Word
         ' A CR LF pair is one paragraph mark.
         Public Sub TypeText(ByVal Text As String)
             Text = Text.Replace(vbCrLf, vbCr)
-            doc.Replace(Start, [End], Text)
+            doc.Replace(Start, [End], Text, True)
             SetRange(Start + Text.Length, Start + Text.Length)
         End Sub
 
@@ -739,7 +754,7 @@ Namespace Microsoft.Office.Interop.Word
                 text = RichText.FromHtml(text, vbCr)
             End If
             Dim inserted As Document = doc.Parse(text)
-            doc.Insert(Start, [End], inserted)
+            doc.Insert(Start, [End], inserted, True)
             SetRange(Start + inserted.body.Length, Start + inserted.body.Length)
         End Sub
 
@@ -967,7 +982,9 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         ' Replaces the text between start and end, moving the spans that follow.
-        Friend Sub Replace(ByVal start As Integer, ByVal finish As Integer, ByVal text As String)
+        ' Text typed at the insertion point goes after a span that ends there, as in Word; text put in
+        ' a span's own range stays the span's.
+        Friend Sub Replace(ByVal start As Integer, ByVal finish As Integer, ByVal text As String, Optional ByVal typed As Boolean = False)
             Edit(Sub()
                      body.Remove(start, finish - start).Insert(start, text)
                      Dim shift As Integer = text.Length - (finish - start)
@@ -978,6 +995,7 @@ Namespace Microsoft.Office.Interop.Word
                      pictureList.RemoveAll(gone)
                      tableList.RemoveAll(gone)
                      For Each s As Span In Spans()
+                         If typed AndAlso start = finish AndAlso s.spanStart < start AndAlso s.spanEnd = start AndAlso Not TypeOf s Is Table Then Continue For
                          If s.spanStart >= finish AndAlso s.spanStart > start Then s.spanStart += shift Else If s.spanStart > start Then s.spanStart = start
                          If s.spanEnd >= finish Then s.spanEnd += shift Else If s.spanEnd > start Then s.spanEnd = start + text.Length
                      Next
@@ -985,8 +1003,8 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         ' Puts another document's text and spans in place of the text between start and end.
-        Friend Sub Insert(ByVal start As Integer, ByVal finish As Integer, ByVal other As Document)
-            Replace(start, finish, other.body.ToString())
+        Friend Sub Insert(ByVal start As Integer, ByVal finish As Integer, ByVal other As Document, Optional ByVal typed As Boolean = False)
+            Replace(start, finish, other.body.ToString(), typed)
             For Each b As Bookmark In other.bookmarkList
                 bookmarkList.Add(New Bookmark With {.doc = Me, .Name = b.Name, .spanStart = b.spanStart + start, .spanEnd = b.spanEnd + start})
             Next

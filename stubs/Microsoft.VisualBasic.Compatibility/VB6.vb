@@ -54,7 +54,9 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
             Return CType(source.Clone(), Array)
         End Function
 
+        ' As VB6's Format, a string that holds a number is formatted as that number.
         Public Function Format(ByVal expression As Object, Optional ByVal style As String = "") As String
+            If TypeOf expression Is String AndAlso IsNumeric(expression) Then expression = CDbl(expression)
             Return Strings.Format(expression, style)
         End Function
     End Module

@@ -14,6 +14,7 @@
 '   [Noms]          then one line a name: NAME=CONTENT.
 ' A .csv file (or the filter "Text - txt - csv (StarCalc)") is read with its FilterFlags: the
 ' separators' codes, the text delimiter's, the character set, the first line.
+' .uno:SaveAs writes the document in its text form to its URL, as storeAsURL does.
 ' .uno:ExportDirectToPDF writes the plain text alone to its URL; .uno:Print writes it to
 ' "Writer-PrintOut-<n>.txt" in TEMP, after a line naming the printer and the copies. .uno:Undo
 ' undoes the last change to the text and selects what it brings back. Dispatch
@@ -161,7 +162,7 @@ Namespace com.sun.star
             Dim doc As Component = frame.Controller.Model
             Dim name As String = command.Replace(".uno:", "")
             doc.Given(name) = props
-            doc.Dispatch(name, props)
+            If name = "SaveAs" Then doc.storeAsURL(CStr(Component.Arg(props, "URL")), props) Else doc.Dispatch(name, props)
             Return Nothing
         End Function
     End Class
@@ -446,7 +447,8 @@ Namespace com.sun.star
 
         Public Function getByName(ByVal name As String) As Object
             Dim found As Object = Find(name)
-            If found Is Nothing Then Throw New COMException("Aucun élément " & name)
+            ' The bridge's error 1001 (FACILITY_CONTROL) for an element that is not there.
+            If found Is Nothing Then Throw New COMException("Aucun élément " & name, &H800A03E9)
             Return found
         End Function
 

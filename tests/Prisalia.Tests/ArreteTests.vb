@@ -26,6 +26,21 @@ Public Class ArreteTests
         Assert.Equal("Arrêté pour Dupont, 1 rue de Lyon.", Text.Encoding.UTF8.GetString(Convert.FromBase64String(pdf)).Trim())
     End Sub
 
+    ' With Writer (TYPE_EDITEUR 4), an arrêté merged holds each bookmark's value once, in place.
+    <Fact>
+    Public Sub WriterArreteHoldsEachValueOnce()
+        Dim template As String = Path.Combine(Path.GetTempPath(), "arrete-" & Guid.NewGuid().ToString("N") & ".ott")
+        File.WriteAllText(template, "Arrêté pour <field name=""NOM"">NOM</field>, <bookmark name=""ADRESSE"">ADRESSE</bookmark> à <bookmark name=""VILLE"">VILLE</bookmark>.")
+        Dim settings As String = String.Join(ChrW(&H160), {"0", "0", "0", "0", "EDITION", "TYPE_EDITEUR", "0", "0", "4"})
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings), Invoke("DDC_ArreteInitialiser", template),
+            Invoke("DDC_ArreteOuvrir", "Martin", "2 rue de Paris" & ChrW(&H160) & "Lyon", "x")))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_ArreteOuvrir</string>", "<string>Martin</string>")
+        Assert.Equal("Arrêté pour Martin, 2 rue de Paris à Lyon.", OnUi(Function() CStr(com.sun.star.Desktop.Current.CurrentComponent.Text.getString())))
+    End Sub
+
     ' An arrêté given as RTF with V2 merge fields and bookmark: with the V3 catalogue and the
     ' equivalences beside the program, its fields and bookmark take their V3 names (an EL_ field
     ' becomes DS_ and the rest of its name).

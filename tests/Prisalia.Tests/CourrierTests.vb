@@ -73,4 +73,28 @@ Public Class CourrierTests
         Assert.Equal("Monsieur Durand.", File.ReadAllText(saved).Trim())
     End Sub
 
+    ' With Writer, a letter saved for deferred printing lands merged in the folder of letters
+    ' waiting, and a letter attached comes back in Base64.
+    <Fact>
+    Public Sub WriterLetterIsSavedForLaterAndAttached()
+        Dim template As String = Path.Combine(Path.GetTempPath(), "courrier-" & Guid.NewGuid().ToString("N") & ".ott")
+        File.WriteAllText(template, "Monsieur <field name=""NOM"">NOM</field>.")
+        Dim waiting As String = Path.Combine(Path.GetTempPath(), "attente-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(waiting)
+        Dim settings As String = String.Join(ChrW(&H2030), String.Join(ChrW(&H160), {"0", "0", "0", "0", "EDITION", "TYPE_EDITEUR", "0", "0", "4"}),
+                                             String.Join(ChrW(&H160), {"0", "0", "0", "0", "EDITION", "REP_COURRIERATTENTE", "0", "0", waiting}))
+        Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", settings),
+            Invoke("DDC_CourrierInitialiser", template), Invoke("DDC_CourrierImpressionDifferee", Path.GetFileName(template), "PC0003", "dossier", "courrier", "1", "", "Durand", ""),
+            Invoke("DDC_CourrierInitialiser", template), Invoke("DDC_CourrierAttacher", template, "PC0003", "dossier", "courrier", "0", "", "Petit", "")))
+
+        StartMainWindow()
+
+        WaitForLine("SetReturnValue: ", "<string>DDC_CourrierImpressionDifferee</string>", "<string>PC0003</string>")
+        ' The letter's text, without the stand-in's marks.
+        Dim plain As Func(Of String, String) = Function(saved) Text.RegularExpressions.Regex.Replace(saved, "<[^>]*>", "").Trim()
+        Assert.Equal("Monsieur Durand.", plain(File.ReadAllText(Path.Combine(waiting, Path.GetFileNameWithoutExtension(template) & "_dossier_1_courrier_PC0003.ott"))))
+        Dim reply As String() = WaitForLine("SetReturnValue: ", "<string>DDC_CourrierAttacher</string>", "<string>PC0003</string>").Split({"<string>"}, StringSplitOptions.None)
+        Assert.Equal("Monsieur Petit.", plain(Text.Encoding.UTF8.GetString(Convert.FromBase64String(reply(reply.Length - 3).Split("<"c)(0)))))
+    End Sub
+
 End Class

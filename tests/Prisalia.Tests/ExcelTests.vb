@@ -28,6 +28,27 @@ Public Class ExcelTests
         Assert.Equal({"nom" & vbTab & "ville", "Dupont" & vbTab & "Paris", "Martin" & vbTab & "Lyon"}, rows.Skip(1).Take(3))
     End Sub
 
+    ' Excel opens a template that has a DONNEES sheet (the first open starting Excel); a CSV
+    ' inserted goes into that sheet, its first column's rows named OCOL1.
+    <Fact>
+    Public Sub CsvIsInsertedIntoDonnees()
+        Dim template As String = Path.Combine(Path.GetTempPath(), "modele-" & Guid.NewGuid().ToString("N") & ".xlt")
+        File.WriteAllText(template, "[Feuille Synthese]" & vbLf & "total" & vbLf & "[Feuille DONNEES]" & vbLf)
+        Microsoft.Office.Interop.Excel.Application.Running.Clear()
+        Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
+            "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>2</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
+            Invoke("InsertCSV", "code;quantite" & vbLf & "A;1" & vbLf & "B;2", "TypeTexte,TypeEntier")))
+        Dim inserted As Integer = CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>")
+
+        StartMainWindow()
+
+        Assert.EndsWith(",xlt</string></arguments></invoke>", WaitForLine("name=""OpenDocFromPath""", Path.GetFileName(template)))
+        WaitFor(Function() CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>") > inserted, "InsertCSV")
+        Dim book As Microsoft.Office.Interop.Excel.Workbook = Microsoft.Office.Interop.Excel.Application.Running.Single().ActiveWorkbook
+        Assert.Equal({"code|quantite", "A|1", "B|2"}, Rows(book.Sheets("DONNEES")))
+        Assert.Equal("DONNEES!R2C1:R3C1", book.Names.Item("OCOL1").RefersTo)
+    End Sub
+
     Private Shared ReadOnly Records As String = ChrW(&H2030)
     Private Shared ReadOnly Fields As String = ChrW(&H160)
 

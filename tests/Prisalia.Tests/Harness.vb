@@ -145,6 +145,11 @@ Friend Module Harness
         Return line
     End Function
 
+    ''' <summary>How many lines the stand-in printed so far contain all the parts.</summary>
+    Public Function CountLines(ByVal ParamArray parts() As String) As Integer
+        Return Output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Count(Function(l) parts.All(Function(p) l.Contains(p)))
+    End Function
+
     ''' <summary>A movie: a text file of requests, one invoke a line.</summary>
     Public Function Movie(ByVal name As String, ByVal ParamArray requests() As String) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "movies", Guid.NewGuid().ToString("N"))

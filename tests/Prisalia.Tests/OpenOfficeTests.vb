@@ -213,11 +213,11 @@ Public Class OpenOfficeTests
             "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>",
             Invoke("OpenCSVFromBase64", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(csv)), "TypeTexte,TypeTexte"),
             Invoke("InsertCSV", "code;quantite" & vbLf & "A;1" & vbLf & "B;2", "TypeTexte,TypeEntier")))
+        Dim inserted As Integer = CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>")
 
         StartMainWindow()
 
-        WaitForLine("name=""OpenCSVFromBase64""", "<string>0</string><string>true</string>")
-        WaitForLine("name=""InsertCSV""", "<string>0</string><string>true</string>")
+        WaitFor(Function() CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>") > inserted, "InsertCSV")
         Dim book As Object = com.sun.star.Desktop.Current.CurrentComponent
         Dim first As Object = book.Sheets.getByIndex(0)
         Assert.Equal({"nom", "ville", "Martin", "Lyon"}, {first.getCellByPosition(0, 0).String, first.getCellByPosition(1, 0).String, first.getCellByPosition(0, 2).String, first.getCellByPosition(1, 2).String})
