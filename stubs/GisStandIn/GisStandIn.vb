@@ -75,12 +75,13 @@ Module GisStandIn
             Try
                 Select Case words(0)
                     Case "execute", "poke", "listen"
+                        Dim conversation As String = words(1) & vbTab & words(2)
                         Dim client As DdeClient = Nothing
-                        If Not clients.TryGetValue(words(1) & vbTab & words(2), client) Then
+                        If Not clients.TryGetValue(conversation, client) Then
                             client = New DdeClient(words(1), words(2))
                             client.Connect()
                             AddHandler client.Advise, Sub(sender, e) Say("ADVISE " & e.Item & " " & e.Text.TrimEnd(ControlChars.NullChar))
-                            clients.Add(words(1) & vbTab & words(2), client)
+                            clients.Add(conversation, client)
                         End If
                         If words(0) = "execute" Then
                             client.Execute(words(3), 6000)

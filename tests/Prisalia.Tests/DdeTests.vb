@@ -86,10 +86,9 @@ Public Class DdeTests
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
             Invoke("SetParameters", ApiParameters("DDE", "MODE", "3", "DDE_SERCLURBA", "SIG_CONNECT", "Torriria Connect", "DDE_SERCLURBA", "SIG_TOPIC", "SERCL", "DDE_SERCLURBA", "SIG_SEND", "DDESEND",
                                                   "DDE_SERCLURBA", "SIG_GET", "DDEGET", "DDE_SERCLURBA", "SIG_PATH", program))))
-        Dim replies As Func(Of Integer) = Function() Output.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.Contains("name=""SetParameters"""))
-        Dim before As Integer = replies()
+        Dim before As Integer = CountLines("name=""SetParameters""")
         StartMainWindow()
-        WaitFor(Function() replies() > before, "SetParameters")
+        WaitFor(Function() CountLines("name=""SetParameters""") > before, "SetParameters")
         gisProgram = New Gis("SerclClient")
 
         gisProgram.Tell("listen", "Torriria Connect", "SERCL", "DDESEND")
