@@ -111,15 +111,15 @@ Module ModAttache
     End Sub
     '-----------------------------------------------------------------------------------------------------------------
     Public Function byteToString(ByRef buff() As Byte) As String
-        ' Copies bytes up to the first zero byte, and the element at the upper bound is never
-        ' copied. For example, {65, 66, 0} gives "AB", while {65, 66} gives "A".
+        ' Copies bytes up to the first zero byte or to the end of the array, its last element
+        ' included. For example, {65, 66, 0} and {65, 66} both give "AB".
         Dim i, j As Integer
         Dim Res As String
         i = 0
         Res = ""
         j = UBound(buff)
-        ' And evaluates both sides, but buff(i) stays in range because i never exceeds j.
-        Do While buff(i) <> 0 And i < j
+        ' AndAlso reads buff(i) only while i is within the array.
+        Do While i <= j AndAlso buff(i) <> 0
             Res = Res & Chr(buff(i))
             i = i + 1
         Loop
