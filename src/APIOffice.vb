@@ -224,7 +224,7 @@ OnError:
             curFile = Dir(path, FileAttribute.Normal)
             Do While Not Vide(curFile)
                 If Not Vide(extension) Then
-                    If InStr(1, UCase(curFile), UCase(extension)) > 1 Then
+                    If Len(curFile) > Len(extension) AndAlso UCase(Right(curFile, Len(extension))) = UCase(extension) Then
                         If Not Vide(listFiles) Then listFiles = listFiles & ","
                         listFiles = listFiles & path & curFile
                     End If
@@ -250,6 +250,7 @@ OnError:
     Public Function IsFileOpened(ByVal path As String) As String
         On Error GoTo Ouv
         Dim Num As Integer
+        If Not File.Exists(path) Then Return "non"
         Num = FreeFile()
         FileOpen(Num, path, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
         FileClose(Num)
@@ -308,7 +309,7 @@ OnError:
             If Not Vide(contenu) Then
                 tempArray = Split(path, "\")
                 file = tempArray(UBound(tempArray))
-                chemin = Replace(path, file, "")
+                chemin = Left(path, Len(path) - Len(file))
                 tempArray = Split(file, ".")
                 extension = tempArray(UBound(tempArray))
                 GetBase64File = contenu & "," & path & "," & chemin & "," & file & "," & extension
@@ -405,6 +406,11 @@ OnError:
                 'Test de la disponibilité d'OpenOffice
                 oErr = CreateObject("com.sun.star.ServiceManager")
                 writer = WriterEnum.OpenOfficeWriter
+            Else
+                On Error Resume Next
+                oErr.Quit()
+                Marshal.ReleaseComObject(oErr)
+                On Error GoTo onError
             End If
             oErr = Nothing
         ElseIf writer = WriterEnum.DefaultCalcWriter Then
@@ -417,6 +423,11 @@ OnError:
                 'Test de la disponibilité d'OpenOffice
                 oErr = CreateObject("com.sun.star.ServiceManager")
                 writer = WriterEnum.OpenOfficeWriter
+            Else
+                On Error Resume Next
+                oErr.Quit()
+                Marshal.ReleaseComObject(oErr)
+                On Error GoTo onError
             End If
             oErr = Nothing
         End If
@@ -497,7 +508,7 @@ onError:
         'Parcours
         For i = 0 To UBound(tabTempFields)
             'Chargement des champs et des signets du document principal
-            If Not LoadFieldsAndBookmarks(tabTempFields(i), tabTempSign(i), tabDocBookmarks) OrElse (breakBookmarks And breakField <> "" And globalFields(tFieldIndex).id <> breakField) Then GoTo onError
+            If Not LoadFieldsAndBookmarks(tabTempFields(i), tabTempSign(i), tabDocBookmarks) OrElse (breakBookmarks AndAlso breakField <> "" AndAlso globalFields(tFieldIndex).id <> breakField) Then GoTo onError
             If i = 0 Then
                 compteur1 = compteur1 + 1
                 compteur2 = compteur2 + 1
@@ -521,7 +532,7 @@ onError:
                 End If
             End If
             'Gestion des documents en rupture
-            If i <> 0 And breakBookmarks And breakField <> "" And globalFields(tFieldIndex).valeur <> rupField Then
+            If i <> 0 AndAlso breakBookmarks AndAlso breakField <> "" AndAlso globalFields(tFieldIndex).valeur <> rupField Then
                 ReDim Preserve recordsByBreak(indexRupture)
                 recordsByBreak(indexRupture) = compteur2
                 indexRupture = indexRupture + 1
