@@ -88,9 +88,10 @@ Module APIWindows
 		' The 260-character buffer is padded with nulls; the count returned excludes the
 		' terminator, so Left$ keeps only the name that was written.
 		NbChr = GetLongPathName(FullPath, LongPath, Len(LongPath))
-		If NbChr > 0 Then
+		If NbChr > 0 AndAlso NbChr < Len(LongPath) Then
 			Return Left$(LongPath, NbChr)
 		End If
+		API_GetLongFileName = FullPath
 ExitHere:
 		Exit Function
 ErrorHandler:
@@ -213,20 +214,23 @@ ErrorHandler:
 		If hWndOwner > 0 Then
 			bi.hwndOwner = hWndOwner
 		End If
-		' lstrcat with an empty second string leaves the title as is and returns the address of
-		' its first argument, which puts a text pointer into the Integer field lpszTitle.
-		bi.lpszTitle = lstrcat(TitreBoite, "")
+		' The title is copied into unmanaged memory that stays valid while the dialog is shown,
+		' which puts a text pointer into the Integer field lpszTitle.
+		Dim pTitre As IntPtr = Marshal.StringToHGlobalAnsi(TitreBoite)
+		bi.lpszTitle = pTitre.ToInt32
 		' The flags are separate bits (1 and 2), so adding them equals combining them: only
 		' file-system folders, and no browsing below the domain.
 		bi.ulFlags = BIF_RETURNONLYFSDIRS + BIF_DONTGOBELOWDOMAIN
 		' afficher la boite de dialogue standard windows
 		' on reçoit en retour un ID
 		ID = SHBrowseForFolder(bi)
+		Marshal.FreeHGlobal(pTitre)
 		' ID is the item list returned by the dialog; zero means the dialog was cancelled.
 		If ID Then
 			' avec l'ID obtenu, rechercher le répertoire
 			schPath = New String(Chr(0), 260)
 			SHGetPathFromIDList(ID, schPath)
+			Marshal.FreeCoTaskMem(New IntPtr(ID))
 			' The path is cut at the first null of the 260-character buffer.
 			API_SelectFolder = Left$(schPath, InStr(schPath, Chr(0)) - 1)
 		Else
