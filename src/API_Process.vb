@@ -95,7 +95,7 @@ Module API_Process
         NomExeSans = tabChaineNomExe(tabChaineNomExe.Length - 1).Replace(".exe", "")
         If (Process.GetProcessesByName(NomExeSans).Count() <= 0) Then
             Try
-                Process.Start(nomexe)
+                Process.Start(nomexe, LgnCommand)
                 API_LancerApplication = 1
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
@@ -128,6 +128,10 @@ Module API_Process
 
         'Récupère la variable d'environnement
         l = GetEnvironmentVariable(VarName, s, l)
+        If l > Len(s) Then
+            s = New String(vbNullChar, l)
+            l = GetEnvironmentVariable(VarName, s, l)
+        End If
 
         'Récupère la valeur de la variable d'environnement
         GetEnvVar = Left$(s, l)
