@@ -1443,9 +1443,9 @@ Erreur:
         iRow = oCurrentCell.row
 
 
-        ' Positions are 0-based as left, top, right, bottom. The bottom index is the row count
-        ' minus the current row index, so 10 rows from index 4 gives bottom index 6.
-        oRange = OO_Document.CurrentController.activeSheet.getCellRangeByPosition(iCol, iRow, iCol, iLastRow - iRow)
+        ' Positions are 0-based as left, top, right, bottom. The bottom index is the last data
+        ' row, the row count minus one, so 10 rows from index 4 gives bottom index 9.
+        oRange = OO_Document.CurrentController.activeSheet.getCellRangeByPosition(iCol, iRow, iCol, iLastRow - 1)
         OO_Document.CurrentController.Select(oRange)
 
         Exit Function
