@@ -212,8 +212,8 @@ Partial Public MustInherit Class AbstractApplication(Of T As {New, Control})
 
         ' Counts rapid close requests. On the first call lastTimeQueryUnload is Nothing, and CDate
         ' turns that into Date.MinValue. The gap between the TimeOfDay readings is compared as an
-        ' OLE Automation day count against 5.
-        If Date.FromOADate(TimeOfDay.ToOADate() - CDate(lastTimeQueryUnload).ToOADate()) < Date.FromOADate(5) Then
+        ' OLE Automation day count against 5 seconds.
+        If Date.FromOADate(TimeOfDay.ToOADate() - CDate(lastTimeQueryUnload).ToOADate()) < Date.FromOADate(5 / 86400) Then
             numberOfQueryUnload += 1
         Else
             numberOfQueryUnload = 0
