@@ -99,15 +99,18 @@ Public MustInherit Class AbstractWebApplication
                 ' no icon, a body that is not an image) is swallowed and Favicon stays Nothing, so
                 ' the next Navigate tries again.
                 Dim webResponse As HttpWebResponse = wrFR.GetResponse
-                Dim stream As Stream = webResponse.GetResponseStream
-                Dim oImage As Image = Image.FromStream(stream)
-                If stream.WriteTimeout Then
-                    Favicon = oImage
-                End If
+                Try
+                    Dim stream As Stream = webResponse.GetResponseStream
+                    Dim oImage As Image = Image.FromStream(stream)
+                    If stream.WriteTimeout Then
+                        Favicon = New Bitmap(oImage)
+                    End If
 
 
 
-                webResponse.Close()
+                Finally
+                    webResponse.Close()
+                End Try
             Catch ex As Exception
             End Try
 
@@ -372,7 +375,9 @@ Namespace torriria.navigateur
 
 
             Public Sub NavigateError(ByVal pDisp As Object, ByRef URL As Object, ByRef frame As Object, ByRef statusCode As Object, ByRef cancel As Boolean) Implements DWebBrowserEvents2.NavigateError
-                Me.parent.OnNavigateError(New WebBrowserNavigateErrorEventArgs(URL, frame, statusCode, cancel))
+                Dim e As New WebBrowserNavigateErrorEventArgs(URL, frame, statusCode, cancel)
+                Me.parent.OnNavigateError(e)
+                cancel = e.Cancel
             End Sub
 
         End Class
