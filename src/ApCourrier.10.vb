@@ -35,9 +35,9 @@ Partial Friend Class ApCourrier
             
             If SigBkm <> "" Then
                 
-                ' The lookup key is the untrimmed bookmark name, while the jump and delete below
-                ' use the trimmed one.
-                CodEqu = equ_v3.SigEquiv.Item(G_tBookMarks(i)).NomEquiv
+                ' The lookup key is the trimmed bookmark name, as are the jump and delete below.
+                CodEqu = ""
+                CodEqu = equ_v3.SigEquiv.Item(SigBkm).NomEquiv
                 
                 If CodEqu <> "" Then
                     
@@ -161,7 +161,9 @@ errgrave:
         ' earlier step fails, the handler skips the delete and G_DocName keeps its value.
         Call CloseDocument(False)
         
-        Kill(G_TempDirectory & "\" & G_DocName)
+        If G_DocName <> "" Then
+            Kill(G_TempDirectory & "\" & G_DocName)
+        End If
         G_DocName = ""
         
         Exit Function
@@ -188,7 +190,7 @@ errSendMail:
     Public Function OO_SendMail(Optional ByRef mailRecipient As String = "", Optional ByRef mailObject As String = "") As Object
         
         Dim oDispatcher As Object
-        ' args starts with one slot and grows only after a recipient is set. With both values it
+        ' args starts with one slot and grows only when both values are set. With both values it
         ' holds Recipient then Subject; with only a subject, Subject sits in slot 0.
         Dim args(0) As Object
         
@@ -196,7 +198,9 @@ errSendMail:
         
         If mailRecipient <> "" Then
             args(UBound(args)) = OO_MakePropertyValue("Recipient", mailRecipient, OO_ServiceManager)
-            ReDim Preserve args(UBound(args) + 1)
+            If mailObject <> "" Then ReDim Preserve args(UBound(args) + 1)
+        ElseIf mailObject = "" Then
+            ReDim args(-1)
         End If
         
         If mailObject <> "" Then
@@ -249,8 +253,8 @@ errOO_Saved:
         
         On Error GoTo errWW_Saved
         
-        ' This reads Word's active document, which is not necessarily WW_Document.
-        WW_Saved = WW_Word.ActiveDocument.Saved
+        ' This reads the state of WW_Document, whichever document Word has active.
+        WW_Saved = WW_Document.Saved
         
         Exit Function
         

@@ -412,7 +412,8 @@ L0:
         For i = 0 To UBound(G_tBookMarks)
             sCle = Trim(G_tBookMarks(i))
             If sCle <> "" Then
-                sNomEquiv = equ_v3.SigEquiv(G_tBookMarks(i)).NomEquiv
+                sNomEquiv = ""
+                sNomEquiv = equ_v3.SigEquiv(sCle).NomEquiv
                 If sNomEquiv <> "" Then
                     ' The order matters: jumping with selection keeps the bookmarked text
                     ' selected, so the new bookmark covers the same text once the old one is
