@@ -21,8 +21,8 @@ Partial Friend Class ApCourrier
         i = 0
 
         For Each oTable In WW_ActiveWord().ActiveDocument.Tables
-            For j = 0 To oTable.Columns.Count
-                For iR = 0 To oTable.Rows.Count
+            For j = 1 To oTable.Columns.Count
+                For iR = 1 To oTable.Rows.Count
                     oTable.Cell(iR, j).Select()
                     sW = Trim(WW_ActiveWord().Selection.Text)
                     sW = Replace(sW, vbCr, "")
@@ -44,11 +44,11 @@ Partial Friend Class ApCourrier
                         dwShapeWidth = WW_ActiveWord().Selection.cells(1).Width
                         dwShapeHeight = WW_ActiveWord().Selection.cells(1).Height
                         WW_ActiveWord().Selection.Text = Replace(WW_ActiveWord().Selection.Text, "VISUAPPIA", "VISUAPPIAFUSION")
-                        If Dir$(sPathTemp & sName(i) & ".err") <> "" Then
-                            Kill(sPathTemp & sName(i) & ".err")
+                        If Dir$(sName(i) & ".err") <> "" Then
+                            Kill(sName(i) & ".err")
                         End If
-                        If Dir$(sPathTemp & sName(i) & extensionImage) <> "" Then
-                            Kill(sPathTemp & sName(i) & extensionImage)
+                        If Dir$(sName(i)) <> "" Then
+                            Kill(sName(i))
                         End If
                         If Printer Is Nothing Then Printer = New Microsoft.VisualBasic.PowerPacks.Printing.Compatibility.VB6.Printer
                         ' Converts from points (2) to millimetres (6), e.g. 72 points gives 25.4.
