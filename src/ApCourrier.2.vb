@@ -76,7 +76,7 @@ Erreur:
         Dim sName As String
         Dim sExtension As String
 
-        If sFile <> "" Then
+        If InStrRev(sFile, ".") > InStrRev(Replace(sFile, "/", "\"), "\") Then
             ' The extension is the text after the last dot, dot included: "C:\Lettres\avis.doc"
             ' gives ".doc".
             sExtension = "." & Split(sFile, ".")(UBound(Split(sFile, ".")))
