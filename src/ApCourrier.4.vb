@@ -106,7 +106,7 @@ ERR_OO_Print:
                 CStr(CInt((1000000 * Rnd()) + 1)) & ".pdf"
 
         vParam(0) = OO_MakePropertyValue("URL", "file:///" & Replace(sFichier, "\", "/"), OO_ServiceManager)
-        vParam(1) = OO_MakePropertyValue("URL", "writer_pdf_Export", OO_ServiceManager)
+        vParam(1) = OO_MakePropertyValue("FilterName", "writer_pdf_Export", OO_ServiceManager)
 
         vParam(2) = OO_MakePropertyValue("FilterData", New Object() {New Object() {"UseLosslessCompression", 0, False, 0},
         New Object() {"Quality", 0, 90, 0},
@@ -153,7 +153,7 @@ ERR_OO_Print:
         oDisp.executeDispatch(OO_DocFrame, ".uno:ExportToPDF", "", 0, vParam)
 
         ' Explorer opens the PDF with whatever application is associated with .pdf.
-        Shell("explorer.exe " & sFichier, AppWinStyle.NormalFocus)
+        Shell("explorer.exe """ & sFichier & """", AppWinStyle.NormalFocus)
 
         Exit Function
 
