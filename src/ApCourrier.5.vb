@@ -122,9 +122,9 @@ ErrorHandler:
     Public Function MailMergeMail(Optional ByRef bWithoutFields As Boolean = True, Optional ByRef attachementAuto As Boolean = False) As String
         On Error GoTo ErrorHandler
         If bWithoutFields Then
-            MailMerge(False)
+            MailMerge(attachementAuto)
         Else
-            MailMergeShowFields(False)
+            MailMergeShowFields(attachementAuto)
         End If
         SendMail("", G_DocName)
         Exit Function
@@ -275,12 +275,12 @@ ErrorHandler:
                 ' fields are merged.
                 Call WW_InsertBookMarksValues()
                 CreateTempFileMerge()
-                Call WW_MailMergeShowFields(False, False)
+                MailMergeShowFields = WW_MailMergeShowFields(False, attachementAuto)
                 Kill(TempFilePath)
             Case AP_TypeEditor.AP_Writer
                 Call OO_InsertBookMarksValues()
                 'permet de ne pas avoir deux doc à fusionner
-                Call OO_MailMerge(False)
+                MailMergeShowFields = OO_MailMerge(attachementAuto)
                 OO_Link_Picture_CodeInsee()
         End Select
 
@@ -310,7 +310,7 @@ ErrorHandler:
             For i = 0 To UBound(G_tMergeFieldsValues)
                 ' Each value is quoted and followed by ";". For example, values {"Dupont","Paris"}
                 ' give "Dupont";"Paris";
-                sValues = sValues & Chr(34) & G_tMergeFieldsValues(i) & Chr(34) & ";"
+                sValues = sValues & Chr(34) & Replace(G_tMergeFieldsValues(i), Chr(34), Chr(34) & Chr(34)) & Chr(34) & ";"
             Next i
         Else
             ' This writes UBound+1 semicolons, one per field, so the row matches the header's
