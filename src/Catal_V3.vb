@@ -96,7 +96,10 @@ NoConst:
         FileOpen(FicCourant, ficcat, OpenMode.Input)
         Tchamp = Split(LineInput(FicCourant), ";")
         IP_Entete = ExtraireEntete(Tchamp, clserr)
-        If IP_Entete < 0 Then Exit Function
+        If IP_Entete < 0 Then
+            FileClose(FicCourant)
+            Exit Function
+        End If
 
         Do Until EOF(FicCourant)
 
@@ -114,8 +117,8 @@ NoConst:
                     V3_Ajoute.Nom = Trim(Tchamp(IP_VAR))
                     V3_Ajoute.Libelle = Trim(Tchamp(IP_LIB))
                     V3_Ajoute.Fmt = TraiterFormat(V3_Ajoute, Tchamp, nbl, clserr)
-                    ' The key is the raw cell in upper case, not the trimmed Nom.
-                    AjouterVariable(V3_Ajoute, Tchamp(IP_VAR), clserr)
+                    ' The key is the trimmed Nom in upper case.
+                    AjouterVariable(V3_Ajoute, V3_Ajoute.Nom, clserr)
                     'Recherche si l'ecran existe creation de la collection associée si besoin
                     AjouterRegroupement(V3_Ecran, Tchamp(IP_ECR))
                     ' Item comes back as Object, so AjouterVariable is called late-bound on the
@@ -157,7 +160,7 @@ NoConst:
         Dim SIG_Ajoute As Signet_V3
         FicCourant = FreeFile()
         'Lecture du fichier catalogue
-        nbl = 0
+        nbl = 1
         FileOpen(FicCourant, ficcat, OpenMode.Input)
         Tchamp = Split(LineInput(FicCourant), ";")
 
@@ -175,7 +178,7 @@ NoConst:
                     SIG_Ajoute = New Signet_V3
                     SIG_Ajoute.Nom = Trim(Tchamp(0))
 
-                    AjouterSignet(SIG_Ajoute, Tchamp(0), clserr)
+                    AjouterSignet(SIG_Ajoute, SIG_Ajoute.Nom, clserr)
                 Else
                     clserr.ErreurChargement((nbl & ";;" & "erreur description signet"))
                 End If
