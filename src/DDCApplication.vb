@@ -74,8 +74,8 @@ Public Class DdCApplication
                     nomApp = "TorririaTaxe"
                 End If
                 If url.ToLower.IndexOf("planis.html") > -1 Or url.ToLower.IndexOf("planis.swf") > -1 Then
-                    url = url.Replace("Planis.html", "Planis.swf")
-                    If url.IndexOf("Planis.swf?") > -1 Then
+                    url = System.Text.RegularExpressions.Regex.Replace(url, "Planis\.html", "Planis.swf", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    If url.IndexOf("Planis.swf?", StringComparison.OrdinalIgnoreCase) > -1 Then
                         url &= "&"
                     Else
                         url &= "?"
