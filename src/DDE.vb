@@ -289,14 +289,14 @@ L1:
                 End If
 
             Else
-                champ = Mid$(refcad, position, Len(strDdeDest.prefixe))
+                champ = Mid$(refcad, position, Len(strDdeSource.prefixe))
                 position = position + Len(strDdeSource.prefixe)
             End If
 
             If Len(champ) < Len(strDdeDest.prefixe) Then
                 diff = Len(strDdeDest.prefixe)
                 chaine1 = chaine1 & CompleterParZero(champ, diff)
-            Else
+            ElseIf strDdeDest.prefixe <> "" Then
                 chaine1 = chaine1 & champ
             End If
         Else
