@@ -382,7 +382,7 @@ L0:
         'vérification si intégration ou mise à jour
         If UBound(tParam) > 0 Then
             ' tParam(1) exists only when two or more parameters are passed. In the Else branch,
-            ' param stays "", so SigCreerDoss receives an empty argument.
+            ' param takes the single parameter tParam(0) when one is passed.
             param = tParam(1)
             'construction de la commande Miriam
             If SIG_Connection() = 1 Then
@@ -420,6 +420,7 @@ L0:
             End If
         Else
 
+            If UBound(tParam) = 0 Then param = tParam(0)
             If SIG_Connection() = 1 Then
                 strCarto = param
 
