@@ -319,13 +319,13 @@ Module DDE_Client
                     IndItem = pos + 1
                 End If
             Else
-                Item = Mid(refcad, IndItem, Len(strDdeDest.DDEPrefixe))
+                Item = Mid(refcad, IndItem, Len(strDdeSource.DDEPrefixe))
                 IndItem = IndItem + Len(strDdeSource.DDEPrefixe)
 
             End If
             If Len(Item) < Len(strDdeDest.DDEPrefixe) Then
                 RefCadLocale = RefCadLocale + DDE_CompleterParZero(Item, Len(strDdeDest.DDEPrefixe))
-            Else
+            ElseIf strDdeDest.DDEPrefixe <> "" Then
                 RefCadLocale = RefCadLocale + Item
             End If
         Else
