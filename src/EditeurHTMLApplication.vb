@@ -26,6 +26,7 @@ Public Class EditeurHTMLApplication
     End Sub
 
     Public Overrides Sub RequestReload()
+        loaded = False
         applicationContainer.Refresh()
     End Sub
 
