@@ -34,10 +34,12 @@ Friend Class Equivalence_V3
     Dim cr As String
     If cv3.CatV3.Count > 0 And cv3.SIGV3.Count > 0 Then
       j = ChargerVariableEquivalence_v3(ficequiv, cv3, clserr)
+      ChargerEquivalence_v3 = j
       ' The bookmark file sits beside the variable file. Its name is "SIG_" followed by whatever
       ' comes after the first "EQUIV" in the file name, so "EQUIV_2.txt" gives "SIG__2.txt".
       cr = RecRepertoire(ficequiv) & "\SIG_" & Mid(RecNomFichier(ficequiv), InStr(RecNomFichier(ficequiv), "EQUIV") + 5)
       j = ChargerSignetEquivalence_v3(cr, cv3, clserr)
+      If j <> 0 Then ChargerEquivalence_v3 = j
     End If
 CHARGEMENT_Ok____:
     Exit Function
@@ -80,7 +82,7 @@ FINCHARGEMENT:
         nbl = nbl + 1
 
         chaineapp = Split(LIGNEs, ";")
-        If chaineapp(0) <> "" And chaineapp(1) <> "" Then
+        If UBound(chaineapp) > 1 AndAlso (chaineapp(0) <> "" And chaineapp(1) <> "") Then
           If UBound(chaineapp) > 2 Then
             If chaineapp(3) <> "" Then
               chaine = Split(Trim(chaineapp(3)))
@@ -119,7 +121,7 @@ FINCHARGEMENT:
             varEX.Code = Trim(chaine(CInt(j)))
 
             If UBound(chaineapp) > 2 Then
-              varEX.Mode = Trim(chaineapp(2))
+              varEX.Mode = LCase(Trim(chaineapp(2)))
             End If
 
             ' The key is built from untrimmed fields, e.g. "VAR1_AA". Any repeated key is reported
@@ -181,11 +183,11 @@ FINCHARGEMENT:
         If UBound(chaineapp) > 0 Then
           If chaineapp(0) <> "" And chaineapp(1) <> "" Then
             'la clé est le nom de la V2 ce que l'on cherche
-            If cv3.ExisteSignet(chaineapp(1)) = True Then
+            If cv3.ExisteSignet(Trim(chaineapp(1))) = True Then
               SigEX = New SignetEquiv_V3
               SigEX.nom = Trim(chaineapp(0))
               SigEX.NomEquiv = Trim(chaineapp(1))
-              i = AjouterSignetEquivalence(SigEX, chaineapp(0), clserr)
+              i = AjouterSignetEquivalence(SigEX, SigEX.nom, clserr)
             Else
               cle = nbl & ";" & chaineapp(0) & ";" & chaineapp(1) & "; n'est pas dans le catalogue des signets V3"
               clserr.ErreurChargement(cle)
