@@ -226,7 +226,9 @@ Err_:
         Return "true"
 
 Err_:
+        wExcel.DisplayAlerts = True
         wExcel.ScreenUpdating = True
+        If Not Vide(path) Then DeleteFiles(path)
         WriteLog("Excel.Office_InsertCSV", Err.Number, Err.Description)
         Return "false"
     End Function
@@ -414,6 +416,11 @@ ERR_Office_OpenDocFromBase64:
         Return "true"
 
 ERR_Office_OpenCSVFromBase64:
+        If wExcel IsNot Nothing Then
+            wExcel.DisplayAlerts = True
+            wExcel.ScreenUpdating = True
+        End If
+        If Not Vide(cPath) Then DeleteFiles(cPath)
         WriteLog("Excel.Err_OpenCSVFromBase64", Err.Number, Err.Description & " ; " & fileCSVPath)
         Return "false"
     End Function
@@ -507,9 +514,11 @@ Err_:
         Dim i As Short
         Dim c, ta As String
 
-        For i = Len(url) To 1 Step -1
-            If Mid(url, i, 1) = "." Then
-                ext = Mid(url, i)
+        Dim urlPath As String = Split(Split(url, "?")(0), "#")(0)
+        For i = Len(urlPath) To 1 Step -1
+            If Mid(urlPath, i, 1) = "/" Or Mid(urlPath, i, 1) = "\" Then Exit For
+            If Mid(urlPath, i, 1) = "." Then
+                ext = Mid(urlPath, i)
                 Exit For
             End If
         Next
@@ -554,8 +563,10 @@ Err_:
 
             tab.save()
 
-        Else
+        ElseIf saveAs Then
             tab.saveAs(fileName:=path, FileFormat:=CShort(1))
+        Else
+            tab.SaveCopyAs(path)
         End If
         Return True
 

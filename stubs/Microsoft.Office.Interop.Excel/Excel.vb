@@ -131,7 +131,7 @@ Namespace Microsoft.Office.Interop.Excel
             Me.excel = excel
         End Sub
 
-        Default Public Overloads ReadOnly Property Item(ByVal Index As Object) As Workbook
+        Default Public Shadows ReadOnly Property Item(ByVal Index As Object) As Workbook
             Get
                 If TypeOf Index Is String Then Return Me.First(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
                 Return MyBase.Item(CInt(Index) - 1)
@@ -250,6 +250,10 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub SaveAs(ByVal Filename As Object, Optional ByVal FileFormat As Object = Nothing)
             FullName = Path.GetFullPath(CStr(Filename))
             Save()
+        End Sub
+
+        Public Sub SaveCopyAs(ByVal Filename As Object)
+            File.WriteAllText(Path.GetFullPath(CStr(Filename)), Serialize())
         End Sub
 
         Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
