@@ -108,16 +108,20 @@ Module FavoriUtil
         ' CreateSubKey opens a key that already exists instead of failing, so running these lines
         ' at every start keeps stored favourites.
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software") Is Nothing Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software")
+            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software")
+            End Using
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA") Is Nothing Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA")
+            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA")
+            End Using
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA\Prisalia") Is Nothing Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia")
+            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia")
+            End Using
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA\Prisalia\favoris") Is Nothing Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\favoris")
+            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\favoris")
+            End Using
         End If
     End Sub
 
@@ -239,11 +243,13 @@ Module FavoriUtil
         key = baseKey.OpenSubKey("SOFTWARE\TORRIRIA\Prisalia")
         If Not key Is Nothing Then
             ' HKLM is set to True here and never back to False in this module.
-            If Not key.OpenSubKey("favoris") Is Nothing Then
+            Dim favorisKey As Microsoft.Win32.RegistryKey = key.OpenSubKey("favoris")
+            If Not favorisKey Is Nothing Then
+                favorisKey.Close()
                 HKLM = True
                 favoriParDefautHKLM = key.GetValue("defaut", "")
-                key.Close()
             End If
+            key.Close()
         End If
 
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia", True)
