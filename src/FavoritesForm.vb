@@ -242,6 +242,12 @@ Public Class FavoritesForm
                     End If
                 Next
             End If
+            ' Les autres lignes marquées en double sont revérifiées après ce changement de nom
+            For row = 0 To DataGridView1.Rows.Count - 1
+                If row <> e.RowIndex AndAlso DataGridView1.Rows(row).Cells(COL_NOM).ErrorText = "Ce nom existe déjà" AndAlso Not nomEnDouble(row) Then
+                    DataGridView1.Rows(row).Cells(COL_NOM).ErrorText = ""
+                End If
+            Next
         End If
 
         ' Vérification que l'Adresse n'est pas vide
@@ -256,6 +262,18 @@ Public Class FavoritesForm
         End If
 
     End Sub
+
+    Private Function nomEnDouble(rowIndex As Integer) As Boolean
+        Dim nom = DataGridView1.Rows(rowIndex).Cells(COL_NOM).Value
+        If nom Is Nothing Then Return False
+        For row = 0 To DataGridView1.Rows.Count - 1
+            If row <> rowIndex AndAlso Not DataGridView1.Rows(row).IsNewRow AndAlso DataGridView1.Rows(row).Cells(COL_NOM).Value IsNot Nothing AndAlso
+                DataGridView1.Rows(row).Cells(COL_NOM).Value.ToString.Equals(nom.ToString, StringComparison.CurrentCultureIgnoreCase) Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
 
     Private Sub AjouterButton_Click(sender As Object, e As EventArgs) Handles AjouterButton.Click
         Dim rowIndice As Integer = DataGridView1.Rows.Add()
