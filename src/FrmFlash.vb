@@ -96,6 +96,7 @@ Friend Class FrmFlash
                 'petit specifique pratique pour bien gerer le path de chargement du fichier de configuration des moteurs
                 'recommander d'utiliser %CD% dans la ligne de commande
             End If
+            FlashLocalConnect.Movie = pathSwf
         End If
 
         Me.Show()
@@ -179,8 +180,8 @@ Friend Class FrmFlash
         Dim Y As Single = eventArgs.Y
 
         ' The tray icon callback is WM_MOUSEMOVE, so the icon's mouse message code arrives here in
-        ' X, converted back from twips.
-        Select Case CInt(X / VB6.TwipsPerPixelX)
+        ' X, in pixels.
+        Select Case CInt(X)
             Case 515
                 mnu_Afficher_Click(mnu_Afficher, New System.EventArgs())
             Case 517
@@ -247,7 +248,7 @@ Friend Class FrmFlash
     End Sub
 
     Public Sub mnu_Quitter_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnu_Quitter.Click
-        End
+        Me.Close()
     End Sub
 
     ''' <summary>
