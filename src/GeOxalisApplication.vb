@@ -113,9 +113,9 @@ Public Class GeOxalisApplication
 
                 loadingScript = ""
                 loadingScript += "var ifr = document.getElementById('PLANIS');"
-                ' The address is inserted between single quotes, so it must contain no single
-                ' quote or backslash.
-                loadingScript += "ifr.src = '" & geoxalisUrl & "';"
+                ' The address is inserted between single quotes, so any single quote or backslash
+                ' in it is escaped.
+                loadingScript += "ifr.src = '" & geoxalisUrl.Replace("\", "\\").Replace("'", "\'") & "';"
                 applicationContainer.Document.InvokeScript("eval", New Object() {loadingScript})
             End If
         End If
