@@ -55,9 +55,10 @@ Public Class Logger
     ''' </summary>
     ''' <param name="r">A StreamReader object to access to the data</param>
     Public Sub DumpLog(ByVal r As IO.StreamReader)
-        Dim line As String = Nothing
+        Dim line As String = r.ReadLine()
         ' Read the file line by line
         Do Until line Is Nothing
+            Console.WriteLine(line)
             ' Read one line from file
             line = r.ReadLine()
         Loop
