@@ -138,7 +138,9 @@ ErrorHandler:
         tReturnValueXML(4) = ""
 
         oFlex.SetReturnValue(sSetReturnValueXML(tReturnValueXML))
+        Exit Function
 ErrorHandler:
+        Erreur("DDC_ArreteSortir", Err.Number, Err.Description)
     End Function
 
     Public Function DDC_ArreteInsererRTF(ByRef tParam As Object(), ByRef oFlex As AxShockwaveFlashObjects.AxShockwaveFlash)
@@ -510,6 +512,7 @@ ErrorHandler:
 
 
             ' The path is kept so DDC_ArreteSortir can delete the temp file later.
+            Dim sFichierPrecedent As String = G_sFileArrete
             G_sFileArrete = G_ApCourrier.SaveTemp()
 
 
@@ -517,6 +520,9 @@ ErrorHandler:
 
                 ' reouvrir le source pour une éventuelle modif de PC (nouveau document)
                 G_ApCourrier.CloseDocument(False)
+                If sFichierPrecedent <> "" AndAlso sFichierPrecedent <> G_sFileArrete AndAlso Dir(sFichierPrecedent) <> "" Then
+                    Kill(sFichierPrecedent)
+                End If
                 ' Order matters: the document is closed, the temp file is encoded, then the same
                 ' file is reopened in source mode.
                 sFichier = sCommunFichierVersB64(G_sFileArrete)
