@@ -50,7 +50,7 @@ Err_sRepertoireBordereauEntete:
         FileOpen(ifile, sRepertoire & "EnTeteBordereauTLE.html", OpenMode.Input)
         Do While Not EOF(ifile)
             sLigne = LineInput(ifile)
-            sFichier = sFichier & sLigne
+            sFichier = sFichier & sLigne & vbCrLf
         Loop
 
         FileClose(ifile)
@@ -87,7 +87,7 @@ Err_sFichierBordereauEnteteTLE:
         FileOpen(ifile, sRepertoire & "EnTeteBordereauRAP.html", OpenMode.Input)
         Do While Not EOF(ifile)
             sLigne = LineInput(ifile)
-            sFichier = sFichier & sLigne
+            sFichier = sFichier & sLigne & vbCrLf
         Loop
 
         FileClose(ifile)
