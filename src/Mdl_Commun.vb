@@ -301,8 +301,6 @@ Init_TableauxHTML:
 
         ajouterCodageHTML("&quot;", tHTML, Chr(34), tAccents)
 
-        ajouterCodageHTML("&amp;", tHTML, Chr(38), tAccents)
-
         ajouterCodageHTML("&apos;", tHTML, Chr(39), tAccents)
 
         ajouterCodageHTML("&lt;", tHTML, Chr(60), tAccents)
@@ -394,6 +392,8 @@ Init_TableauxHTML:
         ajouterCodageHTML("&ellips;", tHTML, ChrW(8230), tAccents)
 
         ajouterCodageHTML("&euro;", tHTML, ChrW(8364), tAccents)
+
+        ajouterCodageHTML("&amp;", tHTML, Chr(38), tAccents)
 
 
         Return UBound(tHTML)
