@@ -45,7 +45,7 @@ Module Mdl_Equivalence
         If Err.Number = 0 And Result <> "" Then
             RechercherChampEquivalent = Split(Result, " ")
         Else
-            RechercherChampEquivalent = Split("", "")
+            RechercherChampEquivalent = New String() {}
         End If
     End Function
 
