@@ -1,5 +1,7 @@
 Module Mdl_HtmlExterne
 
+    Private colFichiersTemporaires As New Collection
+
     Public Sub DDC_RapportHtmlLister(ByRef tParam As Object, ByRef oFlex As AxShockwaveFlashObjects.AxShockwaveFlash)
 
         On Error GoTo ControleErreur
@@ -57,6 +59,8 @@ ControleErreur:
 
     Public Sub DDC_RapportHtmlEditer(ByRef tParam As Object, ByRef oFlex As AxShockwaveFlashObjects.AxShockwaveFlash)
 
+        Dim hFicPlan As Object = Nothing
+
         On Error GoTo ControleErreur
 
         Dim tResult(3) As String
@@ -65,7 +69,7 @@ ControleErreur:
             If (tParam(0) <> "") Then
 
                 Dim sPlan As String = CStr(tParam(0))
-                Dim hFicPlan As Object = FreeFile()
+                hFicPlan = FreeFile()
                 FileOpen(hFicPlan, sPlan, OpenMode.Input)
 
                 Dim sTexte As String = ""
@@ -79,6 +83,7 @@ ControleErreur:
 
                 Loop
                 FileClose(hFicPlan)
+                hFicPlan = Nothing
 
                 Dim sNomDoc As String = CStr(tParam(1))
                 Dim sTypeApplication As String = CStr(tParam(2))
@@ -111,6 +116,10 @@ ControleErreur:
         tResult(2) = CStr(Err.Number)
         tResult(3) = Err.Description
         oFlex.SetReturnValue(sSetReturnValueXML(tResult))
+        If hFicPlan IsNot Nothing Then
+            On Error Resume Next
+            FileClose(hFicPlan)
+        End If
     End Sub
 
 
@@ -150,7 +159,7 @@ ControleErreur:
 
                     sRead = LineInput(hFicPlan)
 
-                    sTexte = sTexte & sRead
+                    sTexte = sTexte & sRead & vbCrLf
 
                 Loop
 
@@ -195,6 +204,8 @@ ControleErreur:
         tResult(2) = CStr(Err.Number)
         tResult(3) = Err.Description
         oFlex.SetReturnValue(sSetReturnValueXML(tResult))
+        On Error Resume Next
+        FileClose(hFicPlan)
     End Sub
 
 
@@ -210,12 +221,19 @@ ControleErreur:
         PrintLine(hFic, sFichierHtmlFusion)
 
         FileClose(hFic)
+        colFichiersTemporaires.Add(sNomFichier)
         Return sNomFichier
     End Function
 
     Public Sub DDC_RapportHtmlNettoyer(ByRef tParam As Object, ByRef oFlex As AxShockwaveFlashObjects.AxShockwaveFlash)
         On Error GoTo sortie
-        Kill(Environ("TEMP") & "\*.html")
+        Dim i As Integer
+        Dim sNomFichier As String
+        For i = colFichiersTemporaires.Count To 1 Step -1
+            sNomFichier = CStr(colFichiersTemporaires.Item(i))
+            colFichiersTemporaires.Remove(i)
+            Kill(Environ("TEMP") & "\" & sNomFichier)
+        Next
 sortie:
     End Sub
 

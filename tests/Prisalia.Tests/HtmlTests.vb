@@ -9,7 +9,8 @@ Public Class HtmlTests
         StopMainWindow()
     End Sub
 
-    ' A form template is opened: without a database session its lines come back joined.
+    ' A form template is opened: without a database session its lines come back, each ended by a
+    ' line break.
     <Fact>
     Public Sub FormTemplateIsOpened()
         Dim template As String = Path.Combine(Path.GetTempPath(), "fiche-" & Guid.NewGuid().ToString("N") & ".html")
@@ -18,7 +19,7 @@ Public Class HtmlTests
 
         StartMainWindow()
 
-        WaitForLine("SetReturnValue: ", "<string>DDC_FicheHtmlOuvrir</string>", "<string>&lt;html&gt;&lt;body&gt;Fiche [NOM]&lt;/body&gt;&lt;/html&gt;</string>")
+        WaitFor(Function() Output.Contains("<string>DDC_FicheHtmlOuvrir</string></property><property id=""1""><string></string></property><property id=""2""><string>&lt;html&gt;" & vbCrLf & "&lt;body&gt;Fiche [NOM]&lt;/body&gt;" & vbCrLf & "&lt;/html&gt;" & vbCrLf & "</string>"), "DDC_FicheHtmlOuvrir")
     End Sub
 
 End Class
