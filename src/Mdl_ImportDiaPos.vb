@@ -30,6 +30,7 @@ Module Mdl_ImportDiaPos
     Private nomDossierDejaTraite() As String
     Private reglements() As String
     Private Const sep As String = "#"
+    Private ImportEnErreur As Boolean
     Public Structure Type_Importation
         Dim fichier As String 'Nom du fichier
         Dim nbcol As Short ' Nb de colonnes dans le fichier
@@ -145,14 +146,14 @@ Erreur:
                         'Selon le type de fichier on importe dans la table associé
                         Traitement_Import(T_Import(j).fonction)
                         'fichier importé on detruit le fichier
-                        fichier.Delete()
+                        If Not ImportEnErreur Then fichier.Delete()
                     End If
                 Else
                     If UCase(TabNomFichier(5)) = UCase(T_Import(j).fichier) Then
                         'Selon le type de fichier on importe dans la table associé
                         Traitement_Import(T_Import(j).fonction)
                         'fichier importé on detruit le fichier
-                        fichier.Delete()
+                        If Not ImportEnErreur Then fichier.Delete()
                     End If
                 End If
             Next fichier
@@ -233,14 +234,14 @@ Erreur:
         Dim TmpChainNomFichier() As String
         On Error GoTo Erreur
 
+        For k = 0 To UBound(TabNomFichier)
+            TabNomFichier(k) = ""
+        Next
         ' TabNomFichier has 7 slots, so a name with more than seven parts raises an error here.
         TmpChainNomFichier = Split(NomFichier, "_", -1)
         For k = 0 To UBound(TmpChainNomFichier)
             TabNomFichier(k) = TmpChainNomFichier(k)
         Next
-        ' The clearing loop in IntegrationReglementDDE runs once per type, not once per file.
-        ' Without this, a sixth part left by a previous name would still be there for a five-part
-        ' name.
         If UBound(TmpChainNomFichier) = 4 Then
             TabNomFichier(5) = ""
         End If
@@ -317,10 +318,13 @@ Erreur:
         NomDossier = ""
         ChainReglement = ""
         ligne = ""
+        Dim NbReglementsDebut As Integer
+        NbReglementsDebut = UBound(reglements)
+        ImportEnErreur = False
 
         On Error GoTo Erreurf
 
-        If UCase(Right(NomFonction, 4)) <> "PARC" Then
+        If j < Id_DDCSERVUPPARC Then
             NomDossier = ""
             If TabNomFichier(5) = "" Then
                 NomDossier = TabNomFichier(0) & " " & TabNomFichier(1) & " " & TabNomFichier(2) & " " & TabNomFichier(3)
@@ -335,11 +339,11 @@ Erreur:
 
         f = fichier.Path
         ' Ouverture du fichier à importer
-        If Not FichierLireEcrire(f, ptf1, True, True) Then Exit Sub
+        If Not FichierLireEcrire(f, ptf1, True, True) Then ImportEnErreur = True : Exit Sub
 
         ' Without a sixth name part, the folder name and function are joined by G_SEPARATEUR2;
         ' with one, they are joined by G_SEPARATEUR3.
-        If UCase(Right(T_Import(j).fonction, 4)) <> "PARC" Then
+        If j < Id_DDCSERVUPPARC Then
             If TabNomFichier(5) = "" Then
                 ChainReglement = NomDossier & G_SEPARATEUR2 & NomFonction & G_SEPARATEUR3
             Else
@@ -352,7 +356,7 @@ Erreur:
             ' Every record of the file starts with the same folder and function prefix.
             ChainLigne = ChainReglement
 
-            If UCase(Right(T_Import(j).fonction, 4)) <> "PARC" Then
+            If j < Id_DDCSERVUPPARC Then
                 ' Reads nbcol - 3 fields. Example: nbcol 9 runs i from 0 to 5, so six fields.
                 For i = 0 To T_Import(j).nbcol - 4 ' pour le calcul du nb de colonne de la boucle i va jusqu'à 4 de moins
                     NbMot = 1
@@ -415,6 +419,9 @@ Erreur:
 Erreurf:
         FileClose(ptf1)
         Erreur("Traitement_Import", Err.Number, Err.Description)
+        ReDim Preserve reglements(NbReglementsDebut)
+        reglements(NbReglementsDebut) = ""
+        ImportEnErreur = True
 
     End Sub
 
