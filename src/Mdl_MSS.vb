@@ -64,7 +64,7 @@ DDC_appelScanMSS_Error:
         FileOpen(numFcichier, nomFichier, OpenMode.Output)
         PrintLine(numFcichier, "<ROOT>")
         PrintLine(numFcichier, "<TYPE_DOC>" & "PDC" & "</TYPE_DOC>")
-        PrintLine(numFcichier, "<NUM_DOSS>" & dossierNom & "</NUM_DOSS>")
+        PrintLine(numFcichier, "<NUM_DOSS>" & System.Security.SecurityElement.Escape(dossierNom) & "</NUM_DOSS>")
         PrintLine(numFcichier, "<DATE_DOSS>" & dateDepot & "</DATE_DOSS>")
         PrintLine(numFcichier, "</ROOT>")
         FileClose((numFcichier))
@@ -86,15 +86,15 @@ DDC_appelScanMSS_Error:
         idxBuffer = 32000
         Do While Not EOF(NumFichier)
             strInput = LineInput(NumFichier)
-            lonOffset = Len(strInput) + 1
-            If (lonOffset + lonPtr) >= (idxBuffer) Then
+            lonOffset = Len(strInput) + 2
+            Do While (lonOffset + lonPtr) >= (idxBuffer)
                 strBuffer = strBuffer & Space(16000)
                 idxBuffer = idxBuffer + 16000
-            End If
+            Loop
             Mid(strBuffer, lonPtr, lonOffset) = strInput & vbCrLf
             lonPtr = lonPtr + lonOffset
         Loop
         FileClose(NumFichier)
-        readFileBuffered = strBuffer
+        readFileBuffered = Left(strBuffer, lonPtr - 1)
     End Function
 End Module
