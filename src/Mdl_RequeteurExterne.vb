@@ -115,6 +115,9 @@ DDC_RequeteurListeModele_Error:
             Next row
             ''
 ExecutionRequeteur:
+            If Err.Number <> 0 Then Call Erreur(PROCEDURE & "_Error", Err.Number, Err.Description)
+            On Error GoTo -1
+            On Error GoTo DDC_RequeteurOuvrir_Error
             Dim tabMergeField() As String ' tableau des merge field
             tabMergeField = CType(VB6.CopyArray(G_ApTableur.MergeFields), String())
 
