@@ -56,19 +56,25 @@ DDC_OuvrirCourrierErr:
     '-----------------------------------------------------------------------------------------------------
     Public Sub openURL(ByRef url As String, Optional ByRef modeOuverture As Short = 1)
 
-        On Error Resume Next
+        On Error GoTo 0
 
         Select Case modeOuverture
             Case 1 'Navigateur
-                ShellExecute(myDDC_MDI.Handle.ToInt32, "open", url, vbNullString, vbNullString, SW_SHOWNORMAL)
+                If ShellExecute(myDDC_MDI.Handle.ToInt32, "open", url, vbNullString, vbNullString, SW_SHOWNORMAL) <= 32 Then
+                    Throw New InvalidOperationException("Impossible d'ouvrir : " & url)
+                End If
             Case 2 'Writer
                 G_ApCourrier.OpenEditor()
                 G_ApCourrier.OpenDocument(url)
                 G_ApCourrier.MaximizeEditor()
             Case 3 'Impression
-                ShellExecute(myDDC_MDI.Handle.ToInt32, "print", url, vbNullString, vbNullString, SW_SHOWNORMAL)
+                If ShellExecute(myDDC_MDI.Handle.ToInt32, "print", url, vbNullString, vbNullString, SW_SHOWNORMAL) <= 32 Then
+                    Throw New InvalidOperationException("Impossible d'imprimer : " & url)
+                End If
             Case Else 'Comportement par défaut
-                ShellExecute(myDDC_MDI.Handle.ToInt32, "open", url, vbNullString, vbNullString, SW_SHOWNORMAL)
+                If ShellExecute(myDDC_MDI.Handle.ToInt32, "open", url, vbNullString, vbNullString, SW_SHOWNORMAL) <= 32 Then
+                    Throw New InvalidOperationException("Impossible d'ouvrir : " & url)
+                End If
         End Select
     End Sub
 End Module
