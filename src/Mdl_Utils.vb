@@ -194,13 +194,15 @@ Exit Sub
         Resume Next
 
 ReadInit_Err:
+        Erreur("ReadInit", Err.Number, Err.Description)
+        Resume Next
     End Sub
 
     Sub Gen_InitFichierAttache()
         On Error GoTo GestError
 
         If G_AttacheAttFic Then
-            Call API_Process.SetEnvVar("Path", API_Process.GetEnvVar("Path") & My.Application.Info.DirectoryPath)
+            Call API_Process.SetEnvVar("Path", API_Process.GetEnvVar("Path") & ";" & My.Application.Info.DirectoryPath)
             SetCurrentDirectory(My.Application.Info.DirectoryPath)
             varDLL = loadProcInDLL("AttacheFichier.dll", "AppiaDLL")
             AppiaDLL()
