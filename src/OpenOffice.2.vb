@@ -114,6 +114,10 @@ its_new:
 
 errGestion:
         WriteLog("OpenOffice.Office_InsertCSV", Err.Number, Err.Description)
+        On Error GoTo -1
+        On Error Resume Next
+        If ooModel IsNot Nothing Then ooModel.Close(True)
+        DeleteFiles(fichierCSV)
         Return "false"
     End Function
 
@@ -171,6 +175,9 @@ errGestion:
         ' Link mode 1 (NORMAL) loads the data, then mode 0 (NONE) removes the link so the sheet
         ' keeps a plain copy.
         sheet.setLinkMode(0)
+
+        'Efface le fichier de données temporaire .CSV
+        DeleteFiles(fData)
 
         Return "true"
 
