@@ -144,7 +144,7 @@ Partial Friend Class OpenOffice
 
 Err_SliceReport:
         WriteLog("OpenOffice.SliceReport", Err.Number, Err.Description)
-        Resume Exit_SliceReport
+        GoTo Exit_SliceReport
 Exit_SliceReport:
 
     End Sub
