@@ -28,6 +28,7 @@ Partial Class OpenOffice
 			
 			temp = Split(ooDoc.getLocation, "/")
 			lcFile = temp(UBound(temp))
+			lcFile = Left(lcFile, InStrRev(lcFile, ".")) & "odt"
 		End If
 		
 		' The name is a random number from 1 to 1000001. The file is saved before any record is
@@ -202,7 +203,7 @@ erreur:
             If Not result Then GoTo erreur
             
             If Not Vide(rep) And LCase(rep) = LCase(tempPath) Then
-                DeleteFiles(rep & lcFile)
+                If LCase(listF(UBound(listF))) <> LCase(tempLetter) Then DeleteFiles(rep & listF(UBound(listF)))
             End If
             Office_Mailmerge = tempPath & tempLetter & "," & tempPath & "," & tempLetter & ",odt"
         End If

@@ -151,7 +151,7 @@ Public Class OpenOfficeTests
 
         StartMainWindow()
 
-        Dim copies As String() = File.ReadAllText(ReplyPath("MultipleMailMerge", "lettre.ott")).Split(ChrW(12))
+        Dim copies As String() = File.ReadAllText(ReplyPath("MultipleMailMerge", "lettre.odt")).Split(ChrW(12))
         Assert.Equal({"Bonjour prenom Dupont," & vbLf & "de Paris.", "Bonjour prenom Martin," & vbLf & "de Lyon."}, copies)
     End Sub
 
