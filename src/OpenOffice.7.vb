@@ -31,7 +31,7 @@ Partial Friend Class OpenOffice
                             For j = 0 To UBound(valueMulti)
                                 valueMulti(j) = Replace(valueMulti(j), APIOffice.SEP_BOOKMARK_TAB_COL_SAISIE_CLIENT, APIOffice.SEP_BOOKMARK_TAB_COL)
                                 valueMulti(j) = Replace(valueMulti(j), APIOffice.SEP_BOOKMARK_TAB_LINE_SAISIE_CLIENT, APIOffice.SEP_BOOKMARK_TAB_LINE)
-                                Select Case CInt(Left(valueMulti(j), 1))
+                                Select Case If(Vide(valueMulti(j)), 0, CInt(Left(valueMulti(j), 1)))
                                     Case 1
                                         Office_InsertTextRTFBase64(Mid(valueMulti(j), 3, Len(valueMulti(j))), refSel, True)
                                     Case 2
