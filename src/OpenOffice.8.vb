@@ -42,13 +42,13 @@ suite:
             Return "false"
         End If
 
-        Dim aProps(3) As Object
+        Dim aProps(2) As Object
 
         ' Hidden is the inverse of Visible, so the document window only appears when the
         ' application asked for a visible office.
-        aProps(1) = SetOOProp("Hidden", Not Visible)
-        aProps(2) = SetOOProp("AsTemplate", False)
-        aProps(3) = SetOOProp("MacroExecutionMode", If(Visible, 5, 6))
+        aProps(0) = SetOOProp("Hidden", Not Visible)
+        aProps(1) = SetOOProp("AsTemplate", False)
+        aProps(2) = SetOOProp("MacroExecutionMode", If(Visible, 5, 6))
 
         'Ouverture
         ooDoc = ooDesktop.loadComponentFromURL("file:///" & Replace(path, "\", "/"), "_blank", 0, aProps)
@@ -129,10 +129,12 @@ gestionErr:
         Dim typeDoc As String = Nothing
         Dim i As Int16
         ' Scans backwards for the last dot so typeDoc keeps the dot, e.g. ".odt"; it stays Nothing
-        ' when the URL has none.
-        For i = Len(url) To 1 Step -1
-            If Mid(url, i, 1) = "." Then
-                typeDoc = Mid(url, i)
+        ' when the last segment of the URL, without query string, has none.
+        Dim nomUrl As String = Split(Split(url, "?")(0), "#")(0)
+        For i = Len(nomUrl) To 1 Step -1
+            If Mid(nomUrl, i, 1) = "/" Then Exit For
+            If Mid(nomUrl, i, 1) = "." Then
+                typeDoc = Mid(nomUrl, i)
                 Exit For
             End If
         Next
@@ -290,8 +292,8 @@ erreur:
             Loop
         End If
 
-        'Si aucun document n'est spécifié ou qu'un document ne correspond pas au nom, on sauvegarde le document courant
-        If IsDBNull(doc) Or doc Is Nothing Then
+        'Si aucun document n'est spécifié ou qu'un document ne correspond pas au nom, on sauvegarde le document courant (en mode caché, le dernier document ouvert)
+        If (IsDBNull(doc) Or doc Is Nothing) And (Visible Or ooDoc Is Nothing) Then
             ooDoc = ooDesktop.CurrentComponent
         End If
 
