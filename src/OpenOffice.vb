@@ -209,6 +209,7 @@ sortError:
 
         Dim component As Object
         Dim ooEnum As Object
+        Dim bCurrent As Boolean = Vide(name)
 
         If Not Vide(name) Then
             ooEnum = ooDesktop.getComponents.createEnumeration
@@ -217,6 +218,7 @@ sortError:
                 ' The first component whose frame title contains name is closed, and only that
                 ' one.
                 If InStr(component.getCurrentController.getFrame.getPropertyValue("Title"), name) > 0 Then
+                    bCurrent = component Is ooDoc
                     component.Close(True)
                     Exit While
                 End If
@@ -225,11 +227,12 @@ sortError:
             ooDoc.Close(True)
         End If
 
-        ' The cached document references are cleared even when a different document was closed by
-        ' name.
-        ooDoc = Nothing
-        ooDocController = Nothing
-        ooDocFrame = Nothing
+        ' The cached document references are cleared only when the current document was closed.
+        If bCurrent Then
+            ooDoc = Nothing
+            ooDocController = Nothing
+            ooDocFrame = Nothing
+        End If
 
         Return True
 
@@ -343,8 +346,9 @@ sortError:
         Dim returnText As String = ""
 
         If Not Vide(path) Then
-            ' The open result is ignored, so a failed open still reads from whatever ooDoc holds.
+            ' A failed open answers "false", so no other document is read or closed.
             If Office_OpenDocFromPath(path) = "false" Then
+                Return "false"
             End If
         End If
 
@@ -393,6 +397,7 @@ sortError:
 
         If Not Vide(path) Then
             If Office_OpenDocFromPath(path) = "false" Then
+                Return "false"
             End If
         End If
 
@@ -401,10 +406,10 @@ sortError:
             'tant qu il reste des elements dans le set
             currentElement = fieldsEnumeration.nextElement
             ' Only user field masters are collected, and a name is skipped when it is already
-            ' found in the list next to a comma.
+            ' an entry of the list.
             If currentElement.supportsService("com.sun.star.text.TextField.User") Then
                 textField = currentElement.getTextFieldMaster.name
-                If InStr(textFields, textField & ",") = 0 And InStr(textFields, "," & textField & ",") = 0 And InStr(textFields, "," & textField) = 0 Then
+                If InStr("," & textFields & ",", "," & textField & ",") = 0 Then
                     If Not Vide(textFields) Then
                         textFields = textFields & ","
                     End If
