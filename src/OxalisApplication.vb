@@ -193,9 +193,9 @@ Public Class OxalisApplication
                     proxy.Credentials = CredentialCache.DefaultCredentials
                     wreq.Proxy = proxy
                 End If
-                ' The probe has no time limit, so this call does not return until the server
-                ' answers or the connection fails.
-                wreq.Timeout = System.Threading.Timeout.Infinite
+                ' The probe uses the platform's default time limit of 100 seconds, so this call
+                ' returns when the server answers, the connection fails or the time runs out.
+                wreq.Timeout = 100000
                 ' Any exception counts as "no badge". That includes an error status thrown by
                 ' GetResponse and a response that is not HTTP.
                 Dim wres As HttpWebResponse = wreq.GetResponse()
@@ -285,7 +285,7 @@ Public Class OxalisApplication
             ' The editor is a detached 1000 by 532 window. For a 1920 by 1080 main form at 0,0,
             ' its corner is at 460,274. Updates to the editor are dropped while editeurHTML is
             ' Nothing.
-            editeurHTML.DetachApplication(True, False, FormWindowState.Normal, New Point((PrisaliaMainForm.Width - PrisaliaMainForm.Left) / 2 - 1000 / 2, (PrisaliaMainForm.Height - PrisaliaMainForm.Top) / 2 - 532 / 2), New Size(1000, 532), True)
+            editeurHTML.DetachApplication(True, False, FormWindowState.Normal, New Point(PrisaliaMainForm.Left + PrisaliaMainForm.Width / 2 - 1000 / 2, PrisaliaMainForm.Top + PrisaliaMainForm.Height / 2 - 532 / 2), New Size(1000, 532), True)
             Exit Sub
         Else
 
