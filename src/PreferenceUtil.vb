@@ -26,8 +26,13 @@ Module PreferenceUtil
     End Sub
 
     Public Sub CreatePreferences()
-        If (Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia\Preferences", True) Is Nothing) Then
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\Preferences")
+        Dim prefKey As Microsoft.Win32.RegistryKey
+        prefKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia\Preferences", True)
+        If (prefKey Is Nothing) Then
+            prefKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\Preferences")
+        End If
+        If Not prefKey Is Nothing Then
+            prefKey.Close()
         End If
     End Sub
     ''' <summary>
