@@ -190,11 +190,13 @@ Public Class PrisaliaMainForm
 
             If (isVersionBeta) Then
                 If (key.GetValue("repositoryBeta") Is Nothing) Then
+                    key.Close()
                     key = Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia")
                 End If
                 repo = key.GetValue("repositoryBeta")
             Else
                 If (key.GetValue("repository") Is Nothing) Then
+                    key.Close()
                     key = Registry.CurrentUser.OpenSubKey("Software\TORRIRIA\Prisalia")
                 End If
                 repo = key.GetValue("repository")
@@ -943,8 +945,11 @@ Public Class PrisaliaMainForm
             Dim data = CType(e.GetLParam(GetType(CopyDataStruct)), CopyDataStruct)
             openNewTab(data.lpData.ToString)
         End If
-        If e.Msg = WM_RESIZEWINDOW AndAlso e.Result = HTCLIENT Then
-            e.Result = HTCAPTION
+        If e.Msg = WM_RESIZEWINDOW Then
+            MyBase.WndProc(e)
+            If e.Result = HTCLIENT Then
+                e.Result = HTCAPTION
+            End If
         Else
             MyBase.WndProc(e)
         End If
