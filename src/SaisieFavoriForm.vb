@@ -44,11 +44,13 @@ Public Class SaisieFavoriForm
             Catch ex As Exception
                 ' A failed probe is retried once without the trailing slash. That retry has no
                 ' catch of its own, so a second failure shows the "ne répond pas" message. Without
-                ' a trailing slash, a failure is not reported and the address is classified as
-                ' typed.
+                ' a trailing slash, the failure is passed on to the outer catch, which shows the
+                ' same message.
                 If appliAddress.EndsWith("/") Then
                     appliAddress = appliAddress.Substring(0, appliAddress.Length - 1)
                     appliAsAddress = True
+                Else
+                    Throw
                 End If
             End Try
 
