@@ -176,7 +176,7 @@ Public Class TabControlContext
                 End If
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -217,7 +217,7 @@ Public Class TabControlContext
             Dim fillRect = e.Bounds
             fillRect.Offset(2, 2)
 
-            e.Graphics.FillRectangle(New SolidBrush(Color.White), fillRect)
+            e.Graphics.FillRectangle(Brushes.White, fillRect)
         End If
 
         Dim tab = TabPages(e.Index)
@@ -243,6 +243,9 @@ Public Class TabControlContext
         End If
 
         e.Graphics.DrawString(text, font, brush, CType(tabRect, RectangleF), stringFormat)
+        stringFormat.Dispose()
+        pen.Dispose()
+        brush.Dispose()
     End Sub
 
 
