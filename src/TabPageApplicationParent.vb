@@ -87,6 +87,7 @@ Public Class TabPageApplicationParent
 
         ' The error panel replaces the application, so Resize finds it as Controls(0).
         Me.Controls.Remove(_application)
+        If CType(_application, Control).Parent IsNot Nothing Then Me.Controls.Remove(CType(_application, Control).Parent)
         Me.Controls.Add(panelErreur)
     End Sub
 
@@ -101,6 +102,7 @@ Public Class TabPageApplicationParent
             Loop
             texte &= "..."
         End If
+        g.Dispose()
         Me.Text = texte
     End Sub
 
