@@ -17,7 +17,7 @@ Friend Module VersionControl
 			Else
 				'Si la version n'est pas la bonne
 				Dim up_msgBox As MsgBoxResult
-				up_msgBox = MsgBox("Vos fichiers nécessitent une mise à niveau." & ControlChars.CrLf & "Souhaitez-vous lancer cette mise à jour ?" & ControlChars.CrLf & "Vous devrez relancer manuellement l'application suite au téléchargemenet des fichiers.Cliquez sur non pour fermer l'application.Vous ne pourrez accéder à l'application que si vous effectuez cette mise à jour.", vbCritical + vbQuestion + vbYesNo, "Mise à jour nécessaire")
+				up_msgBox = MsgBox("Vos fichiers nécessitent une mise à niveau." & ControlChars.CrLf & "Souhaitez-vous lancer cette mise à jour ?" & ControlChars.CrLf & "Vous devrez relancer manuellement l'application suite au téléchargemenet des fichiers.Cliquez sur non pour fermer l'application.Vous ne pourrez accéder à l'application que si vous effectuez cette mise à jour.", vbQuestion + vbYesNo, "Mise à jour nécessaire")
 
 				verificationVersion = False
 				If up_msgBox = MsgBoxResult.Yes Then
