@@ -73,9 +73,9 @@ Public Class WebApplication
     Protected Overrides Sub Navigating(Url As String, ByRef Cancel As Boolean)
 
         If Url.StartsWith("data:attachment/csv") Then
-            ' UrlDecode also turns "+" into a space. Example: "data:attachment/csv,a%2Cb" decodes
+            ' Percent escapes are decoded and "+" is kept as is. Example: "data:attachment/csv,a%2Cb" decodes
             ' to "...,a,b", and "a,b" is written, the text after the first comma.
-            Dim csvDecoded As String = System.Web.HttpUtility.UrlDecode(Url, System.Text.Encoding.UTF8)
+            Dim csvDecoded As String = Uri.UnescapeDataString(Url)
             Dim fileName As String = tempPath & IO.Path.GetFileNameWithoutExtension(IO.Path.GetRandomFileName()) & ".csv"
             While IO.File.Exists(fileName)
                 fileName = tempPath & IO.Path.GetFileNameWithoutExtension(IO.Path.GetRandomFileName()) & ".csv"
@@ -126,7 +126,12 @@ Public Class WebApplication
 
     Private Sub GererPage()
         Try
-            Me.desactivePointerEvents(Me.applicationContainer.Document)
+            Try
+                Me.desactivePointerEvents(Me.applicationContainer.Document)
+            Catch e As UnauthorizedAccessException
+                TPause.Interval = 100
+                TPause.Enabled = True
+            End Try
             Dim browserTitle As String = Me.applicationContainer.DocumentTitle
             ' Empty titles, "navigation annulée" and titles starting with "erreur https" do not
             ' replace the tab text. PadRight(12) keeps Substring(0, 12) valid for short titles.
