@@ -76,7 +76,8 @@ Public Class WebSocketConnectApplication
     End Sub
 
     Public Overrides Sub RequestReload()
-        applicationContainer.Refresh()
+        loaded = False
+        Navigate(websocketUrl)
     End Sub
 
     Protected Overrides Sub Navigating(Url As String, ByRef Cancel As Boolean)
@@ -86,7 +87,7 @@ Public Class WebSocketConnectApplication
 
     Protected Sub DocumentCompleted(ByVal Url As String)
         ' The loaded flag limits wiring to the first completed document; later documents are left
-        ' alone.
+        ' alone until RequestReload clears it.
         If Not Me.applicationContainer.Document Is Nothing AndAlso Me.loaded = False Then
 
 
@@ -174,12 +175,12 @@ Public Class WebSocketConnectApplication
         ApplicationOpener.SendMessageToContainer("callbackOnConnectionFail", New Object() {evt})
     End Sub
 
-    Public Sub callbackOnClose(ByVal evt As String)
-        ApplicationOpener.SendMessageToContainer("callbackOnClose", New Object() {evt})
+    Public Sub callbackOnClose()
+        ApplicationOpener.SendMessageToContainer("callbackOnClose", Nothing)
     End Sub
 
-    Public Sub callbackOnAbnormalClose()
-        ApplicationOpener.SendMessageToContainer("callbackOnAbnormalClose", Nothing)
+    Public Sub callbackOnAbnormalClose(ByVal evt As String)
+        ApplicationOpener.SendMessageToContainer("callbackOnAbnormalClose", New Object() {evt})
     End Sub
 
     Public Sub callbackOnError(ByVal evt As String)
