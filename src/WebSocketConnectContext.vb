@@ -117,6 +117,10 @@ Public Class WebSocketConnectContext
         Dim parent As IApplicationParent = app.ApplicationParent
         If parent IsNot Nothing Then
             parent.Close(True)
+            ' A detach with HideOthers may have hidden the main form.
+            If TypeOf parent Is FormApplicationParent AndAlso Not Me._mainForm.Visible Then
+                Me._mainForm.Show()
+            End If
         End If
         ' Removes the icon from the bottom bar. Close on this class does nothing, so removal
         ' happens only here.
