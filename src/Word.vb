@@ -141,6 +141,7 @@ Partial Friend Class Word
                                     If Not (lineId = UBound(rowValue) And colId = UBound(listeValeur)) Then
                                         wWord.Selection.MoveRight(Unit:=wdCell)
                                     End If
+                                    On Error GoTo L2
                                 Next colId
                             Next lineId
                         ElseIf bookmarkType = "IMAGE" And Not Vide(bookmarkValue) And Len(bookmarkValue) > 1 Then
@@ -420,6 +421,7 @@ L0:
         Exit Function
 L2:
         WriteLog("Word.Office_ExportDocToPdf", Err.Number, Err.Description)
+        If Not Vide(printer) And Not Vide(namePdf) Then wWord.ActivePrinter = namePdf
         Office_ExportDocToPdf = "false"
         Resume L0
 
@@ -475,6 +477,8 @@ L1:
 
         If Not Vide(path) Then
             If Office_OpenDocFromPath(path) = "false" Then
+                Office_GetBookmarks = "false"
+                Exit Function
 
             End If
         End If
@@ -527,6 +531,7 @@ L1:
                 For Each wdField In Document.Fields
                     If wdField.Type = wdFieldMergeField Then
                         'Champs presents visibles
+                        result = Nothing
                         If Not Vide(wdField.Code.Text) Then
                             result = wdField.Code.Text()
                             'Enleve les suffixes \b \* MERGEFORMAT \f ...
@@ -572,7 +577,7 @@ L1:
         Else
             Office_GetMergeFields = Mid(strListFields, 2, Len(strListFields) - 2)
         End If
-        If Not Vide(path) Then
+        If Not Vide(path) And docOpened Then
             docOpened = Office_CloseDoc("")
         End If
 
@@ -816,7 +821,7 @@ L1:
             Next j
             'S'il existe des champs non présents dans globalFields, on les rajoute (ils auront des valeurs vides comme ca)
             For j = 0 To UBound(listChamps)
-                If InStr(recordLine, listChamps(j) & SEP_CHAMP) = 0 And InStr(SEP_CHAMP & recordLine, listChamps(j)) = 0 Then
+                If Not Vide(listChamps(j)) And InStr(SEP_CHAMP & recordLine & SEP_CHAMP, SEP_CHAMP & listChamps(j) & SEP_CHAMP) = 0 Then
                     If Not Vide(recordLine) Then recordLine = recordLine & SEP_CHAMP
                     recordLine = recordLine & listChamps(j)
 
@@ -1305,9 +1310,11 @@ L4:
         Dim i As Short
         Dim path As String
 
-        For i = Len(url) To 1 Step -1
-            If Mid(url, i, 1) = "." Then
-                filepath = Mid(url, i)
+        Dim urlPath As String = Split(Split(url, "?")(0), "#")(0)
+        For i = Len(urlPath) To 1 Step -1
+            If Mid(urlPath, i, 1) = "/" Or Mid(urlPath, i, 1) = "\" Then Exit For
+            If Mid(urlPath, i, 1) = "." Then
+                filepath = Mid(urlPath, i)
                 Exit For
             End If
         Next i
