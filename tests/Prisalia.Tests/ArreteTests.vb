@@ -43,7 +43,7 @@ Public Class ArreteTests
 
     ' An arrêté given as RTF with V2 merge fields and bookmark: with the V3 catalogue and the
     ' equivalences beside the program, its fields and bookmark take their V3 names (an EL_ field
-    ' becomes DS_ and the rest of its name).
+    ' becomes DS_ and the rest of its name); a bookmark without equivalence keeps its name.
     <Fact>
     Public Sub V2ArreteIsConvertedToV3()
         Dim folder As String = My.Application.Info.DirectoryPath
@@ -58,12 +58,12 @@ Public Class ArreteTests
         ' The errors of earlier loads in this process are forgotten, as at a program's start.
         clserr = New ErreurTxt
         Dim field = Function(name As String) "{\field{\*\fldinst MERGEFIELD " & name & " }{\fldrslt \'ab" & name & "\'bb}}"
-        Dim rtf As String = "{\rtf1\ansi Arr\'eat\'e9 pour " & field("NOM") & ", " & field("EL_SURFACE") & ", {\*\bkmkstart ADRESSE}ADRESSE{\*\bkmkend ADRESSE}.\par}"
+        Dim rtf As String = "{\rtf1\ansi Arr\'eat\'e9 pour " & field("NOM") & ", " & field("EL_SURFACE") & ", {\*\bkmkstart ADRESSE}ADRESSE{\*\bkmkend ADRESSE}, {\*\bkmkstart VILLE}VILLE{\*\bkmkend VILLE}.\par}"
         Favourites("DDC", "DDC", "DDCñ" & Harness.Movie("DDCINSTR.swf", Invoke("DDC_Parametres", ""), Invoke("DDC_ArreteChargerRTF", rtf, "modele")))
         Try
             StartMainWindow()
 
-            WaitForLine("SetReturnValue: ", "<string>DDC_ArreteValeursChampsSignets</string>", "<string>NOM_DEMANDEUR" & ChrW(&H160) & "DS_SURFACE</string>", "<string>ADRESSE_V3</string>")
+            WaitForLine("SetReturnValue: ", "<string>DDC_ArreteValeursChampsSignets</string>", "<string>NOM_DEMANDEUR" & ChrW(&H160) & "DS_SURFACE</string>", "<string>ADRESSE_V3" & ChrW(&H160) & "VILLE</string>")
         Finally
             For Each f As String In files.Keys
                 File.Delete(Path.Combine(folder, f))

@@ -29,7 +29,8 @@ Public Class ExcelTests
     End Sub
 
     ' Excel opens a template that has a DONNEES sheet (the first open starting Excel); a CSV
-    ' inserted goes into that sheet, its first column's rows named OCOL1.
+    ' inserted goes into that sheet, its first column's rows named OCOL1. Its copy in Base64 leaves
+    ' the workbook where it was.
     <Fact>
     Public Sub CsvIsInsertedIntoDonnees()
         Dim template As String = Path.Combine(Path.GetTempPath(), "modele-" & Guid.NewGuid().ToString("N") & ".xlt")
@@ -37,16 +38,29 @@ Public Class ExcelTests
         Microsoft.Office.Interop.Excel.Application.Running.Clear()
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
             "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>2</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
-            Invoke("InsertCSV", "code;quantite" & vbLf & "A;1" & vbLf & "B;2", "TypeTexte,TypeEntier")))
+            Invoke("InsertCSV", "code;quantite" & vbLf & "A;1" & vbLf & "B;2", "TypeTexte,TypeEntier"), Invoke("GetBase64")))
         Dim inserted As Integer = CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>")
+        ' APIOffice.EstFichier takes the copy's path only when TEMP is written the Windows way.
+        Dim temp As String = Environ("TEMP")
+        Environment.SetEnvironmentVariable("TEMP", "\" & temp.Replace("/", "\"))
+        Try
+            StartMainWindow()
 
-        StartMainWindow()
-
-        Assert.EndsWith(",xlt</string></arguments></invoke>", WaitForLine("name=""OpenDocFromPath""", Path.GetFileName(template)))
-        WaitFor(Function() CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>") > inserted, "InsertCSV")
-        Dim book As Microsoft.Office.Interop.Excel.Workbook = Microsoft.Office.Interop.Excel.Application.Running.Single().ActiveWorkbook
-        Assert.Equal({"code|quantite", "A|1", "B|2"}, Rows(book.Sheets("DONNEES")))
-        Assert.Equal("DONNEES!R2C1:R3C1", book.Names.Item("OCOL1").RefersTo)
+            Assert.EndsWith(",xlt</string></arguments></invoke>", WaitForLine("name=""OpenDocFromPath""", Path.GetFileName(template)))
+            WaitFor(Function() CountLines("name=""InsertCSV""", "<string>0</string><string>true</string>") > inserted, "InsertCSV")
+            Dim book As Microsoft.Office.Interop.Excel.Workbook = Microsoft.Office.Interop.Excel.Application.Running.Single().ActiveWorkbook
+            Assert.Equal({"code|quantite", "A|1", "B|2"}, Rows(book.Sheets("DONNEES")))
+            Assert.Equal("DONNEES!R2C1:R3C1", book.Names.Item("OCOL1").RefersTo)
+            ' The reply ends with the copy's folder, name and extension.
+            Dim copy As Text.RegularExpressions.Match = Nothing
+            WaitFor(Function()
+                        copy = Text.RegularExpressions.Regex.Match(Output, ",(\d+\.xlt),xlt</string>")
+                        Return copy.Success
+                    End Function, "GetBase64")
+            Assert.DoesNotContain(copy.Groups(1).Value, book.FullName)
+        Finally
+            Environment.SetEnvironmentVariable("TEMP", temp)
+        End Try
     End Sub
 
     Private Shared ReadOnly Records As String = ChrW(&H2030)

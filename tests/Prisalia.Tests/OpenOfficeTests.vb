@@ -28,12 +28,13 @@ Public Class OpenOfficeTests
         Return reply.Split({"<string>"}, StringSplitOptions.None)(2).Split(","c)(0)
     End Function
 
-    ' Field and bookmark values loaded, then merged: the letter given back holds them.
+    ' Field and bookmark values loaded, then merged: the letter given back holds them. A file that
+    ' cannot be opened has no bookmarks to list and leaves the letter open.
     <Fact>
     Public Sub MergeGivesALetterHoldingTheValues()
         Dim template As String = Nothing
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
-            Invoke("GetMergeFields"), Invoke("GetBookmarks"),
+            Invoke("GetMergeFields"), Invoke("GetBookmarks", Path.Combine(Path.GetTempPath(), "absent.ott")), Invoke("GetBookmarks"),
             Invoke("LoadMultipleFieldsAndBookmarks", "prenom" & o & "TEXTE" & o & "Jeanne" & "ñ" & "nom" & o & "TEXTE" & o & "Dupont",
                                                       "ville" & o & "TEXTE" & o & "Paris"),
             "<invoke name=""Mailmerge"" returntype=""xml""><arguments><false/><true/></arguments></invoke>"))
@@ -41,6 +42,7 @@ Public Class OpenOfficeTests
         StartMainWindow()
 
         WaitForLine("CallFunction: ", "name=""GetMergeFields""", "<string>prenom,nom</string>")
+        WaitForLine("CallFunction: ", "name=""GetBookmarks""", "<string>false</string>")
         WaitForLine("CallFunction: ", "name=""GetBookmarks""", "<string>ville</string>")
         Dim letter As String = ReplyPath("Mailmerge", "lettre.odt")
         Assert.Equal("Bonjour Jeanne Dupont," & vbLf & "de Paris.", File.ReadAllText(letter))
@@ -156,7 +158,7 @@ Public Class OpenOfficeTests
     End Sub
 
     ' A report with breaks: the header, then for each value of the break field its break part and
-    ' a body line for each of its records, then the footer.
+    ' a body line for each of its records, then the footer. Records of bookmarks alone load too.
     <Fact>
     Public Sub ReportWithBreaksGroupsTheRecords()
         Dim template As String = Path.Combine(Path.GetTempPath(), "rapport-" & Guid.NewGuid().ToString("N") & ".ott")
@@ -169,12 +171,15 @@ Public Class OpenOfficeTests
             "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
             "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
                 String.Join("ø", record("Paris", "Dupont"), record("Paris", "Martin"), record("Lyon", "Durand")) & "</string><string>øø</string><true/><string>ville</string></arguments></invoke>",
-            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"))
+            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>",
+            Invoke("LoadAndBreakMultipleFieldsAndBookmarks", "", "villeòTEXTEòParis")))
+        Dim loaded As Integer = CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>")
 
         StartMainWindow()
 
         Dim report As String() = File.ReadAllText(ReplyPath("EditReport", Path.GetFileName(template))).Split({vbLf, ChrW(12)}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"Rapport Courriers", "Ville Paris", "- Dupont", "- Martin", "Ville Lyon", "- Durand", "Fin Courriers"}, report)
+        WaitFor(Function() CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>") = loaded + 2, "LoadAndBreakMultipleFieldsAndBookmarks")
     End Sub
 
     ' The merged letter exported to PDF, saved under a path and printed twice.

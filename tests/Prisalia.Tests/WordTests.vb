@@ -70,19 +70,21 @@ Public Class WordTests
         Assert.Equal({"Bonjour Dupont, de Paris.", "Bonjour Martin, de Lyon."}, copies.Select(Function(c) c.Trim()))
     End Sub
 
-    ' Bookmarks and merge fields are inserted, reached and listed.
+    ' Bookmarks and merge fields are inserted, reached and listed; a file that cannot be opened has
+    ' none to list and leaves the document open.
     <Fact>
     Public Sub BookmarksAndMergeFieldsAreInsertedReachedAndListed()
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & WordMovie(
             Invoke("InsertBookmark", "signet2"), Invoke("GoToBookmark", "signet2"), Invoke("GoToBookmark", "absent"),
             Invoke("InsertMergeField", "champ2"), Invoke("GoToMergeField", "champ2"),
-            Invoke("GetBookmarks"), Invoke("GetMergeFields")))
+            Invoke("GetBookmarks", Path.Combine(Path.GetTempPath(), "absent.dot")), Invoke("GetBookmarks"), Invoke("GetMergeFields")))
 
         StartMainWindow()
 
         WaitForLine("name=""GoToBookmark""", "<string>0</string><string>signet2</string>")
         WaitForLine("name=""GoToBookmark""", "<string>0</string><string>false</string>")
         WaitForLine("name=""GoToMergeField""", "<string>0</string><string>champ2</string>")
+        WaitForLine("name=""GetBookmarks""", "<string>0</string><string>false</string>")
         Dim bookmarks As String = WaitForLine("name=""GetBookmarks""", "<string>0</string>", "signet2").Split({"<string>"}, StringSplitOptions.None)(2).Split("<"c)(0)
         Assert.Equal({"signet2", "ville"}, bookmarks.Split(","c).OrderBy(Function(b) b))
         Dim fields As String = WaitForLine("name=""GetMergeFields""", "<string>0</string>", "champ2").Split({"<string>"}, StringSplitOptions.None)(2).Split("<"c)(0)
