@@ -411,7 +411,6 @@ ErrorHandler:
             tReturnValue(3) = ""
             tReturnValue(4) = ""
 
-            'INC0010721
             G_ApCourrier.G_MergeFieldIncludeText = False
 
             oFlex.SetReturnValue(sSetReturnValueXML(tReturnValue))
@@ -501,7 +500,6 @@ ErrorHandler:
             tReturnValue(3) = ""
             tReturnValue(4) = ""
 
-            'INC0010721
             G_ApCourrier.G_MergeFieldIncludeText = False
 
             oFlex.SetReturnValue(sSetReturnValueXML(tReturnValue))
@@ -719,7 +717,6 @@ ErrorHandler:
             tReturnValue(4) = ""
 
 
-            'INC0010721
             G_ApCourrier.G_MergeFieldIncludeText = False
 
             oFlex.SetReturnValue(sSetReturnValueXML(tReturnValue))

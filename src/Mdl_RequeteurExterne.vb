@@ -123,10 +123,10 @@ ExecutionRequeteur:
 
             For X = 0 To UBound(tabMergeField)
                 MergeField = tabMergeField(X)
-                If InStr(1, MergeField, "FORMULE") > 0 Then 'R2104.18
+                If InStr(1, MergeField, "FORMULE") > 0 Then
                     '' Gestion du MergeField référencant une formule
                     '
-                    If InStr(1, MergeField, "_") > 0 Then 'R2044.19
+                    If InStr(1, MergeField, "_") > 0 Then
                         sheetName = "Listing " + Split(MergeField, "_")(UBound(Split(MergeField, "_")))
                     Else
                         sheetName = "Listing 1"
