@@ -394,42 +394,42 @@ OnError:
 
         'Instanciation de l'application. Ecriture un peu particulière
         'pour prendre en compte l'appel d'une erreur
-        Dim oErr As Object
+        Dim oApplication As Object
 
         If writer = WriterEnum.DefaultTextWriter Then
             'Test de la disponibilité de Word
             On Error Resume Next
-            oErr = CreateObject("Word.Application")
+            oApplication = CreateObject("Word.Application")
             writer = WriterEnum.WordWriter
             On Error GoTo onError
-            If oErr Is Nothing Then
+            If oApplication Is Nothing Then
                 'Test de la disponibilité d'OpenOffice
-                oErr = CreateObject("com.sun.star.ServiceManager")
+                oApplication = CreateObject("com.sun.star.ServiceManager")
                 writer = WriterEnum.OpenOfficeWriter
             Else
                 On Error Resume Next
-                oErr.Quit()
-                Marshal.ReleaseComObject(oErr)
+                oApplication.Quit()
+                Marshal.ReleaseComObject(oApplication)
                 On Error GoTo onError
             End If
-            oErr = Nothing
+            oApplication = Nothing
         ElseIf writer = WriterEnum.DefaultCalcWriter Then
             'Test de la disponibilité de Excel
             On Error Resume Next
-            oErr = CreateObject("Excel.Application")
+            oApplication = CreateObject("Excel.Application")
             writer = WriterEnum.ExcelWriter
             On Error GoTo onError
-            If oErr Is Nothing Then
+            If oApplication Is Nothing Then
                 'Test de la disponibilité d'OpenOffice
-                oErr = CreateObject("com.sun.star.ServiceManager")
+                oApplication = CreateObject("com.sun.star.ServiceManager")
                 writer = WriterEnum.OpenOfficeWriter
             Else
                 On Error Resume Next
-                oErr.Quit()
-                Marshal.ReleaseComObject(oErr)
+                oApplication.Quit()
+                Marshal.ReleaseComObject(oApplication)
                 On Error GoTo onError
             End If
-            oErr = Nothing
+            oApplication = Nothing
         End If
         If writer = WriterEnum.WordWriter Then
             myWriter = New Word

@@ -56,18 +56,18 @@ DDC_appelScanMSS_Error:
 
     Public Sub ecrireXMLPourMSS(ByVal dossierNom As String, ByRef dateDepot As String)
         ' ecrit le fichier temporaire XML, qui sera envoye au serveur MSS pour le scan
-        Dim numFcichier As Integer
+        Dim numFichier As Integer
         Dim nomFichier As String
         '
-        numFcichier = FreeFile
+        numFichier = FreeFile
         nomFichier = My.Application.Info.DirectoryPath & "\Torriria.xml"
-        FileOpen(numFcichier, nomFichier, OpenMode.Output)
-        PrintLine(numFcichier, "<ROOT>")
-        PrintLine(numFcichier, "<TYPE_DOC>" & "PDC" & "</TYPE_DOC>")
-        PrintLine(numFcichier, "<NUM_DOSS>" & System.Security.SecurityElement.Escape(dossierNom) & "</NUM_DOSS>")
-        PrintLine(numFcichier, "<DATE_DOSS>" & dateDepot & "</DATE_DOSS>")
-        PrintLine(numFcichier, "</ROOT>")
-        FileClose((numFcichier))
+        FileOpen(numFichier, nomFichier, OpenMode.Output)
+        PrintLine(numFichier, "<ROOT>")
+        PrintLine(numFichier, "<TYPE_DOC>" & "PDC" & "</TYPE_DOC>")
+        PrintLine(numFichier, "<NUM_DOSS>" & System.Security.SecurityElement.Escape(dossierNom) & "</NUM_DOSS>")
+        PrintLine(numFichier, "<DATE_DOSS>" & dateDepot & "</DATE_DOSS>")
+        PrintLine(numFichier, "</ROOT>")
+        FileClose(numFichier)
     End Sub
 
     Public Function readFileBuffered(ByRef fileName As String) As String

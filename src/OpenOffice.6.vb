@@ -116,7 +116,7 @@ erreur:
 		Dim tempLetter As String
 		Dim AnchorText As Object
         Dim listF() As String
-        Dim ouDoc As Object
+        Dim anchorString As Object
 		
 		lcFile = Nothing
 		' The extension is swapped for odt, keeping inner dots. For example, "lettre.v2.ott"
@@ -168,8 +168,8 @@ erreur:
             If TextField.supportsService("com.sun.star.text.TextField.User") Then
                 AnchorText = TextField.Anchor
                 On Error Resume Next
-                ouDoc = AnchorText.getString
-                AnchorText.setString(ouDoc)
+                anchorString = AnchorText.getString
+                AnchorText.setString(anchorString)
                 On Error GoTo erreur
             End If
         End While

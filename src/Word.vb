@@ -351,7 +351,7 @@ L1:
 
     Private Function Office_ExportDocToPdf(ByVal base64 As Boolean, ByVal openPdf As Boolean, Optional ByVal printer As String = "") As String Implements _Office.ExportDocToPdf
 
-        Dim namePdf As String = Nothing
+        Dim previousPrinter As String = Nothing
         Dim pdfName As String
         Dim path As String
         Dim i As Integer
@@ -381,7 +381,7 @@ L1:
             wDoc.ExportAsFixedFormat(tempPath & pdfName & ".pdf", wdExportFormatPDF, openPdf)
 
         Else
-            namePdf = wWord.ActivePrinter
+            previousPrinter = wWord.ActivePrinter
             wWord.ActivePrinter = printer
 
             If Not APIOffice.myWriter.PrintDoc() Then GoTo L2
@@ -407,8 +407,8 @@ L1:
             returnValue = tempPath & pdfName & ".pdf," & tempPath & "," & pdfName & ".pdf,pdf"
         End If
         If Not Vide(printer) Then
-            If Not Vide(namePdf) Then
-                wWord.ActivePrinter = namePdf
+            If Not Vide(previousPrinter) Then
+                wWord.ActivePrinter = previousPrinter
             End If
             If openPdf Then
                 APIOffice.OpenFileFromPath(tempPath & pdfName & ".pdf")
@@ -421,7 +421,7 @@ L0:
         Exit Function
 L2:
         WriteLog("Word.Office_ExportDocToPdf", Err.Number, Err.Description)
-        If Not Vide(printer) And Not Vide(namePdf) Then wWord.ActivePrinter = namePdf
+        If Not Vide(printer) And Not Vide(previousPrinter) Then wWord.ActivePrinter = previousPrinter
         Office_ExportDocToPdf = "false"
         Resume L0
 
