@@ -182,9 +182,9 @@ Friend Class FrmFlash
         ' The tray icon callback is WM_MOUSEMOVE, so the icon's mouse message code arrives here in
         ' X, in pixels.
         Select Case CInt(X)
-            Case 515
+            Case WM_LBUTTONDBLCLK
                 mnu_Afficher_Click(mnu_Afficher, New System.EventArgs())
-            Case 517
+            Case WM_RBUTTONUP
                 SetForegroundWindow(Me.Handle.ToInt32)
             Case Else
         End Select
