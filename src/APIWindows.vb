@@ -181,12 +181,11 @@ ErrorHandler:
 
 		If Frm.Visible Then
 			If OnTop Then
-				' -1 is HWND_TOPMOST and -2 HWND_NOTOPMOST. Pixels are turned into twips and
-				' divided back by twips per pixel, so the current position and size pass through
-				' unchanged. Hidden forms are left alone.
-				SetWindowPos(Frm.Handle.ToInt32, -1, PixelsToTwipsX(Frm.Left) / TwipsPerPixelX, PixelsToTwipsY(Frm.Top) / TwipsPerPixelY, PixelsToTwipsX(Frm.Width) / TwipsPerPixelX, PixelsToTwipsY(Frm.Height) / TwipsPerPixelY, 0)
+				' Pixels are turned into twips and divided back by twips per pixel, so the current
+				' position and size pass through unchanged. Hidden forms are left alone.
+				SetWindowPos(Frm.Handle.ToInt32, HWND_TOPMOST, PixelsToTwipsX(Frm.Left) / TwipsPerPixelX, PixelsToTwipsY(Frm.Top) / TwipsPerPixelY, PixelsToTwipsX(Frm.Width) / TwipsPerPixelX, PixelsToTwipsY(Frm.Height) / TwipsPerPixelY, 0)
 			Else
-				SetWindowPos(Frm.Handle.ToInt32, -2, PixelsToTwipsX(Frm.Left) / TwipsPerPixelX, PixelsToTwipsY(Frm.Top) / TwipsPerPixelY, PixelsToTwipsX(Frm.Width) / TwipsPerPixelX, PixelsToTwipsY(Frm.Height) / TwipsPerPixelY, 0)
+				SetWindowPos(Frm.Handle.ToInt32, HWND_NOTOPMOST, PixelsToTwipsX(Frm.Left) / TwipsPerPixelX, PixelsToTwipsY(Frm.Top) / TwipsPerPixelY, PixelsToTwipsX(Frm.Width) / TwipsPerPixelX, PixelsToTwipsY(Frm.Height) / TwipsPerPixelY, 0)
 			End If
 		End If
 

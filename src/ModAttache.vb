@@ -92,10 +92,9 @@ Module ModAttache
         uFlags = SWP_NOMOVE Or SWP_NOSIZE Or SWP_SHOWWINDOW Or SWP_NOACTIVATE
         Select Case OnTop
             Case True
-                ' Same values as HWND_TOPMOST and HWND_NOTOPMOST.
-                uOnTop = -1
+                uOnTop = HWND_TOPMOST
             Case False
-                uOnTop = -2
+                uOnTop = HWND_NOTOPMOST
         End Select
         Call SetWindowPos(handle, uOnTop, 0, 0, 0, 0, uFlags)
     End Sub

@@ -333,9 +333,9 @@ L1:
         On Error GoTo L1
 
         If Not wDoc Is Nothing Then
-            wDoc.Close(0)
+            wDoc.Close(wdDoNotSaveChanges)
         End If
-        If Not wWord Is Nothing AndAlso wWord.Documents.Count = 0 Then wWord.Quit(SaveChanges:=0)
+        If Not wWord Is Nothing AndAlso wWord.Documents.Count = 0 Then wWord.Quit(SaveChanges:=wdDoNotSaveChanges)
         wWord = Nothing
         wDoc = Nothing
 
