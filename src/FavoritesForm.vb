@@ -224,23 +224,8 @@ Public Class FavoritesForm
             End If
             If value.Equals("") Then
                 DataGridView1.Rows(e.RowIndex).Cells(COL_NOM).ErrorText = "Veuillez saisir un nom"
-            Else
-                For row = 0 To DataGridView1.Rows.Count - 1
-                    If row <> e.RowIndex Then ' Comparé avec une autre ligne
-                        Dim sameLine = DataGridView1.Rows(row)
-                        If Not sameLine.IsNewRow Then
-                            If sameLine.Cells(COL_NOM).value IsNot Nothing Then
-                                ' Duplicates are compared ignoring case under the current culture.
-                                ' Only the edited row gets the error.
-                                If sameLine.Cells(COL_NOM).value.ToString.Equals(DataGridView1.Rows(e.RowIndex).Cells(COL_NOM).value.ToString, StringComparison.CurrentCultureIgnoreCase) Then
-                                    DataGridView1.Rows(e.RowIndex).Cells(COL_NOM).ErrorText = "Ce nom existe déjà"
-                                    Exit For
-                                End If
-                            End If
-                        End If
-
-                    End If
-                Next
+            ElseIf nomEnDouble(e.RowIndex) Then
+                DataGridView1.Rows(e.RowIndex).Cells(COL_NOM).ErrorText = "Ce nom existe déjà"
             End If
             ' Les autres lignes marquées en double sont revérifiées après ce changement de nom
             For row = 0 To DataGridView1.Rows.Count - 1
@@ -263,6 +248,8 @@ Public Class FavoritesForm
 
     End Sub
 
+    ' Whether another row, the new row aside, holds the same name; names are compared ignoring
+    ' case under the current culture.
     Private Function nomEnDouble(rowIndex As Integer) As Boolean
         Dim nom = DataGridView1.Rows(rowIndex).Cells(COL_NOM).Value
         If nom Is Nothing Then Return False
