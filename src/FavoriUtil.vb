@@ -108,20 +108,16 @@ Module FavoriUtil
         ' CreateSubKey opens a key that already exists instead of failing, so running these lines
         ' at every start keeps stored favourites.
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software") Is Nothing Then
-            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software")
-            End Using
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software").Close()
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA") Is Nothing Then
-            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA")
-            End Using
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA").Close()
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA\Prisalia") Is Nothing Then
-            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia")
-            End Using
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia").Close()
         End If
         If Microsoft.Win32.Registry.CurrentUser.GetValue("Software\TORRIRIA\Prisalia\favoris") Is Nothing Then
-            Using createdKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\favoris")
-            End Using
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\TORRIRIA\Prisalia\favoris").Close()
         End If
     End Sub
 
