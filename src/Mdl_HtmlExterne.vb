@@ -59,7 +59,7 @@ ControleErreur:
 
     Public Sub DDC_RapportHtmlEditer(ByRef tParam As Object, ByRef oFlex As AxShockwaveFlashObjects.AxShockwaveFlash)
 
-        Dim hFicPlan As Object = Nothing
+        Dim hFicPlan As Int32
 
         On Error GoTo ControleErreur
 
@@ -83,7 +83,6 @@ ControleErreur:
 
                 Loop
                 FileClose(hFicPlan)
-                hFicPlan = Nothing
 
                 Dim sNomDoc As String = CStr(tParam(1))
                 Dim sTypeApplication As String = CStr(tParam(2))
@@ -116,10 +115,8 @@ ControleErreur:
         tResult(2) = CStr(Err.Number)
         tResult(3) = Err.Description
         oFlex.SetReturnValue(sSetReturnValueXML(tResult))
-        If hFicPlan IsNot Nothing Then
-            On Error Resume Next
-            FileClose(hFicPlan)
-        End If
+        On Error Resume Next
+        FileClose(hFicPlan)
     End Sub
 
 
