@@ -128,10 +128,6 @@ Erreur:
 
         j = 0
         Do
-            ' Clears slots 0 to 5; slot 6 is left as it was.
-            For i = 0 To UBound(TabNomFichier) - 1
-                TabNomFichier(i) = ""
-            Next i
             ' Each type pass scans the whole folder, so records come out grouped in T_Import
             ' order, not folder order.
             For Each fichier In DossierSource.Files 'Fichiers
@@ -242,9 +238,6 @@ Erreur:
         For k = 0 To UBound(TmpChainNomFichier)
             TabNomFichier(k) = TmpChainNomFichier(k)
         Next
-        If UBound(TmpChainNomFichier) = 4 Then
-            TabNomFichier(5) = ""
-        End If
         On Error GoTo 0
         Exit Sub
 Erreur:
