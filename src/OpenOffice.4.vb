@@ -15,7 +15,7 @@ Partial Class OpenOffice
         Dim arg(-1) As Object
         Dim nomFinal As String
 
-        Dim i, u As Integer
+        Dim i, u, attente As Integer
 
         i = 0
 
@@ -38,12 +38,14 @@ Partial Class OpenOffice
         'Insertion du header - avec wait pour eviter le plantage
         Office_InsertFile(tempPath & pHeaderPath, Nothing, False)
 
-        ' With waitTime 0, this polls every 100 ms with no time limit until the document has text.
-        ' The document was just emptied, so only this poll really waits; the later ones end at
-        ' once because the header text is already there.
+        ' With waitTime 0, this polls every 100 ms until the document has text, at most 100 times
+        ' (about 10 s), since a part may hold none. The document was just emptied, so only this poll
+        ' really waits; the later ones end at once when the header text is already there.
         If waitTime = 0 Then
-            Do While (ooDoc.CharacterCount() = 0)
+            attente = 0
+            Do While (ooDoc.CharacterCount() = 0) And attente < 100
                 Wait(100)
+                attente = attente + 1
             Loop
         Else
             Wait(waitTime)
@@ -64,8 +66,10 @@ Partial Class OpenOffice
                 If u = 0 And breakBookmarks Then
                     Office_InsertFile(tempPath & pBreakPath, Nothing, False)
                     If waitTime = 0 Then
-                        Do While (ooDoc.CharacterCount() = 0)
+                        attente = 0
+                        Do While (ooDoc.CharacterCount() = 0) And attente < 100
                             Wait(100)
+                            attente = attente + 1
                         Loop
                     Else
                         Wait(waitTime)
@@ -75,8 +79,10 @@ Partial Class OpenOffice
                 Else 'sinon, inserer un fichier report.html
                     Office_InsertFile(tempPath & pReportPath, Nothing, False)
                     If waitTime = 0 Then
-                        Do While (ooDoc.CharacterCount() = 0)
+                        attente = 0
+                        Do While (ooDoc.CharacterCount() = 0) And attente < 100
                             Wait(100)
+                            attente = attente + 1
                         Loop
                     Else
                         Wait(waitTime)
@@ -104,8 +110,10 @@ Partial Class OpenOffice
         'Insertion du footer - avec wait pour eviter le plantage
         Office_InsertFile(tempPath & pFooterPath, Nothing, False)
         If waitTime = 0 Then
-            Do While (ooDoc.CharacterCount() = 0)
+            attente = 0
+            Do While (ooDoc.CharacterCount() = 0) And attente < 100
                 Wait(100)
+                attente = attente + 1
             Loop
         Else
             Wait(waitTime)

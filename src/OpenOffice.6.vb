@@ -18,7 +18,7 @@ Partial Class OpenOffice
 		
 		Dim tbZZ(0) As Object
         Dim resultat As Integer
-		Dim i As Integer
+		Dim i, attente As Integer
 		Dim ourl As String
 		Dim lcFile As String
 		
@@ -51,12 +51,15 @@ Partial Class OpenOffice
                     ' inserted text has arrived.
                     resultat = ooDoc.CharacterCount
                     Office_InsertFile(tempPath & ourl, Nothing, False)
-                    ' A waitTime of zero means polling every 100 until the document grows.
-                    ' Otherwise it waits the fixed time.
+                    ' A waitTime of zero means polling every 100 ms until the document grows, at
+                    ' most 100 times (about 10 s), since an insert may add nothing. Otherwise it
+                    ' waits the fixed time.
                     If waitTime = 0 Then
+                        attente = 0
                         Do
                             Wait((100))
-                        Loop Until ooDoc.CharacterCount > resultat
+                            attente = attente + 1
+                        Loop Until ooDoc.CharacterCount > resultat Or attente >= 100
                     Else
                         Wait((waitTime))
                     End If

@@ -142,23 +142,29 @@ Public Class OpenOfficeTests
         Assert.Equal({"Nom", "=$Donnees.A2", "=$Donnees.A3", "=$Donnees.A4"}, rows("Listing 1"))
     End Sub
 
-    ' Records separated by ø: one copy of the template for each, a page break between.
+    ' Records separated by ø: one copy of the template for each, a page break between. A template
+    ' that shows no text before it is filled, polled with a wait time of 0, is merged too.
     <Fact>
     Public Sub MultipleMergeGivesOneCopyPerRecord()
         Dim template As String = Nothing
+        Dim blank As String = Path.Combine(Path.GetTempPath(), "vide-" & Guid.NewGuid().ToString("N") & ".ott")
+        File.WriteAllText(blank, "<bookmark name=""ville""></bookmark>")
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
             Invoke("LoadMultipleFieldsAndBookmarks", "nom" & o & "TEXTE" & o & "Dupont" & ChrW(&HF8) & "nom" & o & "TEXTE" & o & "Martin",
                                                       "ville" & o & "TEXTE" & o & "Paris" & ChrW(&HF8) & "ville" & o & "TEXTE" & o & "Lyon"),
-            "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>"))
+            "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>",
+            Invoke("OpenDocFromPath", blank), "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>"))
 
         StartMainWindow()
 
         Dim copies As String() = File.ReadAllText(ReplyPath("MultipleMailMerge", "lettre.odt")).Split(ChrW(12))
         Assert.Equal({"Bonjour prenom Dupont," & vbLf & "de Paris.", "Bonjour prenom Martin," & vbLf & "de Lyon."}, copies)
+        Assert.Equal({"Paris", "Lyon"}, File.ReadAllText(ReplyPath("MultipleMailMerge", Path.GetFileNameWithoutExtension(blank) & ".odt")).Split(ChrW(12)))
     End Sub
 
     ' A report with breaks: the header, then for each value of the break field its break part and
     ' a body line for each of its records, then the footer. Records of bookmarks alone load too.
+    ' A template whose header holds no text, polled with a wait time of 0, still gives its report.
     <Fact>
     Public Sub ReportWithBreaksGroupsTheRecords()
         Dim template As String = Path.Combine(Path.GetTempPath(), "rapport-" & Guid.NewGuid().ToString("N") & ".ott")
@@ -166,20 +172,27 @@ Public Class OpenOfficeTests
                                     "<bookmark name=""RAPPORT_DEBUT_RUPTURE"">RAPPORT_DEBUT_RUPTURE</bookmark>Ville <field name=""ville"">ville</field>" & vbLf &
                                     "<bookmark name=""RAPPORT_FIN_RUPTURE"">RAPPORT_FIN_RUPTURE</bookmark><bookmark name=""RAPPORT_DEBUT_RAPPORT"">RAPPORT_DEBUT_RAPPORT</bookmark>- <field name=""nom"">nom</field>" & vbLf &
                                     "<bookmark name=""RAPPORT_FIN_RAPPORT"">RAPPORT_FIN_RAPPORT</bookmark>Fin <field name=""titre"">titre</field>")
+        Dim headless As String = Path.Combine(Path.GetTempPath(), "rapport-" & Guid.NewGuid().ToString("N") & ".ott")
+        File.WriteAllText(headless, vbLf & File.ReadAllText(template).Substring(File.ReadAllText(template).IndexOf("<bookmark")))
         Dim record = Function(ville As String, nom As String) String.Join("ñ", "titreòTEXTEòCourriers", "villeòTEXTEò" & ville, "nomòTEXTEò" & nom)
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
             "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
             "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
                 String.Join("ø", record("Paris", "Dupont"), record("Paris", "Martin"), record("Lyon", "Durand")) & "</string><string>øø</string><true/><string>ville</string></arguments></invoke>",
             "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>",
-            Invoke("LoadAndBreakMultipleFieldsAndBookmarks", "", "villeòTEXTEòParis")))
+            Invoke("LoadAndBreakMultipleFieldsAndBookmarks", "", "villeòTEXTEòParis"), Invoke("OpenDocFromPath", headless),
+            "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
+                String.Join("ø", record("Paris", "Dupont"), record("Lyon", "Durand")) & "</string><string>ø</string><true/><string>ville</string></arguments></invoke>",
+            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"))
         Dim loaded As Integer = CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>")
 
         StartMainWindow()
 
         Dim report As String() = File.ReadAllText(ReplyPath("EditReport", Path.GetFileName(template))).Split({vbLf, ChrW(12)}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"Rapport Courriers", "Ville Paris", "- Dupont", "- Martin", "Ville Lyon", "- Durand", "Fin Courriers"}, report)
-        WaitFor(Function() CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>") = loaded + 2, "LoadAndBreakMultipleFieldsAndBookmarks")
+        WaitFor(Function() CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>") = loaded + 3, "LoadAndBreakMultipleFieldsAndBookmarks")
+        report = File.ReadAllText(ReplyPath("EditReport", Path.GetFileName(headless))).Split({vbLf, ChrW(12)}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"Ville Paris", "- Dupont", "Ville Lyon", "- Durand", "Fin Courriers"}, report)
     End Sub
 
     ' The merged letter exported to PDF, saved under a path and printed twice.
