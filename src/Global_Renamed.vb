@@ -330,22 +330,29 @@ SubError:
 
         hInternet = APIWindows.InternetOpen(scUserAgent, INTERNET_OPEN_TYPE_PRECONFIG, Nothing, Nothing, 0)
         hURLFile = APIWindows.InternetOpenUrl(hInternet, url, Nothing, 0, INTERNET_FLAG_RELOAD, 0)
+        Download = Not hURLFile = 0
 
-        ' Reads 2048-character chunks; the loop ends only when BytesRead is zero.
-        Do
+        ' Reads 2048-character chunks until BytesRead is zero or a read fails.
+        Do While Download
             sBuffer.Value = Nothing
 
             If APIWindows.InternetReadFile(hURLFile, sBuffer.Value, Len(sBuffer.Value), BytesRead) = 0 Then
+                Download = False
             End If
 
             sHTML = sHTML & VB.Left(sBuffer.Value, BytesRead)
             If BytesRead = 0 Then Exit Do
         Loop
 
-        i = FreeFile()
-        FileOpen(i, saveAs, OpenMode.Binary, OpenAccess.Write)
-        FilePut(i, sHTML)
-        FileClose(i)
+        ' A URL that cannot be opened or read writes no file. Binary mode does not shorten an
+        ' existing file, so the old one is removed first.
+        If Download Then
+            DeleteFiles(saveAs)
+            i = FreeFile()
+            FileOpen(i, saveAs, OpenMode.Binary, OpenAccess.Write)
+            FilePut(i, sHTML)
+            FileClose(i)
+        End If
 
         If Not hURLFile = 0 Then
             APIWindows.InternetCloseHandle(hURLFile)
@@ -354,8 +361,6 @@ SubError:
         If Not hInternet = 0 Then
             APIWindows.InternetCloseHandle(hInternet)
         End If
-
-        Download = True
 
         Exit Function
 
