@@ -397,7 +397,7 @@ SubError:
         AjouterCodageHTML("&lt;", tHTML, "<", tAccents)
         AjouterCodageHTML("&gt;", tHTML, ">", tAccents)
 
-        AjouterCodageHTML("&nbsp;", tHTML, "&", tAccents)
+        AjouterCodageHTML("&nbsp;", tHTML, ChrW(160), tAccents)
         AjouterCodageHTML("&copy;", tHTML, "©", tAccents)
         AjouterCodageHTML("&laquo;", tHTML, """", tAccents)
         AjouterCodageHTML("&deg;", tHTML, "°", tAccents)
@@ -438,7 +438,7 @@ SubError:
         AjouterCodageHTML("&ndash;", tHTML, "–", tAccents)
         AjouterCodageHTML("&mdash;", tHTML, "—", tAccents)
         AjouterCodageHTML("&rsquo;", tHTML, "’", tAccents)
-        AjouterCodageHTML("&ellips;", tHTML, "…", tAccents)
+        AjouterCodageHTML("&hellip;", tHTML, "…", tAccents)
         AjouterCodageHTML("&euro;", tHTML, "€", tAccents)
 
         ' Every add leaves one empty slot at the end, so the upper bound equals the number of
