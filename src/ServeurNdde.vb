@@ -51,7 +51,8 @@ Public Class ServeurNdde
             data = System.Text.Encoding.ASCII.GetBytes(mainApp.DdeGet.Text + System.Convert.ToChar(0))
         End If
 
-        System.Console.WriteLine(System.Text.Encoding.ASCII.GetString(data))
+        ' Any other item has no data.
+        If data IsNot Nothing Then System.Console.WriteLine(System.Text.Encoding.ASCII.GetString(data))
         Return data
     End Function
 
