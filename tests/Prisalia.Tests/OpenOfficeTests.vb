@@ -149,11 +149,11 @@ Public Class OpenOfficeTests
         Dim template As String = Nothing
         Dim blank As String = Path.Combine(Path.GetTempPath(), "vide-" & Guid.NewGuid().ToString("N") & ".ott")
         File.WriteAllText(blank, "<bookmark name=""ville""></bookmark>")
+        Dim merge As String = "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>"
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & WriterMovie(template,
             Invoke("LoadMultipleFieldsAndBookmarks", "nom" & o & "TEXTE" & o & "Dupont" & ChrW(&HF8) & "nom" & o & "TEXTE" & o & "Martin",
                                                       "ville" & o & "TEXTE" & o & "Paris" & ChrW(&HF8) & "ville" & o & "TEXTE" & o & "Lyon"),
-            "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>",
-            Invoke("OpenDocFromPath", blank), "<invoke name=""MultipleMailMerge"" returntype=""xml""><arguments><number>0</number><true/></arguments></invoke>"))
+            merge, Invoke("OpenDocFromPath", blank), merge))
 
         StartMainWindow()
 
@@ -173,17 +173,19 @@ Public Class OpenOfficeTests
                                     "<bookmark name=""RAPPORT_FIN_RUPTURE"">RAPPORT_FIN_RUPTURE</bookmark><bookmark name=""RAPPORT_DEBUT_RAPPORT"">RAPPORT_DEBUT_RAPPORT</bookmark>- <field name=""nom"">nom</field>" & vbLf &
                                     "<bookmark name=""RAPPORT_FIN_RAPPORT"">RAPPORT_FIN_RAPPORT</bookmark>Fin <field name=""titre"">titre</field>")
         Dim headless As String = Path.Combine(Path.GetTempPath(), "rapport-" & Guid.NewGuid().ToString("N") & ".ott")
-        File.WriteAllText(headless, vbLf & File.ReadAllText(template).Substring(File.ReadAllText(template).IndexOf("<bookmark")))
+        Dim text As String = File.ReadAllText(template)
+        File.WriteAllText(headless, vbLf & text.Substring(text.IndexOf("<bookmark")))
+        Dim editReport As String = "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"
         Dim record = Function(ville As String, nom As String) String.Join("ñ", "titreòTEXTEòCourriers", "villeòTEXTEò" & ville, "nomòTEXTEò" & nom)
         Favourites(Nothing, "Connecteur", "FlexConnectñ" & Harness.Movie("TorririaFlexConnect.swf",
             "<invoke name=""SetWriter"" returntype=""xml""><arguments><number>1</number></arguments></invoke>", Invoke("OpenDocFromPath", template),
             "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
                 String.Join("ø", record("Paris", "Dupont"), record("Paris", "Martin"), record("Lyon", "Durand")) & "</string><string>øø</string><true/><string>ville</string></arguments></invoke>",
-            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>",
+            editReport,
             Invoke("LoadAndBreakMultipleFieldsAndBookmarks", "", "villeòTEXTEòParis"), Invoke("OpenDocFromPath", headless),
             "<invoke name=""LoadAndBreakMultipleFieldsAndBookmarks"" returntype=""xml""><arguments><string>" &
                 String.Join("ø", record("Paris", "Dupont"), record("Lyon", "Durand")) & "</string><string>ø</string><true/><string>ville</string></arguments></invoke>",
-            "<invoke name=""EditReport"" returntype=""xml""><arguments><true/><number>0</number><true/></arguments></invoke>"))
+            editReport))
         Dim loaded As Integer = CountLines("name=""LoadAndBreakMultipleFieldsAndBookmarks""", "<true/>")
 
         StartMainWindow()
